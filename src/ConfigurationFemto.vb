@@ -91,7 +91,7 @@ Public NotInheritable Class ConfigurationFemto
         File.WriteAllText(tmp, racine.ToJsonString(options), New UTF8Encoding(False))
         ' Writing to a temporary file first, then replacing, means a failed write leaves the
         ' previous file untouched.
-        File.Move(tmp, Chemin, True)
+        If File.Exists(Chemin) Then File.Replace(tmp, Chemin, Nothing) Else File.Move(tmp, Chemin)
     End Sub
 
     Public Shared Function EmailValide(adresse As String) As Boolean

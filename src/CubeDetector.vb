@@ -250,7 +250,7 @@ Public Class CubeDetector
     ''' par Hough Circles a échoué sur l'image fournie.
     ''' </summary>
     Public Shared Function DiagnoseCubeByShape(picWarp As Mat, profil As WarpCalibration, Optional roi As Rect? = Nothing) As String
-        Dim sb As New Text.StringBuilder()
+        Dim sb As New System.Text.StringBuilder()
 
         sb.AppendLine($"Aire attendue : {profil.CubeMinArea} - {profil.CubeMaxArea}")
         sb.AppendLine($"Taille attendue : {profil.CubeAverageWidth} x {profil.CubeAverageHeight}")
@@ -275,7 +275,7 @@ Public Class CubeDetector
     ''' (ou sur l'image entière sans ROI), explique la raison la plus probable.
     ''' </summary>
     ''' <returns>True si un cercle de taille plausible est trouvé, False sinon</returns>
-    Private Shared Function DiagnoseCubeHoughCircles(picWarp As Mat, profil As WarpCalibration, sb As Text.StringBuilder, Optional roi As Rect? = Nothing) As Boolean
+    Private Shared Function DiagnoseCubeHoughCircles(picWarp As Mat, profil As WarpCalibration, sb As System.Text.StringBuilder, Optional roi As Rect? = Nothing) As Boolean
         Dim avgRadiusEstimate As Double = (profil.CubeAverageWidth + profil.CubeAverageHeight) / 2.0
         Dim minRadius As Integer = Math.Max(5, CInt(avgRadiusEstimate * 0.25))
         Dim maxRadius As Integer = CInt(avgRadiusEstimate * 0.65)
@@ -515,7 +515,7 @@ Public Class CubeDetector
             hueTolerance = 179
         End If
 
-        Dim sb As New Text.StringBuilder()
+        Dim sb As New System.Text.StringBuilder()
         sb.AppendLine($"Cible HSV (échelle OpenCV) : H={targetH:F1}, S={targetS:F1}, V={targetV:F1}")
         sb.AppendLine($"Tolérances : H±{hueTolerance:F1}, S±{saturationTolerance:F1}, V±{valueTolerance:F1}")
         sb.AppendLine($"Aire attendue : {profil.CubeMinArea} - {profil.CubeMaxArea}")

@@ -121,8 +121,8 @@ Public NotInheritable Class IconeDiffereLstMoves
         Dim modePrec = g.SmoothingMode
         g.SmoothingMode = SmoothingMode.AntiAlias
 
-        ' Every state other than AValider is drawn green.
-        Dim couleur = If(etat = EtatDiffere.AValider, Color.DarkOrange, Color.SeaGreen)
+        ' Every state other than ARetraiter is drawn green.
+        Dim couleur = If(etat = EtatDiffere.ARetraiter, Color.DarkOrange, Color.SeaGreen)
         Using br As New SolidBrush(couleur)
             g.FillEllipse(br, r)
         End Using

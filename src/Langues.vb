@@ -276,6 +276,18 @@ Public NotInheritable Class Langue
     ''' Traduit les entrées d'un ToolStrip d'après leur nom préfixé par
     ''' <paramref name="prefixe"/>.
     ''' </summary>
+    <Runtime.InteropServices.DllImport("user32.dll", CharSet:=Runtime.InteropServices.CharSet.Unicode)>
+    Private Shared Function SendMessage(hWnd As IntPtr, msg As Integer, wParam As IntPtr, lParam As String) As IntPtr
+    End Function
+
+    ''' <summary>Texte indicatif d'une zone de saisie vide (EM_SETCUEBANNER) ; sans user32 (Mono), la zone n'en montre pas.</summary>
+    Public Shared Sub DefinirTexteIndicatif(tb As TextBox, texte As String)
+        Try
+            SendMessage(tb.Handle, &H1501, New IntPtr(1), texte)
+        Catch ex As Exception When TypeOf ex Is DllNotFoundException OrElse TypeOf ex Is EntryPointNotFoundException
+        End Try
+    End Sub
+
     Public Shared Sub TraduireMenu(menu As ToolStrip, prefixe As String)
         If menu Is Nothing Then Return
         TraduireElements(menu.Items, prefixe)
@@ -292,7 +304,7 @@ Public NotInheritable Class Langue
             Dim tb As TextBox = TryCast(ctl, TextBox)
             If tb IsNot Nothing AndAlso Not String.IsNullOrEmpty(tb.Name) Then
                 Dim placeholder As String = Texte(prefixe & "." & tb.Name & ".PlaceholderText")
-                If placeholder IsNot Nothing Then tb.PlaceholderText = placeholder
+                If placeholder IsNot Nothing Then DefinirTexteIndicatif(tb, placeholder)
             End If
             Dim melles As ToolStrip = TryCast(ctl, ToolStrip)
             ' Menu items hosted on the form share the same prefix: "Form.itemName".

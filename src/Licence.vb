@@ -84,7 +84,7 @@ Public Module Licence
             Text.Encoding.UTF8.GetBytes("FEMTO-CONTROLE|" & CodeMachine()))
             ' Ticks are formatted with the invariant culture, both here and when writing the file,
             ' so the sealed text is byte-identical on write and on check.
-            Return Convert.ToHexString(h.ComputeHash(Text.Encoding.UTF8.GetBytes(ticks.ToString(Globalization.CultureInfo.InvariantCulture))))
+            Return BitConverter.ToString(h.ComputeHash(Text.Encoding.UTF8.GetBytes(ticks.ToString(Globalization.CultureInfo.InvariantCulture)))).Replace("-", "")
         End Using
     End Function
 
@@ -393,11 +393,11 @@ Public Module Licence
                 Using req As New HttpRequestMessage(HttpMethod.Post, "https://licences.example/femto/activer.php") With {
                     .Content = New FormUrlEncodedContent(New Dictionary(Of String, String) From {
                         {"cle", cle}, {"machine", codePc}})}
-                    Using rep = _http.Send(req, cts.Token)
+                    Using rep = _http.SendAsync(req, cts.Token).GetAwaiter().GetResult()
                         ' A non-success status is treated like an unreachable site, which gives
                         ' EnAttenteActivation, not a refusal.
                         If Not rep.IsSuccessStatusCode Then Return Nothing
-                        Using flux = rep.Content.ReadAsStream(cts.Token)
+                        Using flux = rep.Content.ReadAsStreamAsync().GetAwaiter().GetResult()
                             Using lecteur As New StreamReader(flux, Text.Encoding.UTF8)
                                 ' CRLF is reduced to LF so the split on vbLf above works. A
                                 ' leading byte-order mark is removed so StartsWith("OK") can
@@ -437,12 +437,12 @@ Public Module Licence
                 Dim url = $"{schema}licences.example/femto/licences.dat?t={Date.UtcNow.Ticks.ToString(Globalization.CultureInfo.InvariantCulture)}"
                 Using cts As New Threading.CancellationTokenSource(TimeSpan.FromSeconds(budget))
                     Using req As New HttpRequestMessage(HttpMethod.Get, url)
-                        Using rep = _http.Send(req, cts.Token)
+                        Using rep = _http.SendAsync(req, cts.Token).GetAwaiter().GetResult()
                             ' A non-success status moves on to the next scheme instead of failing
                             ' the whole download.
                             If Not rep.IsSuccessStatusCode Then Continue For
                             Dim contenu As String
-                            Using flux = rep.Content.ReadAsStream(cts.Token)
+                            Using flux = rep.Content.ReadAsStreamAsync().GetAwaiter().GetResult()
                                 Using lecteur As New StreamReader(flux, Text.Encoding.UTF8)
                                     contenu = lecteur.ReadToEnd()
                                 End Using

@@ -39,8 +39,10 @@ Public Module LicenceAlgo
             Dim brut As New StringBuilder()
             ' Generates 24 random characters. The 25th is the control character computed from
             ' them.
+            Dim octets(3) As Byte
             For i As Integer = 1 To LongueurCle - 1
-                brut.Append(AlphabetCle(RandomNumberGenerator.GetInt32(AlphabetCle.Length)))
+                RandomNumberGenerator.Create().GetBytes(octets)
+                brut.Append(AlphabetCle(CInt(BitConverter.ToUInt32(octets, 0) Mod CUInt(AlphabetCle.Length))))
             Next
             brut.Append(CaractereControle(brut.ToString()))
             Dim textBrut As String = brut.ToString()
@@ -70,7 +72,7 @@ Public Module LicenceAlgo
     ''' Il élimine déjà beaucoup de frappes incorrectes.</summary>
     Private Function CaractereControle(debut As String) As Char
         ' Changing this prefix makes every existing key fail the check.
-        Dim empreinte As Byte() = SHA256.HashData(Encoding.UTF8.GetBytes("FEMTO-CONTROLE-2|" & debut))
+        Dim empreinte As Byte() = SHA256.Create().ComputeHash(Encoding.UTF8.GetBytes("FEMTO-CONTROLE-2|" & debut))
         ' A byte from 0 to 255 taken modulo 46 gives an index from 0 to 45. For example, 200 mod
         ' 46 = 16, which is 'S'.
         Return AlphabetCle(empreinte(0) Mod AlphabetCle.Length)
@@ -136,7 +138,7 @@ Public Module LicenceAlgo
     Public Function CodeMachineDepuisIdentifiant(identifiant As String) As String
         ' The identifier is trimmed and upper-cased, so case or surrounding spaces never change
         ' the code. Changing the "FEMTO-MACHINE|" prefix changes every machine code.
-        Dim empreinte As Byte() = SHA256.HashData(Encoding.UTF8.GetBytes("FEMTO-MACHINE|" & (If(identifiant, "")).Trim().ToUpperInvariant()))
+        Dim empreinte As Byte() = SHA256.Create().ComputeHash(Encoding.UTF8.GetBytes("FEMTO-MACHINE|" & (If(identifiant, "")).Trim().ToUpperInvariant()))
         Dim valeur As ULong = 0
         ' Five hash bytes give 40 bits, exactly 8 characters of 5 bits each.
         For i As Integer = 0 To 4
@@ -187,7 +189,7 @@ Public Module LicenceAlgo
     End Function
 
     Private Function Hex(texte As String) As String
-        Return Convert.ToHexString(SHA256.HashData(Encoding.UTF8.GetBytes(texte))).ToLowerInvariant()
+        Return BitConverter.ToString(SHA256.Create().ComputeHash(Encoding.UTF8.GetBytes(texte))).Replace("-", "").ToLowerInvariant()
     End Function
 
 #End Region

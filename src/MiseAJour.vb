@@ -319,7 +319,7 @@ Public Module MiseAJour
     Private Function EmpreinteSha256(chemin As String) As String
         Using flux As FileStream = File.OpenRead(chemin)
             Using sha As System.Security.Cryptography.SHA256 = System.Security.Cryptography.SHA256.Create()
-                Return Convert.ToHexString(sha.ComputeHash(flux)).ToLowerInvariant()
+                Return BitConverter.ToString(sha.ComputeHash(flux)).Replace("-", "").ToLowerInvariant()
             End Using
         End Using
     End Function
@@ -352,7 +352,7 @@ Public Module MiseAJour
                 ' Without a Content-Length, no intermediate progress is reported, only the final
                 ' 100.
                 Dim total As Long = If(reponse.Content.Headers.ContentLength, -1L)
-                Using flux As Stream = Await reponse.Content.ReadAsStreamAsync(jeton)
+                Using flux As Stream = Await reponse.Content.ReadAsStreamAsync()
                     Using fichier As New FileStream(chemin, FileMode.Create, FileAccess.Write, FileShare.None)
                         ' The upper bound is inclusive, so the buffer holds 81920 bytes.
                         Dim tampon(81919) As Byte

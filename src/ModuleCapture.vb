@@ -68,12 +68,11 @@ Public Module ModuleCapture
     Private _fluxErreur As String = ""
     Private Const DelaiConnexionFluxSecondes As Integer = 3
     ''' <summary>
-    ''' The MJPEG body never ends, so this client has no overall timeout. Only connecting is limited
-    ''' (3 s), and the request ends through its cancellation token.
+    ''' The MJPEG body never ends, so this client has no overall timeout. Only waiting for the
+    ''' headers is limited (3 s, in BoucleFluxDroidCamAsync), and the request ends through its
+    ''' cancellation token.
     ''' </summary>
-    Private ReadOnly _httpClientFlux As New HttpClient(New SocketsHttpHandler() With {
-        .ConnectTimeout = TimeSpan.FromSeconds(DelaiConnexionFluxSecondes)
-    }) With {
+    Private ReadOnly _httpClientFlux As New HttpClient() With {
         .Timeout = System.Threading.Timeout.InfiniteTimeSpan
     }
     ''' <summary>
@@ -747,7 +746,7 @@ Public Module ModuleCapture
         Dim etat As New EtatDefinitionIpWebcam()
         Try
             Using cts As New CancellationTokenSource(DelaiDefinitionIpWebcamMs)
-                Dim json As String = Await _httpClient.GetStringAsync($"{adresse}/status.json?show_avail=1", cts.Token)
+                Dim json As String = Await (Await _httpClient.GetAsync($"{adresse}/status.json?show_avail=1", cts.Token)).EnsureSuccessStatusCode().Content.ReadAsStringAsync()
                 LireDefinitionsIpWebcam(JsonNode.Parse(json), False, etat)
             End Using
         Catch
@@ -809,9 +808,12 @@ Public Module ModuleCapture
                 ' ResponseHeadersRead returns as soon as the headers arrive; otherwise the client
                 ' would try to buffer the endless MJPEG body. _httpClientFlux has no overall
                 ' timeout, so only the token ends this request.
-                Using reponse As HttpResponseMessage = Await _httpClientFlux.SendAsync(message, HttpCompletionOption.ResponseHeadersRead, jeton)
+                Dim delaiConnexion As CancellationTokenSource = CancellationTokenSource.CreateLinkedTokenSource(jeton)
+                delaiConnexion.CancelAfter(TimeSpan.FromSeconds(DelaiConnexionFluxSecondes))
+                Using reponse As HttpResponseMessage = Await _httpClientFlux.SendAsync(message, HttpCompletionOption.ResponseHeadersRead, delaiConnexion.Token)
+                    delaiConnexion.CancelAfter(Timeout.Infinite)
                     reponse.EnsureSuccessStatusCode()
-                    Using corps As Stream = Await reponse.Content.ReadAsStreamAsync(jeton)
+                    Using corps As Stream = Await reponse.Content.ReadAsStreamAsync()
                         Dim tampon(65535) As Byte
                         Dim image As New MemoryStream()
                         Dim enCours As Boolean = False
@@ -966,7 +968,7 @@ Public Module ModuleCapture
                     ' Disposing the response then closes the connection.
                     Using reponse As HttpResponseMessage = Await _httpClient.SendAsync(message, HttpCompletionOption.ResponseHeadersRead, jetonDelai.Token)
                         reponse.EnsureSuccessStatusCode()
-                        Using corps As Stream = Await reponse.Content.ReadAsStreamAsync(jetonDelai.Token)
+                        Using corps As Stream = Await reponse.Content.ReadAsStreamAsync()
                             Return Await ExtraireImageJpegAsync(corps, ImagesIgnoreesFluxDroidCam, jetonDelai.Token)
                         End Using
                     End Using
@@ -1177,7 +1179,9 @@ Public Module ModuleCapture
         Try
             Using delai As New CancellationTokenSource(delaiMs)
                 Using tcpClient As New TcpClient()
-                    Await tcpClient.ConnectAsync(hote, port, delai.Token)
+                    Dim connexion As Task = tcpClient.ConnectAsync(hote, port)
+                    If Await Task.WhenAny(connexion, Task.Delay(Timeout.Infinite, delai.Token)) IsNot connexion Then Return False
+                    Await connexion
                     Return tcpClient.Connected
                 End Using
             End Using

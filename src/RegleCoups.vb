@@ -83,7 +83,7 @@ Public Module RegleCoups
                 If Not Possible(bm, joueur, source, valeur) Then Continue For
 
                 Dim apres = Copie(bm)
-                If apres.Move(joueur, source, valeur, False) <> MoveResult.Success Then Continue For
+                If apres.Move(joueur, source, valeur, False) <> MoveResult.Ok Then Continue For
 
                 Dim restants As New List(Of Integer)(des)
                 ' Remove takes out a single occurrence, so after one 4 of a double the next level
@@ -118,7 +118,7 @@ Public Module RegleCoups
         ' This is measured on the board before the trial move, with every remaining die.
         Dim maxActuel As Integer = MaxJouables(bm, joueur, desRestants)
         Dim apres = Copie(bm)
-        If apres.Move(joueur, source, de, False) <> MoveResult.Success Then
+        If apres.Move(joueur, source, de, False) <> MoveResult.Ok Then
             Return Traduction.Tr("regle.Impossible", "Déplacement impossible.")
         End If
         Dim restants As New List(Of Integer)(desRestants)

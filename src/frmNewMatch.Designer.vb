@@ -108,7 +108,7 @@ Partial Class frmNewMatch
         Me.txtEmailBlanc.Font = New System.Drawing.Font("Segoe UI", 11.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
         Me.txtEmailBlanc.Location = New System.Drawing.Point(492, 14)
         Me.txtEmailBlanc.Name = "txtEmailBlanc"
-        Me.txtEmailBlanc.PlaceholderText = "e-mail (facultatif)"
+        Langue.DefinirTexteIndicatif(Me.txtEmailBlanc, "e-mail (facultatif)")
         Me.txtEmailBlanc.Size = New System.Drawing.Size(260, 20)
         Me.txtEmailBlanc.TabIndex = 4
         '
@@ -118,7 +118,7 @@ Partial Class frmNewMatch
         Me.txtEmailNoir.Font = New System.Drawing.Font("Segoe UI", 11.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
         Me.txtEmailNoir.Location = New System.Drawing.Point(492, 63)
         Me.txtEmailNoir.Name = "txtEmailNoir"
-        Me.txtEmailNoir.PlaceholderText = "e-mail (facultatif)"
+        Langue.DefinirTexteIndicatif(Me.txtEmailNoir, "e-mail (facultatif)")
         Me.txtEmailNoir.Size = New System.Drawing.Size(260, 20)
         Me.txtEmailNoir.TabIndex = 7
         '
