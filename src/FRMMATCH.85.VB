@@ -6,16 +6,19 @@ Imports OpenCvSharp.Extensions
 Partial Public Class frmMatch
     Inherits System.Windows.Forms.Form
 
-    Partial Friend NotInheritable Class ko
+    Partial Private NotInheritable Class ko
         Public cth As List(Of String)
+        Public cti As List(Of DiceDetectionResult)
         Public ctj As List(Of OpenCvSharp.Point)
         Public ctk As List(Of Integer)
         Public ctl As List(Of (Integer, Integer, Integer))
         Public ctm As List(Of (Integer, Integer))
         Public ctn As List(Of Integer)
         Public cto As Integer
+        Public ctp As List(Of CoupApplicatif)
         Public ctq As String
         Public ctr As String
+        Public cts As EtatJeu
         Public ctt As frmMatch.kn
 
         ''' <summary>

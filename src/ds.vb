@@ -6,6 +6,18 @@ Imports FemtoTypes = Femto.BackgammonTypes
 Partial Public Class frmMatch
     Inherits Form
 
+    Friend NotInheritable Class dq
+
+        Public bsv As dr
+
+    End Class
+
+    Friend NotInheritable Class dr
+
+        Public btc As Double
+
+    End Class
+
     Partial Friend NotInheritable Class ds
 
         Public btd As OpenCvSharp.Point
@@ -24,8 +36,9 @@ Partial Public Class frmMatch
 
     End Class
 
-    Partial Friend NotInheritable Class dt
+    Partial Private NotInheritable Class dt
 
+        Public btg As DiceCandidateEvaluation
         Public bth As du
 
         Public Sub New(other As dt)
@@ -42,8 +55,9 @@ Partial Public Class frmMatch
 
     End Class
 
-    Partial Friend NotInheritable Class du
+    Partial Private NotInheritable Class du
 
+        Public btj As List(Of DiceCandidateEvaluation)
         Public btk As Double
         Public btl As frmMatch
 
@@ -56,9 +70,10 @@ Partial Public Class frmMatch
 
     End Class
 
-    Partial Friend NotInheritable Class dv
+    Partial Private NotInheritable Class dv
 
         Public btm As Double
+        Public btn As List(Of DiceCandidateEvaluation)
         Public bto As dt
 
         Public Sub New(other As dv)
@@ -110,8 +125,9 @@ Partial Public Class frmMatch
 
     End Class
 
-    Partial Friend NotInheritable Class dw
+    Partial Private NotInheritable Class dw
 
+        Public btq As DiceCandidateEvaluation
         Public btr As dv
 
         Public Sub New(other As dw)
@@ -157,11 +173,12 @@ Partial Public Class frmMatch
 
     End Class
 
-    Partial Friend NotInheritable Class eb
+    Partial Private NotInheritable Class eb
 
         Public btw As Double
         Public btx As Double
         Public bty As Double
+        Public btz As Func(Of DiceCandidateEvaluation, Boolean)
         Public bua As frmMatch
 
         Public Sub New(other As eb)
@@ -206,8 +223,9 @@ Partial Public Class frmMatch
 
     End Class
 
-    Partial Friend NotInheritable Class ec
+    Partial Private NotInheritable Class ec
 
+        Public bug As DiceCandidateEvaluation
         Public buh As eb
 
         Public Sub New(other As ec)
@@ -244,8 +262,9 @@ Partial Public Class frmMatch
 
     End Class
 
-    Partial Friend NotInheritable Class ee
+    Partial Private NotInheritable Class ee
 
+        Public bum As EtatJeu
         Public bun As Integer
         Public buo As Func(Of Integer, Boolean)
 
@@ -349,7 +368,9 @@ Partial Public Class frmMatch
 
     End Class
 
-    Partial Friend NotInheritable Class ek
+    Partial Private NotInheritable Class ek
+
+        Public bvc As CoupDifferePourRattrapage
 
         Public Sub New(other As ek)
             If other IsNot Nothing Then
@@ -364,8 +385,9 @@ Partial Public Class frmMatch
 
     End Class
 
-    Partial Friend NotInheritable Class el
+    Partial Private NotInheritable Class el
 
+        Public bve As CoupDifferePourRattrapage
         Public bvf As frmMatch
 
         Public Sub New(other As el)
@@ -390,7 +412,9 @@ Partial Public Class frmMatch
 
     End Class
 
-    Partial Friend NotInheritable Class en
+    Partial Private NotInheritable Class en
+
+        Public bvj As CoupDifferePourRattrapage
 
         Public Sub New(other As en)
             If other IsNot Nothing Then
@@ -404,8 +428,9 @@ Partial Public Class frmMatch
 
     End Class
 
-    Partial Friend NotInheritable Class eo
+    Partial Private NotInheritable Class eo
 
+        Public bvl As CoupDifferePourRattrapage
         Public bvm As frmMatch
 
         Private Function bvn(c As CoupApplicatif) As String
@@ -574,8 +599,9 @@ Partial Public Class frmMatch
 
     End Class
 
-    Partial Friend NotInheritable Class ex
+    Partial Private NotInheritable Class ex
 
+        Public bwt As DepartXgid
         Public bwu As List(Of CheckerDetector.ZoneDetectionResult)
         Public bwv As frmMatch
 
@@ -633,7 +659,7 @@ Partial Public Class frmMatch
 
     End Class
 
-    Friend NotInheritable Class ey
+    Private NotInheritable Class ey
 
         Public bwy As Boolean
         Public bwz As ex
@@ -882,8 +908,9 @@ Partial Public Class frmMatch
 
     End Class
 
-    Partial Friend NotInheritable Class ff
+    Partial Private NotInheritable Class ff
 
+        Public byt As Func(Of Integer, ResultatEtatApplicatif)
         Public byu As frmMatch
 
         Public Sub New(other As ff)
@@ -907,7 +934,7 @@ Partial Public Class frmMatch
 
     End Class
 
-    Friend NotInheritable Class fg
+    Private NotInheritable Class fg
 
         Public byw As Integer
         Public byx As ff

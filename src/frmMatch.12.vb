@@ -23,7 +23,7 @@ Imports Femto.ImageOpenCV.CouleursPlateau
 Partial Public Class frmMatch
     Inherits Form
 
-    Private Const DilatationDifferenceReferenceLogo As Integer = 19
+    ' Private Const DilatationDifferenceReferenceLogo As Integer = 19
 
     Private _controleCadresDepart As ControleCadres.Resultat
 
@@ -392,7 +392,7 @@ Partial Public Class frmMatch
             If attendu.Item1 = 0 AndAlso attendu.Item2 = 0 Then Continue For
 
             'Zone détectée correspondant à la case attendue
-            Dim zoneAttendue = zones.FirstOrDefault(Function(z) z.CPL = cpl)
+            Dim zoneAttendue = zones.FirstOrDefault(Function(z) z.NumeroZone = cpl)
             Dim vusNormaux = 0
             Dim vusRetournes = 0
             Dim dameSansCouleur = 0

@@ -350,8 +350,8 @@ Partial Public Class frmMatch
                     For Each zoneDetectee As CheckerDetector.ZoneDetectionResult In zonesCamera
                         ' The first zone with this index and a slot list decides the answer. Later
                         ' zones with the same index are never searched.
-                        If zoneDetectee IsNot Nothing AndAlso zoneDetectee.ZoneIndex = zone AndAlso zoneDetectee.Slots IsNot Nothing Then
-                            Return zoneDetectee.Slots.FirstOrDefault(Function(s) s IsNot Nothing AndAlso s.SlotIndex = slot)
+                        If zoneDetectee IsNot Nothing AndAlso zoneDetectee.NumeroZone = zone AndAlso zoneDetectee.Slots IsNot Nothing Then
+                            Return zoneDetectee.Slots.ElementAtOrDefault(slot)
                         End If
                     Next
                     Return Nothing
@@ -482,8 +482,8 @@ Partial Public Class frmMatch
                 Function(zone As Integer, slot As Integer) As CheckerDetector.SlotDetectionResult
                     If zonesJeu Is Nothing Then Return Nothing
                     For Each zoneDetectee As CheckerDetector.ZoneDetectionResult In zonesJeu
-                        If zoneDetectee IsNot Nothing AndAlso zoneDetectee.ZoneIndex = zone AndAlso zoneDetectee.Slots IsNot Nothing Then
-                            Return zoneDetectee.Slots.FirstOrDefault(Function(s) s IsNot Nothing AndAlso s.SlotIndex = slot)
+                        If zoneDetectee IsNot Nothing AndAlso zoneDetectee.NumeroZone = zone AndAlso zoneDetectee.Slots IsNot Nothing Then
+                            Return zoneDetectee.Slots.ElementAtOrDefault(slot)
                         End If
                     Next
                     Return Nothing

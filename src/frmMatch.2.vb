@@ -4,7 +4,7 @@ Imports Femto.BackgammonTypes
 Partial Public Class frmMatch
     Inherits Form
 
-    Private Const DilatationDifferenceReferenceLogo As Integer = 19
+    ' Private Const DilatationDifferenceReferenceLogo As Integer = 19
     Private Const WH_KEYBOARD_LL As Integer = 13
     Private Const PasAngleModeleVideau As Integer = 15
 
@@ -132,7 +132,7 @@ Partial Public Class frmMatch
 
     Private Function NumeroPourAffichageJoueur(numeroZone As Integer, couleurJoueur As Integer) As Integer
         ' Values outside 1..24 are returned unchanged for both players.
-        If numeroZone < 1 OrElse numeroZone > 24 OrElse JoueurDepuisCouleurInterne(couleurJoueur) = Femto.BackgammonTypes.PlayerColor.Joueur1 Then
+        If numeroZone < 1 OrElse numeroZone > 24 OrElse JoueurDepuisCouleurInterne(couleurJoueur) = Femto.BackgammonTypes.PlayerColor.White Then
             Return numeroZone
         End If
         Return 25 - numeroZone
@@ -454,7 +454,7 @@ Partial Public Class frmMatch
     ''' Nom d'affichage propre au joueur quand il est connu, sinon nom neutre Clair/Fonce.
     ''' </summary>
     Private Function NomJoueurAffiche(joueur As PlayerColor) As String
-        Dim nom = If(_match Is Nothing, "", If(joueur = PlayerColor.Joueur1, _match.Player1, _match.Player2))
+        Dim nom = If(_match Is Nothing, "", If(joueur = PlayerColor.White, _match.Player1, _match.Player2))
         ' Falls back to the colour name when there is no match or the stored name is blank.
         Return If(String.IsNullOrWhiteSpace(nom), NomCouleurDames(joueur), nom)
     End Function

@@ -30,8 +30,8 @@ Partial Public Class frmMatch
     Private _damesMaximumPourDes(,) As Integer
     Private _campAuTraitPourDes As Integer
 
-    Private _barrePrecedente As (Integer, Integer)
-    Private _sortiesPrecedentes As (Integer, Integer)
+    ' Private _barrePrecedente As (Integer, Integer)
+    ' Private _sortiesPrecedentes As (Integer, Integer)
 
     ' Alternatives et valeurs de dés douteuses de la dernière capture
 

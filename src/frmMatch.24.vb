@@ -51,7 +51,7 @@ Partial Public Class frmMatch
     Private _derniereErreurMemorisationDiffere As String
     ' Derniere detection pour la photo venue en différé : les dames claires et foncees
     ' du plateau et les dés.
-    Private _detectionPhotoDiffere As (BlancsPhoto As Integer(), NoirsPhoto As Integer(), DesEnHaut As Integer())
+    ' Private _detectionPhotoDiffere As (BlancsPhoto As Integer(), NoirsPhoto As Integer(), DesEnHaut As Integer())
 
     ' --- Barre ---
     Private Const FractionHautBarreUtile As Double = 0.26
@@ -388,15 +388,14 @@ Partial Public Class frmMatch
     Private Function ValeurFinDeMancheDepuisPhoto(gagnant As BackgammonTypes.PlayerColor, ByRef valeur As (Integer, String)) As Boolean
         ' OublierIndicesPhoto resets the photo detection to Nothing, so after it this returns
         ' False until a new photo is recorded.
-        If Not DiffereEnCours() OrElse _detectionPhotoDiffere.BlancsPhoto Is Nothing OrElse _detectionPhotoDiffere.NoirsPhoto Is Nothing Then Return False
+        If Not DiffereEnCours() OrElse _detectionPhotoDiffere.Clair Is Nothing OrElse _detectionPhotoDiffere.Fonce Is Nothing Then Return False
 
-        ' A winner equal to 0 makes Blanc the loser; any other value makes Noir the loser.
-        Dim perdant As BackgammonTypes.PlayerColor = If(gagnant = 0, BackgammonTypes.PlayerColor.Blanc, BackgammonTypes.PlayerColor.Noir)
+        Dim perdant As BackgammonTypes.PlayerColor = If(gagnant = BackgammonTypes.PlayerColor.White, BackgammonTypes.PlayerColor.Black, BackgammonTypes.PlayerColor.White)
 
         Dim couleurElue = CouleurInterne(gagnant)
-        ' BlancsPhoto holds the loser's checkers when the loser's internal colour is 1, otherwise
-        ' NoirsPhoto.
-        Dim camps = If(CouleurInterne(perdant) = 1, _detectionPhotoDiffere.BlancsPhoto, _detectionPhotoDiffere.NoirsPhoto)
+        ' Clair holds the loser's checkers when the loser's internal colour is 1, otherwise
+        ' Fonce.
+        Dim camps = If(CouleurInterne(perdant) = 1, _detectionPhotoDiffere.Clair, _detectionPhotoDiffere.Fonce)
         Dim nombreDames = 0
         Dim aSorti = False
         Dim aDesMaisonElue = False

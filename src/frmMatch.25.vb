@@ -13,7 +13,7 @@ Partial Public Class frmMatch
     ''' <summary>
     ''' These detections come from the previous photo. Corrections require a second, matching photo.
     ''' </summary>
-    Private _detectionPhotoDiffere As (detecteClair As Integer(), detecteFonce As Integer(), inconnus As Integer())
+    ' Private _detectionPhotoDiffere As (detecteClair As Integer(), detecteFonce As Integer(), inconnus As Integer())
 
 #End Region
 
@@ -40,8 +40,8 @@ Partial Public Class frmMatch
         If ctx.EnDiffere Then
             ctx.ConformesConsecutifs = _conformesConsecutifs
             ctx.AcceptablesConsecutifs = _acceptablesConsecutifs
-            ctx.PrecedenteClair = _detectionPhotoDiffere.detecteClair
-            ctx.PrecedenteFonce = _detectionPhotoDiffere.detecteFonce
+            ctx.PrecedenteClair = _detectionPhotoDiffere.Clair
+            ctx.PrecedenteFonce = _detectionPhotoDiffere.Fonce
             ' The candidate anchor is cloned so the decision cannot alter the stored one.
             ctx.Ancre = If(_ancreCandidate Is Nothing, Nothing, _ancreCandidate.Cloner())
             ctx.MaisonClair = _maisonPhotoPrecedenteClair

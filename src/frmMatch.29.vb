@@ -22,7 +22,7 @@ Partial Public Class frmMatch
 
     Private _photosNormalesVideauAbsent As Integer
 
-    Private _couleurVideauReference As (Couleur As Integer, PhotoX As Double, PhotoY As Double)?
+    ' Private _couleurVideauReference As (Couleur As Integer, PhotoX As Double, PhotoY As Double)?
     Private _placeVideauReference As String
     Private _surfaceVideauReference As Integer
     ' Description structurée de la bande du videau de la photo de référence.
@@ -38,10 +38,10 @@ Partial Public Class frmMatch
     ' --- Diagnostic mat et coups enregistrés ---
     ' Etat du plateau au dernier coup enregistré (clé = numéro de case, valeur = (Blanc, Noir))
     ' Barres et sorties du coup enregistré précédent.
-    Private _barrePrecedente As (Blanc As Integer, Noir As Integer)
-    Private _sortiesPrecedentes As (Blanc As Integer, Noir As Integer)
-    Private _barrePrecedenteSauvegarde As (Blanc As Integer, Noir As Integer)
-    Private _sortiesPrecedentesSauvegarde As (Blanc As Integer, Noir As Integer)
+    ' Private _barrePrecedente As (Blanc As Integer, Noir As Integer)
+    ' Private _sortiesPrecedentes As (Blanc As Integer, Noir As Integer)
+    ' Private _barrePrecedenteSauvegarde As (Blanc As Integer, Noir As Integer)
+    ' Private _sortiesPrecedentesSauvegarde As (Blanc As Integer, Noir As Integer)
     ' Dés du coup déjà enregistré
     Private _desDernierCoupEnregistre As List(Of (De As Integer, Xbie As Double, Ybie As Double))
     Private _joueurDernierCoupEnregistre As BackgammonTypes.PlayerColor

@@ -13,7 +13,7 @@ Imports Microsoft.VisualBasic.Logging
 Partial Public Class frmMatch
     Inherits System.Windows.Forms.Form
 
-    Private Const DilatationDifferenceReferenceLogo As Integer = 19
+    ' Private Const DilatationDifferenceReferenceLogo As Integer = 19
     Private Const SlotsMinControleGlobalDecor As Integer = 10
 
 #Region "Barre vidée, arrivées depuis la barre et entrée du mauvais côté"

@@ -24,8 +24,8 @@ Partial Public Class frmMatch
     ''' <summary>
     ''' Luminance threshold (0 to 255) below which FractionTacheSombreDisque counts a pixel as dark.
     ''' </summary>
-    Private Const ToleranceCouleurVideauBande As Double = 90
-    Private Const MargeBordVideauCoupe As Double = 12
+    ' Private Const ToleranceCouleurVideauBande As Double = 90
+    ' Private Const MargeBordVideauCoupe As Double = 12
 
 #End Region
 

@@ -322,7 +322,7 @@ Partial Public Class frmMatch
     Private Function CompterUnsSansDameSousLui(centres As List(Of Point2d),
                                                unsDouteux As Integer,
                                                desConnus As List(Of Integer),
-                                               zonesCamera As List(Of ZoneDetectionResult),
+                                               zonesCamera As List(Of CheckerDetector.ZoneDetectionResult),
                                                slotsMasques As HashSet(Of String),
                                                damesAvantCoup As Integer(,),
                                                lignes As List(Of String)) As Integer
@@ -452,7 +452,7 @@ Partial Public Class frmMatch
     ''' sous le centre du « 1 », ou "" si aucune dame n'y est lue.
     ''' </summary>
     Private Function DameVueSurPhotoSous(centre As Point2d,
-                                         zonesCamera As List(Of ZoneDetectionResult)) As String
+                                         zonesCamera As List(Of CheckerDetector.ZoneDetectionResult)) As String
         If zonesCamera Is Nothing OrElse _warpCalibration Is Nothing Then Return ""
         For Each zoneResult In zonesCamera
             If zoneResult Is Nothing OrElse zoneResult.NumeroZone < 1 OrElse zoneResult.NumeroZone > 24 Then Continue For

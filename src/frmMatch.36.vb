@@ -45,7 +45,7 @@ Partial Public Class frmMatch
     ''' <summary>
     ''' Tolérance en distance couleur RGB de la couleur dominante du videau sur la bande de capture.
     ''' </summary>
-    Private Const ToleranceCouleurVideauBande As Double = 90
+    ' Private Const ToleranceCouleurVideauBande As Double = 90
 
     ''' <summary>
     ''' Écart max du centre de la tache au milieu de l'image pour se considérer au centre, en

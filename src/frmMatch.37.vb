@@ -15,7 +15,7 @@ Partial Public Class frmMatch
     ''' Used both as the cube colour tolerance and as the grey level below which cube digits count
     ''' as dark.
     ''' </summary>
-    Private Const ToleranceCouleurVideauBande As Double = 90
+    ' Private Const ToleranceCouleurVideauBande As Double = 90
     Private _surfaceVideauBandeDernierePhoto As Integer  ' Surface (px) du videau quand il est sur la bande
     Private _videauSurfacePhoto As VideauBande
     Private Const SurfaceMaxEnveloppeVideau As Double = 15000

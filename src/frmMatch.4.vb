@@ -3,7 +3,7 @@ Partial Public Class frmMatch
 
 #Region "Declarations"
 
-    Private Const DilatationDifferenceReferenceLogo As Integer = 19
+    ' Private Const DilatationDifferenceReferenceLogo As Integer = 19
 
     ''' <summary>
     ''' Windows virtual-key code for the Ctrl key.
@@ -373,8 +373,8 @@ Partial Public Class frmMatch
         Dim ecartDepart As Integer = 0
         Dim ecartApres As Integer = 0
         For zone = 1 To 24
-            Dim resultat As CheckerDetector.ZoneDetectionResult = zones.FirstOrDefault(Function(z) z.Zone = zone)
-            Dim lues As Integer = If(resultat IsNot Nothing, resultat.Slots.Where(Function(s) s.Color = couleur).Count(), 0)
+            Dim resultat As CheckerDetector.ZoneDetectionResult = zones.FirstOrDefault(Function(z) z.NumeroZone = zone)
+            Dim lues As Integer = If(resultat IsNot Nothing, resultat.Slots.Where(Function(s) s.Etat = couleur).Count(), 0)
             ' Capped at 5 to match the detector's ceiling. For example, the 5 on point 13 stays 5.
             Dim auDepart As Integer = Math.Min(5, If(depart.ContainsKey(zone), depart(zone), 0))
             Dim compte As (Integer, Integer) = (0, 0)

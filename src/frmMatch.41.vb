@@ -86,7 +86,7 @@ Partial Public Class frmMatch
     ''' Nombre de jetons d'une couleur donnée dans des zones déjà analysées par le détecteur.
     ''' On ne compte que les vraies zones de jeu (1-24), et au plus 5 slots par zone.
     ''' </summary>
-    Private Shared Function DamesVuesDeCouleur(zones As List(Of ZoneDetectionResult), couleur As Integer) As Integer
+    Private Shared Function DamesVuesDeCouleur(zones As List(Of CheckerDetector.ZoneDetectionResult), couleur As Integer) As Integer
         Dim n As Integer = 0
         For Each zone In zones
             If zone.NumeroZone < 1 OrElse zone.NumeroZone > 24 Then Continue For

@@ -57,7 +57,7 @@ Partial Public Class frmMatch
 
     ' Surface maximale (en pixels) d'une tache retenue comme videau lorsque la
     ' surface de référence du videau n'est pas connue.
-    Private Const SurfaceMaxEnveloppeVideau As Double = 15000.0
+    ' Private Const SurfaceMaxEnveloppeVideau As Double = 15000.0
 
     Private Function PositionDeSurPlateau(cx As Double, cy As Double, valeur As Integer) As BoardPanel.MarqueDeDepart?
         Dim meilleureZone As Integer = 0

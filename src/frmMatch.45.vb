@@ -15,7 +15,7 @@ Partial Public Class frmMatch
 
 	'Session en cours="bancEssai"
 
-	Private Const DilatationDifferenceReferenceLogo As Integer = 19
+	' Private Const DilatationDifferenceReferenceLogo As Integer = 19
 
 	'Photos de position normale sans le videau dans la bande, tant qu'aucune photo n'a montré sa place.
 	'Joueur dont la présentation du videau a été refusée ou annulée (Aucun quand tout le monde est prêt).

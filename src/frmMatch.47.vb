@@ -6,7 +6,7 @@ Imports Femto.BackgammonTypes
 Partial Public Class frmMatch
     Inherits System.Windows.Forms.Form
 
-    Private Const DilatationDifferenceReferenceLogo As Integer = 19
+    ' Private Const DilatationDifferenceReferenceLogo As Integer = 19
 
     ' Gestionnaire des coups différés.
     ' Pictogramme de différé posé sur la Form.

@@ -4,7 +4,7 @@ Imports OpenCvSharp
 Partial Public Class frmMatch
     Inherits Form
 
-    Private Const DilatationDifferenceReferenceLogo As Integer = 19
+    ' Private Const DilatationDifferenceReferenceLogo As Integer = 19
 
     ' ---------------------------------------------------------- DIFFERE / RETRAITEMENT
     ' Tout ce qui suspend ou corrige le cours de la partie : état différé, mémoires du
@@ -572,7 +572,7 @@ Partial Public Class frmMatch
 
     ' Dernière position de référence capturée sur le plateau : dames par point,
     ' barre et sorties de chaque couleur.
-    Private _barrePrecedente As (Noires As Integer, Blanches As Integer)
-    Private _sortiesPrecedentes As (Noires As Integer, Blanches As Integer)
+    ' Private _barrePrecedente As (Noires As Integer, Blanches As Integer)
+    ' Private _sortiesPrecedentes As (Noires As Integer, Blanches As Integer)
 
 End Class

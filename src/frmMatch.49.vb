@@ -33,10 +33,10 @@ Partial Public Class frmMatch
     Private _etatApresCoupConforme As Dictionary(Of Integer, (Integer, Integer))
     Private _desCoupConforme As (Integer, Integer)
 
-    Private _barrePrecedente As (Integer, Integer)
-    Private _sortiesPrecedentes As (Integer, Integer)
-    Private _barrePrecedenteSauvegarde As (Integer, Integer)
-    Private _sortiesPrecedentesSauvegarde As (Integer, Integer)
+    ' Private _barrePrecedente As (Integer, Integer)
+    ' Private _sortiesPrecedentes As (Integer, Integer)
+    ' Private _barrePrecedenteSauvegarde As (Integer, Integer)
+    ' Private _sortiesPrecedentesSauvegarde As (Integer, Integer)
     Private _matchTermine As Boolean
 
     ''' <summary>Place la feuille à côté du plateau (à gauche, sinon à

@@ -15,7 +15,7 @@ Partial Public Class frmMatch
     ' Decor
 
 #Region "ListeCoups"
-    Private Const DilatationDifferenceReferenceLogo = 19, TailleIconeFemtoSousMenu = 32
+    ' Private Const DilatationDifferenceReferenceLogo = 19, TailleIconeFemtoSousMenu = 32
 
 #End Region
     ' ─── Variables UI ────────────────────────────────────────────────────

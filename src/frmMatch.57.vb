@@ -633,8 +633,8 @@ Partial Public Class frmMatch
 
             ' Pending refusal, retry and analysis state is cleared so it does not carry into the
             ' next game.
-            _coupRefusePourCouleur = PlayerColor.None
-            _repriseDesDouteuxDemandeePour = PlayerColor.None
+            _coupRefusePourCouleur = PlayerColor.Aucun
+            _repriseDesDouteuxDemandeePour = PlayerColor.Aucun
             _forcerMeilleurJeuProchaineAnalyse = False
             _notationAvantDernierCoup = Nothing
 

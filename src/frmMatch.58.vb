@@ -17,7 +17,7 @@ Partial Public Class frmMatch
         _desDernierCoupEnregistre = New List(Of (Des As Integer, X As Double, Y As Double))()
         _joueurDernierCoupEnregistre = PlayerColor.Aucun
 
-        If winner = PlayerColor.Blanc Then
+        If winner = PlayerColor.White Then
             _match.Score1 += points
         Else
             _match.Score2 += points
@@ -46,7 +46,7 @@ Partial Public Class frmMatch
         ' Repositionner le joueur actif sur le gagnant.
         boardPanel.ActivePlayer = winner
 
-        Dim gagnant As String = If(winner = PlayerColor.Blanc, _match.Player1, _match.Player2)
+        Dim gagnant As String = If(winner = PlayerColor.White, _match.Player1, _match.Player2)
         Dim suffixeType As String = ""
         Select Case typeVictoire
             Case "simple"
@@ -162,7 +162,7 @@ Partial Public Class frmMatch
         Dim modeAuto As Boolean = _modeAutomatique OrElse _modeDiagnosticParallele
         _boardManager.ResetStartingPosition()
         ' The new game is started with the loser's colour.
-        _moveManager.StartNewGame(If(winner = PlayerColor.Blanc, PlayerColor.Noir, PlayerColor.Blanc))
+        _moveManager.StartNewGame(If(winner = PlayerColor.White, PlayerColor.Black, PlayerColor.White))
         If modeAuto Then ViderPlateauGraphique()
         _selectedSourcePoint = 0
         boardPanel.HighlightPoint = 0

@@ -9,14 +9,14 @@ Imports FemtoDisplacements
 Partial Public Class frmMatch
     Inherits Form
 
-    Private Const DilatationDifferenceReferenceLogo As Integer = 19
+    ' Private Const DilatationDifferenceReferenceLogo As Integer = 19
     ''' <summary>
     ''' Grey level at or below which a pixel inside the cube hull counts as digit ink.
     ''' </summary>
-    Private Const ToleranceCouleurVideauBande As Double = 90
+    ' Private Const ToleranceCouleurVideauBande As Double = 90
 
     Private Const SurfaceMinimaleVideauALaPlace As Integer = 1000
-    Private Const MargeBordVideauCoupe As Double = 12
+    ' Private Const MargeBordVideauCoupe As Double = 12
     Private Const FractionEpaisseurDameDepart As Double = 0.24
     Private Const FractionHauteurVideauMax As Double = 1.4
 
@@ -28,7 +28,7 @@ Partial Public Class frmMatch
 
     Private _faceAttendueVue As FaceAttendueVue
 
-    Private Function DamesSortiesDuJoueur(joueur As BackgammonTypes.PlayerColor, zones As List(Of ZoneDetectionResult), etat As Integer) As String
+    Private Function DamesSortiesDuJoueur(joueur As BackgammonTypes.PlayerColor, zones As List(Of CheckerDetector.ZoneDetectionResult), etat As Integer) As String
         Dim totalSorties As Integer
         Dim totalRecues As Integer
         For Each zone In zones

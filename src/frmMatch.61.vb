@@ -4,11 +4,11 @@ Imports OpenCvSharp
 Partial Public Class frmMatch
     Inherits Form
 
-    Private Const DelaiDeBougeApresCoupBancSecondes As Double = 300.0
+    ' Private Const DelaiDeBougeApresCoupBancSecondes As Double = 300.0
     ''' <summary>
     ''' An absolute cap in px², not scaled with the slot height.
     ''' </summary>
-    Private Const SurfaceMaxEnveloppeVideau As Double = 15000.0
+    ' Private Const SurfaceMaxEnveloppeVideau As Double = 15000.0
     Private ReadOnly _modelesVideau As Dictionary(Of Integer, Mat)
     Private ReadOnly _sourceModelesVideau As Dictionary(Of Integer, String)
     Private _modelesVideauCharges As Boolean

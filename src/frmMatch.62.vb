@@ -326,7 +326,7 @@ Partial Public Class frmMatch
     ''' <summary>
     ''' La ligne en cours de construction, à partir des émissions partielles de Trace.Write et de Trace.WriteLine.
     ''' </summary>
-    Private ReadOnly _enCours As New Text.StringBuilder
+    Private ReadOnly _enCours As New System.Text.StringBuilder
 
     Public Const LignesMax As Integer = 20000
 

@@ -345,11 +345,11 @@ Partial Public Class frmMatch
         Private ReadOnly _pnlJets As FlowLayoutPanel
         Private ReadOnly _lblAvisDes As Label
         Private ReadOnly _lblTraitApresCoup As Label
-        Public Property DeFort As Integer
-        Public Property DeFaible As Integer
-        Public Property DesGardesMalgreAvis As Boolean
-        Public Property VideauValeur As Integer
-        Public Property VideauProprietaire As String
+        ' Public Property DeFort As Integer
+        ' Public Property DeFaible As Integer
+        ' Public Property DesGardesMalgreAvis As Boolean
+        ' Public Property VideauValeur As Integer
+        ' Public Property VideauProprietaire As String
 
         Public ReadOnly Property DesAffiches As (Fort As Integer, Faible As Integer)
             Get

@@ -23,7 +23,7 @@ Partial Public Class frmMatch
         Private ReadOnly _lblJets As Label
         Private ReadOnly _pnlJets As FlowLayoutPanel
         Private ReadOnly _lblAvis As Label
-        Private _desInitiaux As (Integer, Integer)
+        ' Private _desInitiaux As (Integer, Integer)
 
         Private Sub ChargerCoup()
             _info = _f.PreparerInfoCoupRecalage(_etat, JoueurAuTrait)

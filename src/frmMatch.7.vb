@@ -28,7 +28,7 @@ Partial Public Class frmMatch
     ' aussi dans le nom des photos.
     Friend Const FormatDateCopieProfil As String = "yyyyMMdd_HHmmss"
     Private ReadOnly _warpCalibration As WarpCalibration
-    Private Const DistanceDesImmobilesMaxPx As Double = 10
+    ' Private Const DistanceDesImmobilesMaxPx As Double = 10
     Private _blancEstClair As Boolean
 
     ''' <summary>

@@ -45,7 +45,7 @@ Partial Public Class frmMatch
         ' is Nothing, the retake goes on as usual.
         If _appuiPhotoImpossible <> PlayerColor.Aucun AndAlso Not _firstRollPending Then
             Dim couleur As PlayerColor = _appuiPhotoImpossible
-            Dim horloge As Control = If(couleur = PlayerColor.Blanc, CType(pnlClockWhite, Control), pnlClockBlack)
+            Dim horloge As Control = If(couleur = PlayerColor.White, CType(pnlClockWhite, Control), pnlClockBlack)
             If horloge IsNot Nothing Then
                 RefreshStatus(Traduction.Tr("frmMatch.etat.RepriseAppuiPhotoImpossible", "Reprise : le coup de {0} (photo impossible) est analysé maintenant.", NomJoueurCouleur(couleur)))
                 ClockControl_Click(horloge, EventArgs.Empty)

@@ -26,7 +26,7 @@ Partial Public Class frmMatch
         Dim couleurPrecedente As PlayerColor = Me.boardPanel.ActivePlayer
         ' Pressing the clock hands the turn to the other side, so the clicker's opponent becomes
         ' active while the photo is processed.
-        Dim couleurClic As PlayerColor = If(joueurConcerne = PlayerColor.Blanc, PlayerColor.Noir, PlayerColor.Blanc)
+        Dim couleurClic As PlayerColor = If(joueurConcerne = PlayerColor.White, PlayerColor.Black, PlayerColor.White)
         Me.boardPanel.ActivePlayer = couleurClic
         _joueurActif = couleurClic
         ' Instantané de l'état d'avant-jeu pour pouvoir « annuler le clic » si la
@@ -166,7 +166,7 @@ Partial Public Class frmMatch
         ' Attribuer les valeurs de lancer au joueur ayant pressé la pendule
         Dim grand = Math.Max(coulId, cou2Id)
         Dim petit = Math.Min(coulId, cou2Id)
-        If joueurConcerne = PlayerColor.Blanc Then
+        If joueurConcerne = PlayerColor.White Then
             _firstRollWhite = grand
             _firstRollBlack = petit
         Else

@@ -66,7 +66,7 @@ Partial Public Class frmMatch
             AppliquerPositionPourBanc(depart)
         End If
 
-        Dim joueurCouleur = If(entree.Blanc, BackgammonTypes.PlayerColor.Clair, BackgammonTypes.PlayerColor.Fonce)
+        Dim joueurCouleur = If(entree.Blanc, BackgammonTypes.PlayerColor.White, BackgammonTypes.PlayerColor.Black)
         Dim couleurAuTrait = CouleurInterne(joueurCouleur)
         ' Photo d'avant le coup : celle du coup précédent quand elle est
         ' disponible. Faute de quoi, aucune photo jointe n'est chargée.

@@ -11,8 +11,8 @@ Partial Public Class frmMatch
     Private ReadOnly _warpsEnMemoire As List(Of KeyValuePair(Of String, Mat))
     Private ReadOnly _verrouWarps As Object
     Private _boardManager As BoardManager
-    Private _barrePrecedente As (Int32, Int32)
-    Private _sortiesPrecedentes As (Int32, Int32)
+    ' Private _barrePrecedente As (Int32, Int32)
+    ' Private _sortiesPrecedentes As (Int32, Int32)
 
 #Region "Reproduction banc"
 

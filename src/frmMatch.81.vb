@@ -380,7 +380,7 @@ Partial Public Class frmMatch
                     RefreshMatchUI()
                     ' The first name is the opposite colour of couleurJoueur's player, and the
                     ' other two name couleurJoueur's player.
-                    AfficherAlerteJeu(Traduction.Tr("frmMatch.alerte.CeSontDamesQuiOnt", "Ce sont les dames de {0} qui ont bougé alors que c'était à {1} de jouer. Coup NON enregistré : remettez les dames en place, {2} joue puis rappuie sur sa pendule.", NomJoueurCouleur(If(mauvaisJoueur = PlayerColor.PlayerBlack, PlayerColor.PlayerWhite, PlayerColor.PlayerBlack)), NomJoueurCouleur(mauvaisJoueur), NomJoueurCouleur(mauvaisJoueur)), 0, True)
+                    AfficherAlerteJeu(Traduction.Tr("frmMatch.alerte.CeSontDamesQuiOnt", "Ce sont les dames de {0} qui ont bougé alors que c'était à {1} de jouer. Coup NON enregistré : remettez les dames en place, {2} joue puis rappuie sur sa pendule.", NomJoueurCouleur(If(mauvaisJoueur = PlayerColor.Black, PlayerColor.White, PlayerColor.Black)), NomJoueurCouleur(mauvaisJoueur), NomJoueurCouleur(mauvaisJoueur)), 0, True)
                 End If
             End If
 

@@ -16,8 +16,21 @@ Partial Public Class frmMatch
     Inherits System.Windows.Forms.Form
 
 
-    Partial Friend NotInheritable Class km
+    Friend NotInheritable Class kl
 
+        Public csf As Integer
+        Public csg As Integer()
+        Public csh As Integer()
+        Public csi As Integer()
+        Public csj As Integer()
+        Public csk As (String, String, Integer)
+        Public csl As frmMatch
+
+    End Class
+
+    Partial Private NotInheritable Class km
+
+        Public csm As Func(Of EtatJeu, List(Of Integer), List(Of (EtatJeu As EtatJeu, Coup As String)))
         Public csn As Integer
         Public cso As Integer
         Public csp As HashSet(Of String)
@@ -134,7 +147,7 @@ Partial Public Class frmMatch
 
     End Class
 
-    Partial Friend NotInheritable Class ko
+    Partial Private NotInheritable Class ko
 
         Public Sub New(autre As frmMatch.ko)
             If autre IsNot Nothing Then

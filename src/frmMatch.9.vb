@@ -13,7 +13,7 @@ Partial Class frmMatch
     Private _decorMisDeCotePourBanc As Boolean
 
     ' Élargissement de la zone de recherche par rapport à la différence avec la référence du logo.
-    Private Const DilatationDifferenceReferenceLogo As Integer = 19
+    ' Private Const DilatationDifferenceReferenceLogo As Integer = 19
 
     ' Plancher du nombre de cases servies lors de la vérification globale du décor.
 
@@ -54,8 +54,8 @@ Partial Class frmMatch
     Private _ecartsPlateauLiveSauvegarde As Integer(,)
 
     ' état du plateau à la précédente analyse live
-    Private _barrePrecedente As (couleur1 As Integer, couleur2 As Integer)
-    Private _sortiesPrecedentes As (couleur1 As Integer, couleur2 As Integer)
+    ' Private _barrePrecedente As (couleur1 As Integer, couleur2 As Integer)
+    ' Private _sortiesPrecedentes As (couleur1 As Integer, couleur2 As Integer)
 
     Private _desLocalisesDerniereCapture As List(Of DiceDetectionResult)
     Private _desLusDerniereCapture As List(Of (Valeur As Integer, X As Double, Y As Double))
@@ -164,7 +164,7 @@ Partial Class frmMatch
             ' read as 5 filled slots counts no gap.
             Dim damesCouleur1 = Math.Min(valeurs.Item1, 5)
             Dim damesCouleur2 = Math.Min(valeurs.Item2, 5)
-            Dim zone = zones.FirstOrDefault(Function(zz) zz.ZoneId = numeroZone)
+            Dim zone = zones.FirstOrDefault(Function(zz) zz.NumeroZone = numeroZone)
             ' Slot state 1 is compared with colour 1 and state 2 with colour 2; a zone absent from
             ' the reading counts as empty.
             Dim champCases As Integer = If(zone IsNot Nothing, zone.Slots.Count(Function(sl) sl.Etat = 1), 0)

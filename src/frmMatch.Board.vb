@@ -31,7 +31,7 @@ Partial Public Class frmMatch
 
     ' Joueur dont la présentation du videau a été écartée à cause d'un déplacement de dames.
 
-    Private Function MesurerContrasteDamesDepart(source As Mat, zones As List(Of ZoneDetectionResult)) As String
+    Private Function MesurerContrasteDamesDepart(source As Mat, zones As List(Of CheckerDetector.ZoneDetectionResult)) As String
         ' An empty string means nothing to report. Missing input is treated the same way.
         If source Is Nothing OrElse source.Empty() OrElse zones Is Nothing Then Return ""
         Try
@@ -104,7 +104,7 @@ Partial Public Class frmMatch
     ' Un écart d'une seule dame sur une zone d'une seule couleur est expliqué quand
     ' la pile vue présente exactement un trou (case vide sous la dernière dame de
     ' cette couleur).
-    Private Shared Function TrouDePileExpliqueParAttendu(zoneVue As ZoneDetectionResult, att As (Item1 As Integer, Item2 As Integer),
+    Private Shared Function TrouDePileExpliqueParAttendu(zoneVue As CheckerDetector.ZoneDetectionResult, att As (Item1 As Integer, Item2 As Integer),
                                                          vuJ1 As Integer, vuJ2 As Integer, sansCouleur As Integer) As Boolean
         ' Any uncoloured cell in the zone rules out this explanation.
         If zoneVue Is Nothing OrElse sansCouleur > 0 Then Return False
@@ -136,7 +136,7 @@ Partial Public Class frmMatch
     ''' attendue ; les cellules sans couleur comblent d'abord les dames manquantes
     ''' et un trou de pile expliqué n'est pas compté.
     ''' </summary>
-    Private Shared Function EcartsControleDepart(zones As List(Of ZoneDetectionResult),
+    Private Shared Function EcartsControleDepart(zones As List(Of CheckerDetector.ZoneDetectionResult),
                                                  attendu As Func(Of Integer, (Item1 As Integer, Item2 As Integer)),
                                                  details As List(Of String)) As Integer
         Dim ecarts As Integer = 0
@@ -213,7 +213,7 @@ Partial Public Class frmMatch
         Return Nothing
     End Function
 
-    Private Function VerifierPositionDepart(zones As List(Of ZoneDetectionResult), ByRef message As String) As Boolean
+    Private Function VerifierPositionDepart(zones As List(Of CheckerDetector.ZoneDetectionResult), ByRef message As String) As Boolean
         ' Compare la position vue aux positions de départ attendues, dans les deux orientations du plateau
         Dim attenduAvec As Func(Of Dictionary(Of Integer, (Integer, Integer)), Func(Of Integer, (Integer, Integer))) =
             Function(position As Dictionary(Of Integer, (Integer, Integer)))
@@ -446,7 +446,7 @@ Partial Public Class frmMatch
     ' dames sorties) ; chaîne vide sinon.
     Private Function DeplacementDamesDuJoueur(joueur As PlayerColor) As String
         If joueur <> PlayerColor.White AndAlso joueur <> PlayerColor.Black Then Return ""
-        Dim zones As List(Of ZoneDetectionResult) = _zonesDerniereVerificationVideau
+        Dim zones As List(Of CheckerDetector.ZoneDetectionResult) = _zonesDerniereVerificationVideau
         If zones Is Nothing OrElse zones.Count = 0 OrElse _boardManager Is Nothing Then Return ""
         Dim etatJoueur As Integer = If(joueur = PlayerColor.White, 1, 2)
         Dim pointsEnMoins As New List(Of Integer)()

@@ -4,8 +4,8 @@ Imports OpenCvSharp.Extensions
 Partial Public Class frmMatch
     Inherits Form
 
-    Private _barrePrecedente As (noir As Integer, blanc As Integer)
-    Private _sortiesPrecedentes As (noir As Integer, blanc As Integer)
+    ' Private _barrePrecedente As (noir As Integer, blanc As Integer)
+    ' Private _sortiesPrecedentes As (noir As Integer, blanc As Integer)
 
 
     ''' <summary>

@@ -24,11 +24,11 @@ Partial Public Class frmMatch
     Private _cannotMoveIllegalDes As (Integer, Integer)
     Private _joueurDesLusDernierAppui As BackgammonTypes.PlayerColor
     Private _desLusDernierAppui As (Integer, Integer)
-    Private Const DelaiDeBougeApresCoupBancSecondes As Double = 300.0
-    Private _barrePrecedente As (Integer, Integer)
-    Private _sortiesPrecedentes As (Integer, Integer)
-    Private _barrePrecedenteSauvegarde As (Integer, Integer)
-    Private _sortiesPrecedentesSauvegarde As (Integer, Integer)
+    ' Private Const DelaiDeBougeApresCoupBancSecondes As Double = 300.0
+    ' Private _barrePrecedente As (Integer, Integer)
+    ' Private _sortiesPrecedentes As (Integer, Integer)
+    ' Private _barrePrecedenteSauvegarde As (Integer, Integer)
+    ' Private _sortiesPrecedentesSauvegarde As (Integer, Integer)
     Private _tempsBlanc As TimeSpan
     Private _tempsNoir As TimeSpan
 

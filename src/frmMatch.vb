@@ -496,14 +496,14 @@ Partial Class frmMatch
     ''' holding none of that colour.
     ''' </summary>
     Private Function CompterZone(zones As List(Of CheckerDetector.ZoneDetectionResult), numeroZone As Integer, attendu As (Integer, Integer)) As Integer
-        Dim zonesTrouvees As List(Of CheckerDetector.ZoneDetectionResult) = zones.Where(Function(z) z.ZoneNumber = numeroZone).ToList()
+        Dim zonesTrouvees As List(Of CheckerDetector.ZoneDetectionResult) = zones.Where(Function(z) z.NumeroZone = numeroZone).ToList()
         If zonesTrouvees.Count = 0 Then
             Return 0
         End If
         ' If several results share the number, only the first is counted.
         Dim zone As CheckerDetector.ZoneDetectionResult = zonesTrouvees(0)
         Dim couleurAttendue As Integer = attendu.Item1
-        Return zone.Slots.Where(Function(s) s.Couleur = couleurAttendue).Count()
+        Return zone.Slots.Where(Function(s) s.Etat = couleurAttendue).Count()
     End Function
 
     ''' <summary>
