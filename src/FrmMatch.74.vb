@@ -15,6 +15,13 @@ Imports OpenCvSharp.Extensions
 Partial Public Class frmMatch
     Inherits System.Windows.Forms.Form
 
+    Private _typeMatch As frmNewMatch.TypeMatch
+    Private _signalerCoupsIllegaux As Boolean
+    Private _transcriptor As String
+    Private _tournamentName As String
+    Private _emailBlanc As String
+    Private _emailNoir As String
+
     ''' <summary>
     ''' Corrige une ouverture déjà détectée incorrectement : la notation de l'ouverture
     ''' est restaurée, les dames des zones de départ sont recomptées et l'ouverture est

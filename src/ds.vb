@@ -257,7 +257,7 @@ Partial Public Class frmMatch
         Private Function bul(c As CoupApplicatif) As String
             ' Only the text before the first space of the formatted move is kept. If there is no
             ' space, the whole string is returned.
-            Return buk.FormaterCoupApplicatif(c, buj).Split(" "c, StringSplitOptions.None)(0)
+            Return buk.FormaterCoupApplicatif(c, buj).Split(" "c)(0)
         End Function
 
     End Class

@@ -52,7 +52,7 @@ Partial Public Class frmMatch
         End If
         Dim parties As String() = texte.Split(New String() {" + "}, StringSplitOptions.None)
         If Not parties(0).Trim().StartsWith("aucun", StringComparison.OrdinalIgnoreCase) Then
-            For Each morceau As String In parties(0).Split("-"c, StringSplitOptions.None)
+            For Each morceau As String In parties(0).Split("-"c)
                 Dim valeur As Integer
                 If Integer.TryParse(morceau.Trim(), valeur) AndAlso valeur >= 1 AndAlso valeur <= 6 Then
                     des.Add(valeur)

@@ -2,6 +2,10 @@ Imports Femto.BackgammonTypes
 Partial Public Class frmMatch
     Inherits Form
 
+    Private _penduleAvantCorrection As Boolean
+    Private _affichageAvantCorrection As (Integer, Integer, PlayerColor, PlayerColor, PlayerColor?, Boolean, Integer, Boolean)
+    Private _boutonsCorrectionCoup As List(Of Button)
+
     ''' <summary>
     ''' Demande à l'utilisateur le vrai jeu de dés d'un coup précédemment joué,
     ''' en présentant les jeux réellement jouables (une « même vue » peut regrouper
@@ -47,12 +51,12 @@ Partial Public Class frmMatch
                                                Dim de2 = CType(cmbDe2.SelectedItem, Integer)
                                                If de1 = de2 Then
                                                    For Each j In EnumererJeuxDoubles(analyse.EtatAvant, coup.Blanc, de1)
-                                                       lstJeux.Items.Add(New ChoixJeuCorrection(j))
+                                                       lstJeux.Items.Add(New ChoixJeuCorrection With {.Jeu = j.Jeu, .Texte = j.Texte})
                                                    Next
                                                Else
                                                    ' Seul compte le vrai jeu : l'ordre des dés est libre.
                                                    For Each j In EnumererJeusDistincts(analyse.EtatAvant, coup.Blanc, de1, de2)
-                                                       lstJeux.Items.Add(New ChoixJeuCorrection(j))
+                                                       lstJeux.Items.Add(New ChoixJeuCorrection With {.Jeu = j.Jeu, .Texte = j.Texte})
                                                    Next
                                                End If
                                                If lstJeux.Items.Count > 0 Then lstJeux.SelectedIndex = 0

@@ -105,7 +105,7 @@ Partial Public Class frmMatch
 			Dim pile As CheckerStack = _plateauCorrection.GetPointCounts(arrivee)
 			prise = If(couleur = PlayerColor.White, pile.BlackCount = 1, pile.WhiteCount = 1)
 		End If
-		If _plateauCorrection.Move(couleur, source, de, False) <> MoveResult.Success Then
+		If _plateauCorrection.Move(couleur, source, de, False) <> MoveResult.Ok Then
 			RefreshStatus(Traduction.Tr("correctionCoup.etat.CorrectionDeplacementImpossible", "Correction : déplacement impossible."))
 			Return False
 		End If

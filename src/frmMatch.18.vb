@@ -34,6 +34,8 @@ Partial Public Class frmMatch
 
     ''' <summary>Rejets simulés sur des fantômes (logique : vide).</summary>
     Private _rejetsSimulesFantomes As Integer
+    Private _derniersRejetsReels As Dictionary(Of String, DateTime)
+    Private ReadOnly _verrouRejetsReels As Object
 
     ''' <summary>Rejets simulés sur de vraies dames.</summary>
     Private _rejetsSimulesErreurs As Integer

@@ -229,7 +229,7 @@ Partial Public Class frmMatch
                                $"manche {aConfirmer.Manche}, « {aConfirmer.TexteInscrit} » : « Passer », laissé tel quel.")
         Else
           JournaliserEvenement($"Fin de match, dé à confirmer {rang}/{aTraiter.Count} : coup {aConfirmer.Numero} de {If(aConfirmer.Blanc, "Blanc", "Noir")}, " &
-                               $"manche {aConfirmer.Manche}, « {aConfirmer.TexteInscrit} » : jet validé « {aConfirmer.Options(choix).Notation} »" &
+                               $"manche {aConfirmer.Manche}, « {aConfirmer.TexteInscrit} » : jet validé « {aConfirmer.Options(choix).Texte} »" &
                                If(choix = aConfirmer.IndexDefaut, " (choix proposé par défaut).", " (autre que le choix par défaut)."))
           AppliquerJetConfirme(aConfirmer, choix)
         End If
@@ -262,7 +262,7 @@ Partial Public Class frmMatch
                                "Dé à confirmer {0}/{1} — {2}, coup {3}, manche {4}",
                                rang.ToString(), total.ToString(), NomJoueurCouleur(e.Joueur), e.Numero.ToString(), e.Manche.ToString())
       dlg.StartPosition = FormStartPosition.CenterParent
-      dlg.Size = New Size(900, 700)
+      dlg.Size = New System.Drawing.Size(900, 700)
       dlg.MinimizeBox = False
       dlg.ShowInTaskbar = False
       dlg.FormBorderStyle = FormBorderStyle.Sizable
@@ -292,7 +292,7 @@ Partial Public Class frmMatch
 
       Dim choix As New ListBox() With {.Dock = DockStyle.Fill, .IntegralHeight = False}
       For Each [option] In e.Options
-        choix.Items.Add([option].Notation)
+        choix.Items.Add([option].Texte)
       Next
       ' An out-of-range default falls back to the first roll.
       choix.SelectedIndex = If(e.IndexDefaut >= 0 AndAlso e.IndexDefaut < choix.Items.Count, e.IndexDefaut, 0)
@@ -349,13 +349,13 @@ Partial Public Class frmMatch
     End If
 
     Dim [option] = e.Options(choix)
-    If Not String.Equals([option].Notation, e.TexteInscrit, StringComparison.Ordinal) Then
+    If Not String.Equals([option].Texte, e.TexteInscrit, StringComparison.Ordinal) Then
       ' Le jet retenu diffère de celui inscrit : réinscription.
       Dim coupMemorise As New CoupMemorise() With {.Joueur = e.Joueur, .Blanc = e.Blanc, .Numero = e.Numero,
                                                   .Texte = e.TexteInscrit, .Ligne = e.Ligne}
-      ReecrireCelluleRetraitement(coupMemorise, e.Manche, [option].Notation)
+      ReecrireCelluleRetraitement(coupMemorise, e.Manche, [option].Texte)
 
-      ReecrireXgidJetConfirme(e, [option].De1, [option].De2, [option].Notation)
+      ReecrireXgidJetConfirme(e, [option].De1, [option].De2, [option].Texte)
 
       ' La clé du tour joué par un coup illégal suit le jet retenu.
       If e.CoupIllegal AndAlso e.Options.Count > 0 Then

@@ -65,7 +65,7 @@ Partial Public Class frmMatch
                          suivants.RemoveAt(0)
                          For Each Clair As Boolean In {False, True}
                              If Not etat.PeutBougerDe(Clair, dePremier, couleurJoueur, adverse, sens) Then Continue For
-                             Dim d1 = etat.Clone()
+                             Dim d1 = etat.Cloner()
                              Dim coup As String = d1.BougerDe(Clair, dePremier, couleurJoueur, sens)
                              ' A die that cannot be played with either argument yields no entry at
                              ' all, so sequences that leave a die unplayed never reach the
@@ -84,7 +84,7 @@ Partial Public Class frmMatch
                     For Each ch In chemin(etat, New List(Of Integer) From {valeurDe})
                         ' ajoute juste coup et sortie si présence de flèches et de sorties
                         Dim masqueSorties = If(masqueInconnus IsNot Nothing, masqueInconnus, inconnus)
-                        liste.Add((ch.Item1.Clone(), ch.Item2,
+                        liste.Add((ch.Item1.Cloner(), ch.Item2,
                             ch.Item1.Fleches(couleurJoueur, detecteClair, detecteFonce, inconnus, masqueInconnus) &
                             If(20 > ChargeDameBarreEtSortie(ch.Item1, If(couleurJoueur = 1, detecteClair, detecteFonce), masqueSorties),
                                ":" & ch.Item1.StringSorties(couleurJoueur, detecteClair, detecteFonce, inconnus, masqueSorties), "")))
@@ -525,7 +525,7 @@ Partial Public Class frmMatch
     Private Function NoterCoupCachePossible(lignes As List(Of String), jeu As JeuCandidat, ecartVide As Integer,
         couleurJoueur As Integer) As Boolean
         lignes.Add($"Blocage par un dé mal lu NON retenu : {jeu.De1}-{jeu.De2} " &
-            String.Join(" ", jeu.Coups.Select(Function(c) AfficherCoupApplicatif(c, couleurJoueur))) &
+            String.Join(" ", jeu.Coups.Select(Function(c) FormaterCoupApplicatif(c, couleurJoueur))) &
             $" explique la photo aussi bien ({jeu.Ecart} écart(s) contre {ecartVide} pour « rien n'a bougé ») — " &
             $"un coup peut être caché (dé posé sur les dames) : pas de Cannot Move inventé.")
         ' Always returns True; the log line is its only effect.

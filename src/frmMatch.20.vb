@@ -5,6 +5,7 @@ Partial Public Class frmMatch
 
     ''' <summary>Nom du fichier warp associé au coup dont on attend les dés.</summary>
     Private _saisieDesWarp As String
+    Private _saisieDesLus As String
 
     ''' <summary>Premier dé tapé au clavier. En attente du second.</summary>
     Private _saisieDesPremier As Integer

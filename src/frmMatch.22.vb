@@ -192,7 +192,7 @@ Partial Public Class frmMatch
                     ' into a 3 or 4 no longer counts as a 2 here. The (2, 1) alternative is
                     ' dropped only when exactly one valid 2 remains, and removal only affects an
                     ' entry added before this call.
-                    If selections.Count(Function(autre) autre IsNot Nothing AndAlso autre.Analysis IsNot Nothing AndAlso autre.Analysis.IsValid AndAlso autre.Analysis.PipCount = 2) = 1 AndAlso _alternativesDesDerniereCapture.Contains((2, 1)) Then
+                    If selections.Where(Function(autre) autre IsNot Nothing AndAlso autre.Analysis IsNot Nothing AndAlso autre.Analysis.IsValid AndAlso autre.Analysis.PipCount = 2).Count() = 1 AndAlso _alternativesDesDerniereCapture.Contains((2, 1)) Then
                         _alternativesDesDerniereCapture.Remove((2, 1))
                     End If
                 End If
@@ -380,7 +380,7 @@ Partial Public Class frmMatch
             Exit Sub
         End If
 
-        Dim unsMisEnDouteTrouves As Integer = selections.Count(Function(s) s IsNot Nothing AndAlso misEnDoute.Contains(s))
+        Dim unsMisEnDouteTrouves As Integer = selections.Where(Function(s) s IsNot Nothing AndAlso misEnDoute.Contains(s)).Count()
 
         ' The count is capped at 2, one per die.
         _unsDouteuxDerniereCapture = Math.Min(2, unsMisEnDouteTrouves)
@@ -408,7 +408,7 @@ Partial Public Class frmMatch
         ' Each read value removes one matching die, once. The 1s left unread can cover the doubted
         ' 1s. Dice 1 and 5 with only 5 read leave one 1, which covers one doubted 1, so 0 is
         ' returned. With both 1 and 5 read, 1 is returned.
-        Dim masques As Integer = Math.Min(unsDouteux, a.Count(Function(v) v = 1))
+        Dim masques As Integer = Math.Min(unsDouteux, a.Where(Function(v) v = 1).Count())
         Return unsDouteux - masques
     End Function
 

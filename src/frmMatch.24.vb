@@ -41,6 +41,7 @@ Partial Public Class frmMatch
     '   - _detectionsCoupsDifferes : detections indexees par la description du coup enregistré.
     Private ReadOnly _detectionsCoupsDifferes As Dictionary(Of String, (Darks As Integer(), Brights As Integer(), NoirsBarre As Integer(), ClairsBarre As Integer()))
     Private _erreursMemorisationDiffere As Integer
+    Private _dernierWarpDiffere As String
     ' Faisceau de re-verification : les noeuds de positions rejoues, et la cle de
     ' l'etat differe pour lequel il a été vérifié.
     Private _faisceau As List(Of NoeudFaisceau)

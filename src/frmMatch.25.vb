@@ -502,7 +502,7 @@ Partial Public Class frmMatch
         Dim jets As New List(Of (Integer, Integer))
         ' This lists the 21 distinct rolls, higher die first: (6,6), (6,5) … (1,1).
         For premier = 6 To 1 Step -1
-            For second = premier To 1 Step -1
+            For second As Integer = premier To 1 Step -1
                 jets.Add((premier, second))
             Next
         Next
@@ -527,8 +527,8 @@ Partial Public Class frmMatch
         ' Un seul dé jouable : le plus grand doit être joué s'il peut l'être.
         If maxCoups = 1 AndAlso de1 <> de2 Then
             Dim plusGrand = Math.Max(de1, de2)
-            If legaux.Any(Function(c) c.Coups.First.De1 = plusGrand) Then
-                legaux = legaux.Where(Function(c) c.Coups.First.De1 = plusGrand).ToList()
+            If legaux.Any(Function(c) c.Coups.First.De = plusGrand) Then
+                legaux = legaux.Where(Function(c) c.Coups.First.De = plusGrand).ToList()
             End If
         End If
         For Each candidat In legaux

@@ -203,7 +203,7 @@ Partial Public Class frmMatch
             Dim coupPeriode = periode.Coups(offP + j)
             ' Only moves still marked uncertain receive proposals. Other moves keep their current
             ' values.
-            If coupPeriode.Etat <> CoupDiffere.EtatCoup.Incertain Then Continue For
+            If coupPeriode.Etat <> EtatDiffere.ARetraiter Then Continue For
             Dim nd = sequence(offSeq + j)
             Dim etape = nd.Etape
             If etape Is Nothing OrElse etape.EtatAvant Is Nothing OrElse etape.Etat Is Nothing OrElse etape.Coups Is Nothing Then Continue For

@@ -11,6 +11,11 @@ Imports Femto.frmMatchBoardPanel
 Partial Public Class frmMatch
     Inherits Form
 
+    Private _tailleEditeurMatChoisie As Size
+    Private _lblFichierMat As Label
+    Private _positionXgidRecalee As String
+    Private _lignesDeuxDesTracees As HashSet(Of String)
+
 
     ''' <summary>
     ''' Ramène l'interface à l'aplomb de la règle, uniquement pendant la

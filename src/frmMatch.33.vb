@@ -10,7 +10,7 @@ Partial Public Class frmMatch
     Inherits Form
 
     ''' <summary>Lectures multi-points de la dernière capture.</summary>
-    Private _lecturesMultiPointsDerniereCapture As List(Of (Ax1 As Double, Ax2 As Double, Value As Integer, Count As Integer))
+    Private _lecturesMultiPointsDerniereCapture As List(Of (X As Double, Y As Double, Value As Integer, NbPositionsReussies As Integer))
 
     Private Function SelectionnerCentresPourPaire(evaluations As IReadOnlyList(Of DiceCandidateEvaluation), slotHeight As Double, src As Mat) As List(Of DiceCandidateEvaluation)
         ' Both lists are reset before the early return, so results from a previous capture never
@@ -47,7 +47,7 @@ Partial Public Class frmMatch
             ' A candidate is in size when its larger side is within ±50 % of the expected side,
             ' for example 20 to 60 px for 40. The filter applies only when both groups are
             ' non-empty, so it never empties the list.
-            Dim nbALaCote As Integer = candidats.Count(Function(ev) Math.Abs(Math.Max(ev.Candidate.Bounds.Width, ev.Candidate.Bounds.Height) - coteAttendu) <= coteAttendu * 0.5)
+            Dim nbALaCote As Integer = candidats.Where(Function(ev) Math.Abs(Math.Max(ev.Candidate.Bounds.Width, ev.Candidate.Bounds.Height) - coteAttendu) <= coteAttendu * 0.5).Count()
             Dim nbHorsCote As Integer = candidats.Count - nbALaCote
             If nbALaCote > 0 AndAlso nbHorsCote > 0 Then
                 candidats = candidats.Where(Function(ev) Math.Abs(Math.Max(ev.Candidate.Bounds.Width, ev.Candidate.Bounds.Height) - coteAttendu) <= coteAttendu * 0.5).ToList()

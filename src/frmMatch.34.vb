@@ -199,7 +199,7 @@ Partial Public Class frmMatch
                 ' against die 0 as it may have been reread at i = 0.
                 If (selections(1 - i).Analysis IsNot Nothing AndAlso selections(1 - i).Analysis.PipCount = nbAvant) = False Then
                     _desDouteuxDerniereCapture.Remove(nbAvant)
-                    _alternativesDesDerniereCapture.RemoveAll(Function(a) a.First = nbAvant)
+                    _alternativesDesDerniereCapture.RemoveAll(Function(a) a.De1 = nbAvant)
                 End If
             End If
 
@@ -285,7 +285,7 @@ Partial Public Class frmMatch
             detectedEval.PicPointFortEcartePremiereLecture = 0
             If (selections(1 - detectedIndex).Analysis IsNot Nothing AndAlso selections(1 - detectedIndex).Analysis.PipCount = nbAvant) = False Then
                 _desDouteuxDerniereCapture.Remove(nbAvant)
-                _alternativesDesDerniereCapture.RemoveAll(Function(a) a.First = nbAvant)
+                _alternativesDesDerniereCapture.RemoveAll(Function(a) a.De1 = nbAvant)
             End If
         End If
     End Sub

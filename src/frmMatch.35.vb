@@ -728,7 +728,7 @@ Partial Public Class frmMatch
                             _desDouteuxDerniereCapture.RemoveAll(Function(v) v = valeurRetiree)
                         End If
                         If _alternativesDesDerniereCapture IsNot Nothing Then
-                            _alternativesDesDerniereCapture.RemoveAll(Function(alt) alt.Valeur1Ere = valeurRetiree OrElse alt.Valeur2Nde = valeurRetiree)
+                            _alternativesDesDerniereCapture.RemoveAll(Function(alt) alt.De1 = valeurRetiree OrElse alt.De2 = valeurRetiree)
                         End If
                     End If
 
@@ -747,7 +747,7 @@ Partial Public Class frmMatch
                     _desDouteuxDerniereCapture.RemoveAll(Function(v) v = valeurLueVoulue)
                 End If
                 If _alternativesDesDerniereCapture IsNot Nothing Then
-                    _alternativesDesDerniereCapture.RemoveAll(Function(alt) alt.Valeur1Ere = valeurLueVoulue OrElse alt.Valeur2Nde = valeurLueVoulue)
+                    _alternativesDesDerniereCapture.RemoveAll(Function(alt) alt.De1 = valeurLueVoulue OrElse alt.De2 = valeurLueVoulue)
                 End If
             End If
 

@@ -6,6 +6,16 @@ Imports Femto.BackgammonTypes
 Partial Public Class frmMatch
     Inherits System.Windows.Forms.Form
 
+    Private _coupsXgidAvantCapture As Integer
+    Private _notationMoteurPhoto As String
+    Private _dernierCoupAnalyse As CoupAnalyse
+    Private ReadOnly _verrouArchive As Object
+    Private ReadOnly _decisionsArchiveDiffusion As Dictionary(Of String, Boolean)
+    Private _dernierWarpJournalise As String
+    Private _notationNonCorrigee As Boolean
+    Private _menuEnvoiMatchs As ToolStripMenuItem
+    Private _separateurEnvoiMatchs As ToolStripSeparator
+
     ''' <summary>
     ''' Ajoute une ligne de journal à NomJournalMatch (dans le dossier de l'archive du match,
     ''' créé à la volée), préfixée de la date et l'heure. N'écrit rien pendant le banc d'essai,

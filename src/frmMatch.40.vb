@@ -7,6 +7,20 @@ Imports OpenCvSharp
 Partial Public Class frmMatch
     Inherits System.Windows.Forms.Form
 
+    Private _imagePauseDuConcepteur As Image
+    Private _boutonPauseSurReprendre As Boolean
+    Private _ctrlEnfonce As Boolean
+    Private _ctrlSeulEnCours As Boolean
+    Private _crochetClavier As IntPtr
+    Private _touchesPenduleEnfoncees As HashSet(Of Integer)
+    Private ReadOnly _chronoVerrou As Object
+    Private _chronoTour As Stopwatch
+    Private _chronoDernier As Long
+    Private _chronoEtapes As List(Of String)
+    Private _policeNomPendule As Font
+    Private _libelleNomPenduleBlanc As Label
+    Private _libelleNomPenduleNoir As Label
+
     Private Sub AfficherBoutonPause()
         ' The designer image is saved only while the button shows pause, so the resume icon is
         ' never kept as the pause fallback.

@@ -46,7 +46,7 @@ Partial Public Class frmMatch
         Dim coup = _differe.PeriodeEnCours.Coups(0)
         ' Only a move still in the Prepare state is matched. A move already processed is left as
         ' it is.
-        If coup Is Nothing OrElse coup.Etat <> CoupDiffere.EtatCoup.Prepare Then
+        If coup Is Nothing OrElse coup.Etat <> EtatDiffere.ARetraiter Then
             raison = "coup déjà traité"
             Return False
         End If

@@ -13,6 +13,10 @@ Partial Public Class frmMatch
     ' Pendule des joueurs mise en pause pendant une intervention sur le plateau.
     ' Vrai pendant un recalage du plateau, jusqu'à sa validation ou son annulation.
     Private _recalageWarp As String
+    Private _recalagePhotoEnCours As Boolean
+    Private _recalageAuDecrochageImminent As Boolean
+    Private _recalageExplication As ExplicationRecalage
+    Private _recalageValidationAuto As Boolean
     ' Videau vu dans la bande sur la photo du recalage.
     ' Joueur au trait choisi pendant le recalage.
     ' Instantané du plateau avant le recalage, rendu en cas d'annulation.
@@ -110,7 +114,7 @@ Partial Public Class frmMatch
     ' illégal inscrit, ou une chaîne vide.
     Private Function RetrouverCoupDeLaPeriode(coup As CoupDiffere, etatValide As EtatJeu) As String
         Try
-            If coup Is Nothing OrElse etatValide Is Nothing OrElse coup.Etat <> EtatCoupDiffere.Attente Then Return ""
+            If coup Is Nothing OrElse etatValide Is Nothing OrElse coup.Etat <> EtatDiffere.ARetraiter Then Return ""
             Dim couleur As Integer = coup.JoueurAuTrait
             ' Colors are 1 and 2 only, so 3 - couleur is always the opponent.
             If couleur <> 1 AndAlso couleur <> 2 Then Return ""
@@ -206,7 +210,7 @@ Partial Public Class frmMatch
     ' d'état et ligne de journal. Rend Nothing si le coup s'explique.
     Private Function DiagnostiquerCoupDeLaPeriode(coup As CoupDiffere, etatValide As EtatJeu) As DiagnosticCoupIllegal
         Try
-            If coup Is Nothing OrElse etatValide Is Nothing OrElse coup.Etat <> EtatCoupDiffere.Attente Then Return Nothing
+            If coup Is Nothing OrElse etatValide Is Nothing OrElse coup.Etat <> EtatDiffere.ARetraiter Then Return Nothing
             Dim couleur As Integer = coup.JoueurAuTrait
             If couleur <> 1 AndAlso couleur <> 2 Then Return Nothing
             Dim departScan As EtatJeu = EtatDepuisXgidRetraitement(_differe.XgidAvant(coup))

@@ -39,7 +39,7 @@ Partial Public Class frmMatch
             ' coup logique se recale avec ses dés lus.
             If DiffereEnCours() AndAlso _differe.PeriodeEnCours?.Coups.Count = 1 Then
                 Dim coupDecroche = _differe.PeriodeEnCours.Coups(0)
-                If coupDecroche Is Nothing OrElse coupDecroche.Etat <> GestionnaireDiffere.EtatCoupDiffere.Logique Then Return infoVide
+                If coupDecroche Is Nothing OrElse coupDecroche.Etat <> EtatDiffere.ARetraiter Then Return infoVide
                 Dim couleurDecroche = coupDecroche.JoueurAuTrait
                 If couleurDecroche <> 1 AndAlso couleurDecroche <> 2 Then Return infoVide
                 Dim avantDecroche = EtatDepuisXgidRetraitement(_differe.XgidAvant(coupDecroche))
@@ -69,7 +69,7 @@ Partial Public Class frmMatch
             Dim couleur As PlayerColor = If(joueurAuTrait = PlayerColor.White, PlayerColor.Black, PlayerColor.White)
             Dim ancrage = DernierCoupInscritCouleur(couleur)
             If ancrage Is Nothing Then Return infoVide
-            Dim couleurInterne = CouleurInterne(couleur)
+            Dim couleurInterne = Me.CouleurInterne(couleur)
             Dim avant = EtatDepuisXgidRetraitement(ancrage.XgidAvant)
             Dim apres = EtatDepuisXgidRetraitement(ancrage.XgidApres)
             Dim courante = EtatJeuDepuisReference(_etatPrecedent, _barrePrecedente, _sortiesPrecedentes)

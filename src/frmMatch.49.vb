@@ -56,7 +56,7 @@ Partial Public Class frmMatch
                 gauche = zone.Left
             End If
             Dim haut = Math.Max(zone.Top, Math.Min(surPlateau.Top, zone.Bottom - hauteur))
-            feuille.Location = New Point(gauche, haut)
+            feuille.Location = New System.Drawing.Point(gauche, haut)
         Catch ex As Exception
             ' Placement purement esthétique : un échec est sans conséquence.
         End Try
@@ -298,7 +298,7 @@ Partial Public Class frmMatch
 
     ''' <summary>Découpe une ligne de notation : numéro suivi de « ) », puis
     ''' colonne de gauche (38 caractères) et colonne de droite.</summary>
-    Private Shared Function ColonnesLigneMat(ligne As String) As (Boolean, String, String)
+    Private Shared Function ColonnesLigneMat(ligne As String) As (Succès As Boolean, Blanc As String, Noir As String)
         If String.IsNullOrEmpty(ligne) Then Return (False, "", "")
         Dim numero = Regex.Match(ligne, "^\s*\d+\)")
         If Not numero.Success Then Return (False, "", "")

@@ -29,7 +29,7 @@ Partial Public Class frmMatch
       Return
     End If
 
-    Dim cleSansEcart As Integer() = sansEcart.Etat.Cle()
+    Dim cleSansEcart As String = sansEcart.Etat.Cle()
     ' The move's own roll is listed first. It and the read roll are skipped below, so neither is
     ' repeated.
     Dim libellesCompatibles As New List(Of String) From {$"{Math.Max(sansEcart.De1, sansEcart.De2)}-{Math.Min(sansEcart.De1, sansEcart.De2)}"}
@@ -40,14 +40,14 @@ Partial Public Class frmMatch
         End If
         Dim compatibles As List(Of JeuCandidat) = JeuxLegaux(etatDepart, couleurJoueur, js.Item1, js.Item2)
         ' Equal keys mean this roll reaches the same position as the move seen.
-        If compatibles.Any(Function(c) ComparerCles(c.Etat.Cle(), cleSansEcart) = 0) Then
+        If compatibles.Any(Function(c) c.Etat.Cle() = cleSansEcart) Then
           libellesCompatibles.Add($"{Math.Max(js.Item1, js.Item2)}-{Math.Min(js.Item1, js.Item2)}")
         End If
       Next
     Catch ex As Exception
     End Try
 
-    Dim joueCoups As String = String.Join(" ", sansEcart.Coups.Select(Function(c) c.CoupPhotoTxt))
+    Dim joueCoups As String = String.Join(" ", sansEcart.Coups.Select(Function(c) FormaterCoupApplicatif(c, couleurJoueur)))
     Dim possibles As String = String.Join(" / ", libellesCompatibles)
     detail = $"le déplacement vu ({joueCoups}) correspond à {possibles}, pas aux dés lus {d1}-{d2}"
     detailAffiche = Traduction.Tr("frmMatch.detailRefus.DeplacementAutresJets", "le déplacement vu ({0}) correspond à {1}, pas aux dés lus {2}-{3}",

@@ -24,6 +24,7 @@ Partial Public Class frmMatch
     ''' usual ending.
     ''' </summary>
     Private _recalageEnCoursDeMatch As Boolean
+    Private _penduleAvantRecalage As Boolean
     Private _imagePhotoRetraitement As PictureBox
 
     ' Lignes XGID d'origine mémorisées par coup pendant un retraitement de

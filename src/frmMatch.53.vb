@@ -361,7 +361,7 @@ Partial Public Class frmMatch
         Dim arrivee As Integer = RegleCoups.Arrivee(_boardManager, joueur, source, de)
         Dim captu As Boolean = WillCapture(joueur, arrivee)
         Dim resultat As MoveResult = _boardManager.Move(joueur, source, de, False)
-        If resultat <> MoveResult.Success Then
+        If resultat <> MoveResult.Ok Then
             RefreshStatus("Déplacement invalide : " & resultat.ToString)
             Return False
         End If

@@ -7,6 +7,10 @@ Imports Femto.BackgammonTypes
 Partial Public Class frmMatch
     Inherits Form
 
+    Private _grilleStatistiques As DataGridView
+    Private _sansPendule As Boolean
+    Private _traceFichier As TraceVersFichier
+
     ''' <summary>
     ''' Rebuilds each player's turns from the move list. Rows with fewer than four cells are
     ''' ignored.

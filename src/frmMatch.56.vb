@@ -184,7 +184,7 @@ Partial Public Class frmMatch
 
     Private Sub SignalerCoupIllegal(couleurJoueur As Integer, coups As List(Of CoupApplicatif), des As IEnumerable(Of Integer), Optional desLusDifferents As String = "")
         Try
-            Dim coupsTexte = String.Join(" ", coups.Select(Function(c) c.ToStringNotation(couleurJoueur)))
+            Dim coupsTexte = String.Join(" ", coups.Select(Function(c) FormaterCoupApplicatif(c, couleurJoueur)))
             Dim desChaine = If(des IsNot Nothing AndAlso des.Any(), String.Join("-", des.OrderByDescending(Function(d) d)), "?")
             Dim nomJoueur = NomJoueurCouleur(JoueurDepuisCouleurInterne(couleurJoueur))
             If desLusDifferents <> "" Then
@@ -284,7 +284,7 @@ Partial Public Class frmMatch
     End Function
 
     Private Sub AfficherAvertissementDesImmobiles()
-        Dim desTexte = String.Join("-", _desLusDerniereCapture.Select(Function(d) d.Point.ToString()))
+        Dim desTexte = String.Join("-", _desLusDerniereCapture.Select(Function(d) d.Valeur.ToString()))
         Dim avertText = Traduction.Tr("frmMatch.alerte.DesImmobiles",
             "Les dés n'ont pas bougé depuis la photo précédente : ils sont relus {0}, comme avant. " &
             "S'ils sont mal lus, déplacez-les un peu, sans toucher aux dames, avant de reprendre la photo " &

@@ -16,6 +16,10 @@ Imports Microsoft.Web.WebView2.WinForms
 Partial Public Class frmMatch
     Inherits Form
 
+    Private _gaucheConcepteurBarreHaut As Dictionary(Of Control, Integer)
+    Private _alignementBarreHautEnCours As Boolean
+    Private _barreHautPrete As Boolean
+
     ''' <summary>
     ''' Special modes take the click first: move correction, then cube-move cancellation. Only after
     ''' them come the inspection and position-correction guards. The die value is read from the

@@ -9,6 +9,10 @@ Imports OpenCvSharp.Extensions
 Partial Public Class frmMatch
     Inherits Form
 
+    Private _texteFinManche As String
+    Private _lignesMatAvantMancheSuivante As Integer
+    Private _lignesListeAvantMancheSuivante As Integer
+
     Private Sub EndGameWithWinner(ByVal winner As PlayerColor, ByVal points As Integer,
                                   Optional ByVal forceMatchEnd As Boolean = False, Optional ByVal typeVictoire As String = "")
         ' La manche est terminée : on mémorise les coups depuis le début de celle-ci.

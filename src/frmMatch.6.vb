@@ -1,6 +1,9 @@
 Partial Public Class frmMatch
     Inherits Form
 
+    Private _departsEffacesParCorrection As List(Of Integer)
+    Private _refusDameALEnvers As Boolean
+
     ''' <summary>
     ''' Croisement principal du diff entre deux photos : jeux candidats × jets de dés.
     ''' </summary>
@@ -1091,7 +1094,7 @@ Partial Public Class frmMatch
                 If meilleurDesLus IsNot Nothing AndAlso meilleurDesLus.Coups IsNot Nothing AndAlso meilleurDesLus.Coups.Count > 0 Then
                     exempleLegal = String.Join(" ", meilleurDesLus.Coups.Select(Function(coup) FormaterCoupApplicatif(coup, couleurJoueur)))
                 End If
-                Dim textePointsEntree As String = TextePointsEntree(etatAvant, couleurJoueur, desLus)
+                Dim textePointsEntree As String = Me.TextePointsEntree(etatAvant, couleurJoueur, desLus)
                 resultat.Message = $"{NomJoueurCouleur(JoueurDepuisCouleurInterne(couleurJoueur))} a fait entrer " &
                                    $"{If(pointsEntree.Count > 1, "ses dames", "sa dame")} du mauvais côté, sur ses propres points " &
                                    $"{String.Join(" et ", pointsEntree)} : depuis la barre, une dame entre dans le jan de l'adversaire, " &
@@ -1374,7 +1377,7 @@ Partial Public Class frmMatch
             If meilleur.Coups.Count > 0 Then
                 Dim arriveesNonVues As New List(Of Integer)
                 ArriveesInvisibles(etatAvant, meilleur.Etat, couleurJoueur, detecteClair, detecteFonce, inconnus, arriveesNonVues, arriveesVuesParDecor)
-                For Each arrivee In arriveesNonVues
+                For Each arrivee As Integer In arriveesNonVues
                     lignes.Add($"ANOMALIE : ARRIVÉE NON VUE — point {NumeroPourAffichageJoueur(arrivee, couleurJoueur)} : le jeu retenu y " &
                                "pose une dame sur une flèche où le joueur n'avait rien, la photo n'y montre aucune dame (à vérifier).")
                 Next

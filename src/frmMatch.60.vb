@@ -252,8 +252,8 @@ Partial Public Class frmMatch
     ''' Greedily merges blobs, largest first, whose frames lie within ecartMax of the growing frame,
     ''' as long as the union fits within tailleMax. Each blob joins at most one group.
     ''' </summary>
-    Private Shared Function GroupesTachesVideauAppris(contours As OpenCvSharp.Point()(), surfaceMinTache As Double, tailleMax As Double, ecartMax As Double) As List(Of (Rect, OpenCvSharp.Point(), Double, Double, Integer))
-        Dim groupes As New List(Of (Rect, OpenCvSharp.Point(), Double, Double, Integer))
+    Private Shared Function GroupesTachesVideauAppris(contours As OpenCvSharp.Point()(), surfaceMinTache As Double, tailleMax As Double, ecartMax As Double) As List(Of (rectangleEnglobant As Rect, contour As OpenCvSharp.Point(), ratioCircularite As Double, surface As Double, nombreTaches As Integer))
+        Dim groupes As New List(Of (rectangleEnglobant As Rect, contour As OpenCvSharp.Point(), ratioCircularite As Double, surface As Double, nombreTaches As Integer))
         If contours Is Nothing Then Return groupes
 
         Dim taches As List(Of OpenCvSharp.Point()) = contours.Where(Function(c) Cv2.ContourArea(c) >= surfaceMinTache).OrderByDescending(Function(c) Cv2.ContourArea(c)).ToList()

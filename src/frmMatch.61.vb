@@ -380,7 +380,7 @@ Partial Public Class frmMatch
                 End If
                 ' Faces 2 through 64; a file is kept only if it reads as a non-empty image.
                 Dim faces As Integer() = {2, 4, 8, 16, TailleIconeFemtoSousMenu, 64}
-                For Each face In faces
+                For Each face As Integer In faces
                     Dim chemin = Path.Combine(dossier, $"face_{face}.png")
                     If File.Exists(chemin) Then
                         ' Read as greyscale to match the templates written by

@@ -213,8 +213,8 @@ Partial Public Class frmMatch
                 ' All dropouts may be provoked. In that case the avoided-dropout line is
                 ' skipped.
                 If spontanes.Count > 0 Then
-                    Dim deplacementSeul = spontanes.Count(Function(p) p.DeplacementSeul = DeplacementSeulOui)
-                    Dim position = spontanes.Count(Function(p) p.DeplacementSeul = DeplacementSeulPosition)
+                    Dim deplacementSeul = spontanes.Where(Function(p) p.DeplacementSeul = DeplacementSeulOui).Count()
+                    Dim position = spontanes.Where(Function(p) p.DeplacementSeul = DeplacementSeulPosition).Count()
                     lignes.Add($"  Le déplacement seul (21 jets) aurait évité : {deplacementSeul} décrochage(s) spontané(s) sur {spontanes.Count} " &
                             $"(coup et jet uniques) ; {position} autre(s) avec la position seulement (le dé tranche).")
                 End If

@@ -8,6 +8,8 @@ Imports Microsoft.Web.WebView2.Core
 Partial Public Class frmMatch
     Inherits Form
 
+    Private _envoiMatEnCours As Boolean
+
     ' ==========================================================
     ' Envoi du fichier .mat du match par e-mail (la licence de ce PC est l'identité).
     ' ==========================================================

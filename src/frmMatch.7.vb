@@ -28,6 +28,7 @@ Partial Public Class frmMatch
     ' aussi dans le nom des photos.
     Friend Const FormatDateCopieProfil As String = "yyyyMMdd_HHmmss"
     Private ReadOnly _warpCalibration As WarpCalibration
+    Private ReadOnly _warpEngine As WarpEngine
     ' Private Const DistanceDesImmobilesMaxPx As Double = 10
     Private _blancEstClair As Boolean
 

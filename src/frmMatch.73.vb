@@ -10,6 +10,11 @@ Imports Femto.VitalsUi
 Partial Public Class frmMatch
     Inherits Form
 
+    Private _desImmobilesDerniereCapture As Boolean
+    Private _comparerDesAvecCapturePrecedente As Boolean
+    Private _repriseExigeDesDeplaces As Boolean
+    Private _desImposesProchaineReprise As (Integer, Integer)
+
 #Region "Reprise de photo (touche Espace)"
 
 

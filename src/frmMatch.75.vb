@@ -15,6 +15,10 @@ Imports Femto.BackgammonTypes
 Partial Public Class frmMatch
     Inherits System.Windows.Forms.Form
 
+    Private _videauTrouvePhoto As Boolean
+    Private _videauXPhoto As Double
+    Private _videauYPhoto As Double
+
     ''' <summary>
     ''' Meme traitement que <see cref="BoardPanel_DiceClicked"/> (validation du tour via les des),
     ''' mais declenche par l'appui sur une pendule.

@@ -36,7 +36,9 @@ Partial Public Class frmMatch
             ' resumes on the form's context, so the board updates below run on the UI thread.
             ' Detector exceptions surface here and reach the Catch.
             Await Task.Run(Sub()
-                               resultats = CheckerDetector.DetecterDamiersSurDamier(warpFileName)
+                               Using warp As Mat = LireWarp(warpFileName), annote As Mat = warp.Clone()
+                                   resultats = CheckerDetector.AnalyserPlateau(_warpCalibration, warp, annote)
+                               End Using
                            End Sub)
 
             ' No detection result means a silent return, with no status message and the board left

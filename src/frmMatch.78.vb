@@ -9,6 +9,10 @@ Imports OpenCvSharp.Extensions
 Partial Public Class frmMatch
     Inherits System.Windows.Forms.Form
 
+    Private _pointsCouleursInverseesDepart As HashSet(Of Integer)
+    Private _avertissementContrasteDepart As String
+    Private _avertissementContrasteDepartSignale As Integer
+
     ''' <summary>Lance la vérification caméra de la position de départ (dames et videau comparés au
     ''' départ attendu), l'analyse se faisant sur le thread pool. Un appel lancé alors qu'une
     ''' capture est déjà en cours est simplement ignoré.</summary>
@@ -100,7 +104,7 @@ Partial Public Class frmMatch
             Dim coupleOK As Boolean = False
             ' Nothing here means the standard starting position. Otherwise the .xgid position and
             ' cube are enforced.
-            Dim departConforme As Femto.BackgammonTypes.TwoTurnsXgid = _departXgid
+            Dim departConforme As DepartXgid = _departXgid
             Dim messageDepart As String = ""
             Dim inverseOK As Boolean = False
             Dim inverseCeKo As String = ""
@@ -113,7 +117,7 @@ Partial Public Class frmMatch
 
                                '******** les dames *******
                                Dim dicErrorDepart As New Dictionary(Of Integer, Integer)
-                               Dim couleursInverseesDepart As New List(Of Integer)
+                               Dim couleursInverseesDepart As New HashSet(Of Integer)
                                Dim orientationNormaleDepart As Nullable(Of Boolean) = Nothing
                                _remarqueControleDepart = ""
                                coupleOK = LectureSupport.ComparerAuDepart(

@@ -20,6 +20,11 @@ Imports System.Text.RegularExpressions
 Partial Public Class frmMatch
     Inherits System.Windows.Forms.Form
 
+    Private _photoRecueCapture As Boolean
+    Private _reussi As Boolean
+    Private _dernierDiceOutputDirectoryDes As String
+    Private _dernierBaseFileNameDes As String
+
 #Region "Vérification de l'etat du plateau"
 
     Private Async Function RejouerPhotoBancAsync(chemin As String, entree As EntreeXgidBanc, precedente As String,

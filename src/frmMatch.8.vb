@@ -65,10 +65,10 @@ Partial Public Class frmMatch
         Dim deJet As String = attendu.Substring(0, pos).Trim()
         If deJet.Length <> 2 OrElse Not Char.IsDigit(deJet(0)) OrElse Not Char.IsDigit(deJet(1)) Then Return False
         ' Subtracting 48 turns the digit character into its value. The digits keep their written
-        ' order, so "31" needs DeAQ7 = 3 and DeAQ8 = 1.
+        ' order, so "31" needs De1 = 3 and De2 = 1.
         Dim deAQ7 As Integer = AscW(deJet(0)) - 48
         Dim deAQ8 As Integer = AscW(deJet(1)) - 48
-        If Not res.JetsAConfirmer.Any(Function(cand) cand.DeAQ7 = deAQ7 AndAlso cand.DeAQ8 = deAQ8) Then Return False
+        If Not res.JetsAConfirmer.Any(Function(cand) cand.De1 = deAQ7 AndAlso cand.De2 = deAQ8) Then Return False
         Dim effetAtt As String = EffetPositionBanc(attendu)
         Dim effetCalc As String = EffetPositionBanc(obtenu)
         Return effetAtt IsNot Nothing AndAlso effetCalc IsNot Nothing AndAlso effetAtt = effetCalc

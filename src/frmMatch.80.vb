@@ -126,7 +126,7 @@ Partial Public Class frmMatch
             journal.Add("")
             Dim desLus As List(Of Integer) = Nothing
             Dim mouvementsLus As List(Of (Integer, Integer, Integer)) = Nothing
-            Dim etatCorrige As Integer() = Nothing
+            Dim etatCorrige As EtatJeu = Nothing
             Dim coupsApplicatifs As List(Of CoupApplicatif) = Nothing
             Dim detailsComptage As List(Of String) = Nothing
             Dim caracterisation As String = ""

@@ -4,6 +4,8 @@ Imports OpenCvSharp
 Partial Public Class frmMatch
     Inherits Form
 
+    Private _refusLieAuxDes As Boolean
+
     Private Async Function AnalyserDeplacementTourAsync(warpFileName As String, couleurJoueur As Integer, desConnus As List(Of Integer)) As Task
         ' Without a previous position there is nothing to compare the photo with, so the method
         ' returns before taking any snapshot.
@@ -47,7 +49,7 @@ Partial Public Class frmMatch
             Dim ocrPixels As Byte(,) = Nothing
 
             ' --- BARRES ET SORTIES CONNUES AVANT LE COUP ---
-            Dim barreAvant As Integer = _barrePrecedente
+            Dim barreAvant As (Integer, Integer) = _barrePrecedente
             Dim sortiesAvant As (Integer, Integer) = _sortiesPrecedentes
 
             ' LE GUIDAGE PAR PARTIE N'EST UTILISÉ QUE S'IL EST PERMIS
@@ -60,9 +62,9 @@ Partial Public Class frmMatch
             Dim sortieVisible As Boolean = JoueurPeutSortirCeTour(couleurJoueur, desConnus)
 
             Dim listeMouvementsIA As List(Of CoupApplicatif) = Nothing
-            Dim etatApresCoup As Femto.EtatGenese = Nothing
+            Dim etatApresCoup As EtatJeu = Nothing
             Dim correctionOrientation As String = ""
-            Dim etatAConfirmer As Femto.EtatGenese = Nothing
+            Dim etatAConfirmer As List(Of JeuCandidat) = Nothing
             Dim coupIllegalIA As Boolean = False
             Dim cannotMoveIllegal As Boolean = False
             Dim detailCoup As String = ""
@@ -82,16 +84,16 @@ Partial Public Class frmMatch
             Dim differeEnCoup As Boolean = DiffereEnCours()
             Dim xgidDiffere As String = XgidAvantCoupPourDiffere(couleurJoueur)
             Dim decisionDiffere As String = ""
-            Dim instantCongeleDiffere As ContexteAnalyseDiffere = Nothing
-            Dim contexteDiffere As ContexteAnalyseDiffere = PreparerContexteDiffere()
+            Dim instantCongeleDiffere As ResultatEtatApplicatif = Nothing
+            Dim contexteDiffere As ContexteDiffere = PreparerContexteDiffere()
 
             ' LA CORRECTION DE DÉS PAR LE COUP SUIVANT EST CHERCHÉE AVANT LE LANCEMENT
             Dim coupPrecCorrection = CoupPrecedentPourCorrectionAuto(couleurJoueur, differeEnCoup)
             ' The alternatives are copied now, so later changes to the previous move's list do not
             ' alter them.
             Dim alternativesPrecCorrection As List(Of JeuCandidat) = If(coupPrecCorrection Is Nothing, Nothing, New List(Of JeuCandidat)(coupPrecCorrection.Analyse.Alternatives))
-            Dim etatRestaurationPrec As Femto.EtatGenese = If(coupPrecCorrection Is Nothing, Nothing, coupPrecCorrection.Analyse.EtatApres.Cloner())
-            Dim retenueCorrection As JeuCandidat = Nothing
+            Dim etatRestaurationPrec As EtatJeu = If(coupPrecCorrection Is Nothing, Nothing, coupPrecCorrection.Analyse.EtatApres.Cloner())
+            Dim retenueCorrection As EssaiCoupPrecedent = Nothing
 
             ' ON LANCE L'ANALYSE DU COUP EN TÂCHE DE FOND POUR GARDER L'INTERFACE RÉACTIVE
             Await Task.Run(Sub()

@@ -44,6 +44,7 @@ Partial Class frmMatch
     Private Const VK_MENU As Integer = 18
     Private _photoAvantCoup As Mat           ' photo brute conservée avant le coup
     Private _photoAvantCoupNom As String     ' nom du fichier d'origine
+    Private _photoAvantCoupNomAuDebutCapture As String
     Private _photoAvantCoupOrigine As String    ' dossier ou archive d'origine
     Private _photoAvantCoupPositionSure As Boolean
     Private ReadOnly _verrouPhotoAvantCoup As Object     ' synchronise les lectures/écritures de _photoAvantCoup
@@ -167,8 +168,8 @@ Partial Class frmMatch
             Dim zone = zones.FirstOrDefault(Function(zz) zz.NumeroZone = numeroZone)
             ' Slot state 1 is compared with colour 1 and state 2 with colour 2; a zone absent from
             ' the reading counts as empty.
-            Dim champCases As Integer = If(zone IsNot Nothing, zone.Slots.Count(Function(sl) sl.Etat = 1), 0)
-            Dim champNonCases As Integer = If(zone IsNot Nothing, zone.Slots.Count(Function(sl) sl.Etat = 2), 0)
+            Dim champCases As Integer = If(zone IsNot Nothing, zone.Slots.Where(Function(sl) sl.Etat = 1).Count(), 0)
+            Dim champNonCases As Integer = If(zone IsNot Nothing, zone.Slots.Where(Function(sl) sl.Etat = 2).Count(), 0)
             ' Every missing or extra slot counts once per colour: expecting 3/0 and reading 1/1
             ' gives 2 + 1 = 3.
             Dim ecart = Math.Abs(champCases - damesCouleur1) + Math.Abs(champNonCases - damesCouleur2)

@@ -122,7 +122,7 @@ Partial Public Class frmMatch
             ' --- Effacement des slots occupés ---
             Dim regionsOccupees = ConstruireRegionsSlotsOccupes(analysisSrc.Width, analysisSrc.Height)
             regionsOccupees.AddRange(SlotsAvecDameVueSurPhoto(analysisSrc, regionsOccupees))
-            For Each region In regionsOccupees
+            For Each region As OccupiedSlotRegion In regionsOccupees
                 Cv2.Rectangle(occupiedSlotMaskInverse, region.Bounds, Scalar.Black, -1)
                 Cv2.Rectangle(occupiedSlotMaskErosion, region.Bounds, Scalar.Black, -1)
                 Cv2.Rectangle(debugSrc, region.Bounds, New Scalar(0, 165, 255), 2)
@@ -131,7 +131,7 @@ Partial Public Class frmMatch
             Dim margeDilatation As Integer = CInt(Math.Ceiling(3.0))
             Using masqueRegions As New Mat(analysisSrc.Size(), MatType.CV_8UC1, Scalar.Black),
                         masqueRegionsDilate As New Mat
-                For Each region In regionsOccupees
+                For Each region As OccupiedSlotRegion In regionsOccupees
                     Cv2.Rectangle(masqueRegions, region.Bounds, Scalar.White, -1)
                 Next
                 ' A 7×7 ellipse widens each erased slot by 3 pixels in the search mask only, so

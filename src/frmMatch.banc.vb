@@ -5,6 +5,11 @@ Imports Femto.BackgammonTypes
 Partial Public Class frmMatch
     Inherits System.Windows.Forms.Form
 
+    Private _lignesDernierTourBanc As List(Of String)
+    Private _lignePhotoDepartBanc As String
+    Private _dernierePhotoAutreMancheBanc As String
+    Private _guidageSuspenduBanc As Boolean
+
 #Region "Mode banc d'essai (non interactif)"
 
     ''' <summary>

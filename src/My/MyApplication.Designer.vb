@@ -9,7 +9,8 @@ Namespace My
             Me.EnableVisualStyles = True
             Me.SaveMySettingsOnExit = True
             Me.ShutdownStyle = Global.Microsoft.VisualBasic.ApplicationServices.ShutdownMode.AfterMainFormCloses
-            Me.HighDpiMode = Global.System.Windows.Forms.HighDpiMode.DpiUnaware
+            ' HighDpiMode is not in net48, whose applications are DPI-unaware by default.
+            ' Me.HighDpiMode = Global.System.Windows.Forms.HighDpiMode.DpiUnaware
         End Sub
 
         <Global.System.Diagnostics.DebuggerStepThroughAttribute()>
