@@ -11,6 +11,8 @@ Imports Femto.frmMatchBoardPanel
 Partial Public Class frmMatch
     Inherits Form
 
+    Private Const TaillePoliceEditeurMat As Single = 11.0F
+
     Private _tailleEditeurMatChoisie As Size
     Private _lblFichierMat As Label
     Private _positionXgidRecalee As String

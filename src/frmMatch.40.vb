@@ -7,6 +7,40 @@ Imports OpenCvSharp
 Partial Public Class frmMatch
     Inherits System.Windows.Forms.Form
 
+    Private Const WM_KEYUP_LL As Integer = &H101
+    Private Const WM_SYSKEYDOWN_LL As Integer = &H104
+    Private Const WM_SYSKEYUP_LL As Integer = &H105
+    Private Const VK_LCONTROL As Integer = &HA2
+    Private Const VK_RCONTROL As Integer = &HA3
+    Private Const ScanMoinsPave As Integer = 74
+    Private Const RapportTailleNomPendule As Single = 0.75F
+    Private Const FractionMinChangementPhotoAvantCoup As Double = 0.005
+    
+    <DllImport("user32.dll")>
+    Private Shared Function UnhookWindowsHookEx(hhk As IntPtr) As Boolean
+    End Function
+    
+    <DllImport("user32.dll")>
+    Private Shared Function CallNextHookEx(hhk As IntPtr, nCode As Integer, wParam As IntPtr, lParam As IntPtr) As IntPtr
+    End Function
+    
+    <DllImport("user32.dll")>
+    Private Shared Function GetAsyncKeyState(vKey As Integer) As Short
+    End Function
+    
+    <DllImport("user32.dll")>
+    Private Shared Function GetForegroundWindow() As IntPtr
+    End Function
+    
+    <DllImport("user32.dll")>
+    Private Shared Function GetWindowThreadProcessId(hWnd As IntPtr, ByRef processId As UInteger) As UInteger
+    End Function
+    
+    <DllImport("user32.dll")>
+    Private Shared Function IsWindowEnabled(hWnd As IntPtr) As Boolean
+    End Function
+    
+
     Private _imagePauseDuConcepteur As Image
     Private _boutonPauseSurReprendre As Boolean
     Private _ctrlEnfonce As Boolean

@@ -16,6 +16,8 @@ Imports Microsoft.Web.WebView2.WinForms
 Partial Public Class frmMatch
     Inherits Form
 
+    Private Const LargeurZoneNotificationMin As Integer = 260
+
     Private _gaucheConcepteurBarreHaut As Dictionary(Of Control, Integer)
     Private _alignementBarreHautEnCours As Boolean
     Private _barreHautPrete As Boolean

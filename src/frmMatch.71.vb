@@ -3,6 +3,8 @@ Imports Femto.BackgammonTypes
 Partial Public Class frmMatch
   Inherits System.Windows.Forms.Form
 
+  Private Const DureeAvertissementVideauMalPlaceMs As Integer = 10000
+
   ''' <summary>
   ''' Undoes a move only when a fresh photo shows the same dice as the move. Each guard below leaves
   ''' without changing the game.

@@ -15,6 +15,8 @@ Imports Femto.BackgammonTypes
 Partial Public Class frmMatch
     Inherits System.Windows.Forms.Form
 
+    Private Const DelaiPhotoAvantSuspensionMs As Integer = 3000
+
     Private _videauTrouvePhoto As Boolean
     Private _videauXPhoto As Double
     Private _videauYPhoto As Double

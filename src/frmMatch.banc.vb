@@ -5,6 +5,15 @@ Imports Femto.BackgammonTypes
 Partial Public Class frmMatch
     Inherits System.Windows.Forms.Form
 
+    Private Const VerdictJetCorrigeBanc As String = "OK (jet corrigé après le coup en match)"
+    Private Const VerdictJetAConfirmerBanc As String = "JET À CONFIRMER (vrai jet proposé)"
+    Private Const VerdictCoupCorrigeEnMatchBanc As String = "CORRIGÉ EN MATCH (chaîne recalée sur le .xgid)"
+    Private Const VerdictRegressionRecaleeBanc As String = "DIFFÉRENT (RÉGRESSION, chaîne recalée sur le .xgid)"
+    Private Const VerdictCoupIllegalSignaleBanc As String = "inscrit puis annulé en match — banc : coup illégal signalé"
+    Private Const VerdictCoupMalJoueAnnuleBanc As String = "inscrit puis annulé en match — banc : coup mal joué, annulé comme en match"
+    Private Const VerdictDeBougeApresCoupBanc As String = "inscrit puis annulé en match — banc : dé bougé après le coup"
+    Private Const VerdictDiffereCommeEnMatchBanc As String = "OK (différé comme en match)"
+
     Private _lignesDernierTourBanc As List(Of String)
     Private _lignePhotoDepartBanc As String
     Private _dernierePhotoAutreMancheBanc As String
