@@ -395,7 +395,7 @@ Partial Public Class frmMatch
 			.De1 = Math.Max(_de1Correction, _de2Correction),
 			.De2 = Math.Min(_de1Correction, _de2Correction)}
 		Dim cle = etatApres.Cle()
-		Dim conforme As Boolean = JeuxLegauxCorrection(analyse, candidat.De1, candidat.De2).Any(Function(j) j.Etat.Cle() = cle)
+		Dim conforme As Boolean = JeuxLegaux(analyse.EtatAvant, analyse.Couleur, candidat.De1, candidat.De2).Any(Function(j) j.Etat.Cle() = cle)
 		' La correction est refusée si la position actuelle n'est plus cohérente
 		' une fois la différence du coup corrigé appliquée.
 		Dim etatAct = EtatActuelPourCorrection(_correctionMancheTerminee)

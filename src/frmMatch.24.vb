@@ -508,7 +508,7 @@ Partial Public Class frmMatch
                 Dim emplacements = 0
                 Dim zones As New List(Of String)
                 For Each c In detection.Cercles
-                    If c.Etat <> DotState.Filled Then Continue For
+                    If c.Etat <> CarreauEtat.DameClair Then Continue For
                     Dim horsCharnière = c.Cercle.Center.Y >= yHaut AndAlso c.Cercle.Center.Y <= yBas
                     If Not horsCharnière Then
                         ecartees += 1

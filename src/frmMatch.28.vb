@@ -12,6 +12,9 @@ Partial Public Class frmMatch
     Inherits Form
 
     Private Const TaillePoliceEditeurMat As Single = 11.0F
+    Private Const DebutLigneEvenementMat As String = "; [Event """
+    Private Const DebutLigneSuiteEvenementMat As String = "; "
+    Private Const FinElementEvenementMat As String = """]"
 
     Private _tailleEditeurMatChoisie As Size
     Private _lblFichierMat As Label

@@ -390,7 +390,9 @@ Partial Public Class frmMatch
         Try
             ' Scales the 32-pixel size with screen DPI: at 144 DPI the factor is 1.5, giving 48
             ' pixels.
-            echelle = DeviceDpi / 96!
+            Using g As Graphics = CreateGraphics()
+                echelle = g.DpiX / 96!
+            End Using
         Catch
         End Try
 

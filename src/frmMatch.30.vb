@@ -302,7 +302,7 @@ Partial Public Class frmMatch
             boutons.Add(Traduction.Tr("issueManche.btnReprendre", "Reprendre la manche"), DialogResult.Yes)
             boutons.Add(Traduction.Tr("issueManche.btnDesigner", "Désigner le vainqueur…"), DialogResult.No)
             ' Only DialogResult.No leads to designation. Any other result resumes the game.
-            designerDirectement = (MessageBoxEx.Show(question, titreMsg, boutons, MessageBoxEx.MsgBoxExIcon.Question) = DialogResult.No)
+            designerDirectement = (ChoixRetraitement(question, titreMsg, boutons) = DialogResult.No)
         End If
 
         ' Le joueur désigne le vainqueur de la manche et le nombre de

@@ -104,7 +104,7 @@ Partial Public Class frmMatch
             Dim copie As Mat = warp.Clone()
             Task.Run(Sub()
                          Try
-                             imwriteWithoutMetadata(cheminArchive, copie)
+                             Cv2.ImWrite(cheminArchive, copie)
                          Catch ex As Exception
                          Finally
                              copie.Dispose()

@@ -13,6 +13,12 @@ Imports OpenCvSharp.ML
 Partial Public Class frmMatch
 	Inherits Form
 
+	Private Enum CarreauEtat
+		DameClair = 1
+		DameFoncee = 2
+		SansCouleur = 3
+	End Enum
+
 	'Session en cours="bancEssai"
 
 	' Private Const DilatationDifferenceReferenceLogo As Integer = 19

@@ -273,7 +273,7 @@ Partial Public Class frmMatch
         ' match is returned, for example "6-4".
         For d1 As Integer = 1 To 6
             For d2 As Integer = 1 To d1
-                Dim candidats As List(Of JeuCandidat) = JeuxLegauxCorrection(scanCharge, d1, d2)
+                Dim candidats As List(Of JeuCandidat) = JeuxLegaux(scanCharge.EtatAvant, scanCharge.Couleur, d1, d2)
                 If candidats Is Nothing Then Continue For
                 For Each candidat In candidats
                     If candidat.Etat IsNot Nothing AndAlso candidat.Etat.Cle() = cleCible Then Return $"{d1}-{d2}"
@@ -421,8 +421,7 @@ Partial Public Class frmMatch
             Dim etatAvantPrecedent As EtatJeu = EtatDepuisXgidRetraitement(coupPrecedent.XgidAvant)
             Dim etatApresPrecedent As EtatJeu = EtatDepuisXgidRetraitement(coupPrecedent.XgidApres)
             If etatAvantPrecedent Is Nothing OrElse etatApresPrecedent Is Nothing Then Return resultat
-            Dim jetsPrecedents As List(Of JeuCandidat) = JeuxLegauxCorrection(New CoupAnalyse With {
-                .Couleur = couleur, .EtatAvant = etatAvantPrecedent, .EtatApres = etatAvantPrecedent.Cloner(), .Ouverture = False}, d.De1, d.De2)
+            Dim jetsPrecedents As List(Of JeuCandidat) = JeuxLegaux(etatAvantPrecedent, couleur, d.De1, d.De2)
             If jetsPrecedents Is Nothing Then Return resultat
             ' Seeded with the recorded result, so the play actually written is never offered
             ' again. Duplicate plays are dropped too.

@@ -394,7 +394,7 @@ Partial Public Class frmMatch
         ' Setting de2 ≤ de1 covers the 21 distinct rolls once each, larger die first.
         For de1 = 1 To 6
             For de2 = 1 To de1
-                Dim legaux = JeuxLegauxCorrection(candChercheAnalyse, de1, de2)
+                Dim legaux = JeuxLegaux(candChercheAnalyse.EtatAvant, candChercheAnalyse.Couleur, de1, de2)
                 Dim trouve As JeuCandidat = Nothing
                 ' With no legal play, the roll leads to the board only if the position is
                 ' unchanged. For example, a checker on the bar facing a closed board.

@@ -192,8 +192,7 @@ Partial Public Class frmMatch
             Dim cleApres As String
             Dim avant = EtatJeuDepuisReference(_etatPrecedentSauvegarde, _barrePrecedenteSauvegarde, _sortiesPrecedentesSauvegarde)
             Dim apres = EtatJeuDepuisReference(etatApres, barreApres, sortiesApres)
-            Dim jeux = JeuxLegauxCorrection(New CoupAnalyse With {.Couleur = couleur,
-                 .EtatAvant = avant, .EtatApres = avant.Cloner, .Ouverture = False}, fort, faible)
+            Dim jeux = JeuxLegaux(avant, couleur, fort, faible)
             cleApres = apres.Cle
             ' Déjà conforme avec les nouveaux dés : rien à reprendre.
             If If(jeux Is Nothing OrElse jeux.Count = 0,

@@ -53,7 +53,7 @@ Partial Public Class frmMatch
 		Dim ecartEnhelleDepart As Integer = Integer.MaxValue
 		Dim meilleurJeuDepart As String = ""
 		For Each de In ParDesPossibles
-			Dim candidatsDepart = JeuxLegauxCorrection(memorise.Analyse, de.De1, de.De2)
+			Dim candidatsDepart = JeuxLegaux(memorise.Analyse.EtatAvant, memorise.Analyse.Couleur, de.De1, de.De2)
 			Dim EtatsDepart As New List(Of EtatJeu)    ' Tous les états possibles depuis le départ de la période
 			' With no legal play for this roll the player stays put, so the start itself is
 			' compared with the photo.
@@ -155,13 +155,13 @@ Partial Public Class frmMatch
 		Dim meilleur As String = Nothing
 		For de1 = 1 To 6
 			For de2 = 1 To de1
-				For Each jeu In JeuxLegauxCorrection(coupAnalyse, de1, de2)
+				For Each jeu In JeuxLegaux(coupAnalyse.EtatAvant, coupAnalyse.Couleur, de1, de2)
 					Dim ecart = EcartVisible(jeu.Etat, detection.Item1, detection.Item2,
 												couleur, Nothing, detection.Item3, detection.Item4, False)
 					If ecart < meilleurEcart Then
 						meilleurEcart = ecart
 						' For example "53: 8/3 6/3 (1 écart(s))".
-						meilleur = $"{de1}{de2}: {String.Join(" ", jeu.Coups.Select(Function(c) c.ChaineFormatee))} {Traduction.Tr("retraitement.ecarts", "({0} écart(s))", ecart.ToString)}"
+						meilleur = $"{de1}{de2}: {String.Join(" ", jeu.Coups.Select(Function(c) FormaterCoupApplicatif(c, couleur).Split(" "c)(0)))} {Traduction.Tr("retraitement.ecarts", "({0} écart(s))", ecart.ToString)}"
 					End If
 				Next
 			Next

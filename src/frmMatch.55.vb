@@ -614,7 +614,7 @@ Partial Public Class frmMatch
         Dim nomAdversaire = If(joueurCourant = BackgammonTypes.PlayerColor.White, _match.Player2, _match.Player1)
 
         ' Étape 1 : choix du type d'abandon
-        Dim choixType As DialogResult = MessageBoxEx.Show(
+        Dim choixType As DialogResult = ChoixRetraitement(
         "Quel type d'abandon proposez-vous ?",
         "Proposition d'abandon",
         New Dictionary(Of String, DialogResult) From {
@@ -623,8 +623,7 @@ Partial Public Class frmMatch
                 {"Backgammon", DialogResult.Ignore},
                 {"Match", DialogResult.Abort},
                 {"Annuler", DialogResult.Cancel}
-            },
-        MessageBoxEx.MsgBoxExIcon.Question)
+            })
 
         If choixType = DialogResult.Cancel Then Exit Sub
 
@@ -644,14 +643,13 @@ Partial Public Class frmMatch
         End Select
 
         ' Étape 2 : validation par l'adversaire
-        Dim reponse As DialogResult = MessageBoxEx.Show(
+        Dim reponse As DialogResult = ChoixRetraitement(
         $"{nomJoueur} propose un abandon : {natureAbandon}. {nomAdversaire}, acceptez-vous ?",
         "Proposition d'abandon",
         New Dictionary(Of String, DialogResult) From {
                 {"Accepter", DialogResult.Yes},
                 {"Refuser", DialogResult.No}
-            },
-        MessageBoxEx.MsgBoxExIcon.Question)
+            })
 
         If reponse <> DialogResult.Yes Then
             RefreshStatus(Traduction.Tr("frmMatch.etat.AbandonRefusePartieContinue", "Abandon refusé — la partie continue"))

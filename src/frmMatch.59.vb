@@ -81,7 +81,7 @@ Partial Public Class frmMatch
         ' The minimum spot area is the larger of 1000 px and 15 % of the reference surface. A
         ' reference of 8000 px gives 1200 px.
         Dim surfaceMin As Double = Math.Max(SurfaceMinimaleVideauALaPlace, 0.15 * _surfaceVideauReference)
-        For Each segment In detail.Split(" ; ")
+        For Each segment In detail.Split(New String() {" ; "}, StringSplitOptions.None)
             ' Only spots already rejected as too small are reconsidered here.
             If Not segment.Contains("-> trop petite") Then Continue For
             Dim correspondance As Match = Regex.Match(segment, "tache (\d+) px \((-?\d+);(-?\d+)\) (\d+)x(\d+), chiffres (\d+)[^%]*%")
@@ -124,7 +124,7 @@ Partial Public Class frmMatch
         Dim warpHauteur As Double = _warpCalibration.WarpHeight
         Dim bordAvantage As Double = 0.6 * _warpCalibration.SlotHeight
         Dim surfaceMinTache As Double = If(_surfaceVideauReference > 0, 0.3 * _surfaceVideauReference, 2500)
-        For Each segment In detail.Split(" ; ")
+        For Each segment In detail.Split(New String() {" ; "}, StringSplitOptions.None)
             Dim surfaceTache As Integer
             Dim y As Double
             Dim largeur As Integer, hauteur As Integer
@@ -226,7 +226,7 @@ Partial Public Class frmMatch
 
         Dim largeurMin As Double = 0.6 * _warpCalibration.SlotHeight
         Dim meilleure As (largeur As Integer, hauteur As Integer, detail As String) = aucune
-        For Each segment In detail.Split(" ; ")
+        For Each segment In detail.Split(New String() {" ; "}, StringSplitOptions.None)
             Dim correspondance As Match = Regex.Match(segment, "tache (\d+) px \((-?\d+);(-?\d+)\) (\d+)x(\d+), chiffres (\d+)[^%]*%")
             If Not correspondance.Success Then Continue For
 

@@ -1,6 +1,9 @@
 Partial Public Class frmMatch
     Inherits Form
 
+    Private Const MarqueConsigneDesDouteux As String = "dés lus de façon douteuse"
+    Private Const ConsigneDesDouteuxMoteur As String = " Attention, " & MarqueConsigneDesDouteux & " : écartez les deux dés l'un de l'autre, sans toucher aux dames, puis rappuyez sur la pendule."
+
     Private _departsEffacesParCorrection As List(Of Integer)
     Private _refusDameALEnvers As Boolean
 

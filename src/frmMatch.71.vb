@@ -199,7 +199,7 @@ Partial Public Class frmMatch
     ' analysis throws.
     _visionOperationInProgress = True
     Try
-      res = Await Task.Run(Function() AnalyserVideauBande(New String() {warpFile}))
+      res = Await Task.Run(Function() LocaliserVideauBande(warpFile))
     Finally
       _visionOperationInProgress = False
     End Try

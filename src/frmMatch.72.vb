@@ -221,7 +221,7 @@ Partial Public Class frmMatch
                 End If
                 reprise = result.WarpFileName
             End If
-            Dim lecture As TwoStepVisionResult = Nothing
+            Dim lecture As List(Of CheckerDetector.ZoneDetectionResult) = Nothing
             Dim videau As VideauBande = Nothing
             ' These are the defaults kept when the strip is never measured, for example when the
             ' lambda returns early on a Nothing warp.
@@ -245,12 +245,12 @@ Partial Public Class frmMatch
                     ' unreadable-photo branch below.
                     If warp Is Nothing Then Return
                     ' Bande du videau lue sur la photo recadrée.
-                    SauverVideauBandeDuWarp(warp, _matchFolder, videau)
+                    videau = LocaliserVideauBande(warp)
                     ' Les dés du dernier coup, s'ils sont visibles sur la photo.
                     If _derniereFleche IsNot Nothing AndAlso Not String.IsNullOrEmpty(_derniereFleche.Deplacement) Then
                         Dim coupPhoto As String = Nothing
                         Dim derniersDes = LastDiceDeWarp(warp, _derniereFleche.DesJoues,
-                            _derniereFleche.Deplacement, _matchFolder, coupPhoto)
+                            _derniereFleche.Deplacement, DossierArchiveMatch(), coupPhoto)
                         If derniersDes IsNot Nothing Then
                             JournaliserEvenement($"Warp : le coup du {_derniereFleche.Deplacement} ({_derniereFleche.DesJoues}) est visible sur la photo.")
                         End If
@@ -259,7 +259,7 @@ Partial Public Class frmMatch
                     lecture = TwoStepFromWarp(warp, _etatPrecedent, _derniereFleche?.JoueurDesJoues,
                         _coupInvoqueJoueurImpose, allowDisambiguation:=(_modeAutomatique OrElse reprise Is Nothing),
                         coupVise:=_derniereFleche, avecDeroule:=True,
-                        backup:=BackupAvant.Last, matchFolder:=_matchFolder)
+                        backup:=BackupAvant.Last, matchFolder:=DossierArchiveMatch())
                 End Sub)
             Finally
                 _visionOperationInProgress = False

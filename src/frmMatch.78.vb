@@ -91,7 +91,7 @@ Partial Public Class frmMatch
                                ' ── Traitement sur thread pool ────────────────────────
 
                                'on relance la détection des dames sur la photo de verif que cette fois on sauvegardera
-                               Dim warped = _warpCalibration.WarpImageFromFile(FichierImageCourant)
+                               Dim warped = _warpCalibration.WarpImageFromFile(imgPath)
                                If warped Is Nothing Then Throw New Exception("Echec du warp image")
 
                                ' This image at verifPath is the one later reused for the logo

@@ -129,7 +129,7 @@ Partial Private Class FenetreRecalage
         Next
         _btnEffacer.Text = f.TexteFenetre("recalagePlateau.fenetre.Effacer", "Effacer")
         _btnEffacer.AutoSize = True
-        AddHandler _btnEffacer.Click, Sub(a, b) EffacerDes()
+        AddHandler _btnEffacer.Click, Sub(a, b) ChoisirDes(0, 0)
         ldes.Controls.Add(_btnEffacer)
         ldes.Controls.Add(Etiquette(f.TexteFenetre("recalagePlateau.fenetre.Clavier", "(clavier : deux chiffres de 1 à 6, Retour arrière efface)")))
         contenuDes.Controls.Add(ldes)
