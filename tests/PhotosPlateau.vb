@@ -24,7 +24,6 @@
 ' - OpenCV and GDI+ each carry a libjpeg: PreparerOpenCv (called by everything here) loads
 '   OpenCV's native library first, on Linux, so that both read and write JPEG. A test that
 '   touches OpenCV before any drawing calls PreparerOpenCv itself.
-Imports System.Runtime.InteropServices
 Imports Femto
 Imports OpenCvSharp
 Imports OpenCvSharp.Extensions
