@@ -9,9 +9,10 @@
 '   BoardManager.LoadFromXGID reads it: index 0 black bar, 1..24 points, 25 white bar,
 '   capitals White. White is the light colour (CheckerDetector state 1), Black the dark one (2).
 '   Camera zone N shows point N (CheckerDetector.GetDetectionZone); a point shows at most five.
-' - de1, de2: dice faces (0 = no die); they lie in the middle of the right half, over slot 4 of
-'   points 3-4 and 21-22. videau: the cube's value (0 = no cube), placeVideau 0 in the middle
-'   of the cube band right of the board, -1 at its top, 1 at its bottom.
+' - de1, de2: dice faces (0 = no die), drawn at (1017, 502) and (1241, 502) of the straightened
+'   board, across slot 4 of points 4-5 and 20-21, 2-3 and 22-23 (DicePipAnalyzer reads them with
+'   the profile's SlotHeight). videau: the cube's value (0 = no cube), placeVideau 0 in the
+'   middle of the cube band right of the board, -1 at its top, 1 at its bottom.
 ' - inclinaison: 0 for a frontal view; 0.1 narrows the far (top) edge by 10 % on each side.
 '   Give ProfilPourPhoto the same value.
 ' - EcrirePhoto(chemin, ...) writes the photo as JPEG or PNG (by the extension);
@@ -21,9 +22,10 @@
 '   mono tests/Dessin/bin/Debug/net48/DessinPhotos.exe <folder> [-i 0.1] <position>[/<dice>[/<cube>]] ...
 '   writes 01.jpg, 02.jpg... (one per position, e.g. "-b----E-C---eE---c-e----B-/31") and
 '   ProfilActuel.json into <folder>.
-' - OpenCV and GDI+ each carry a libjpeg: PreparerOpenCv (called by everything here) loads
-'   OpenCV's native library first, on Linux, so that both read and write JPEG. A test that
-'   touches OpenCV before any drawing calls PreparerOpenCv itself.
+' - The camera stand-in (stubs/Serveurs) serves the newest photo written into its folder.
+' - OpenCV and GDI+ each carry a libjpeg: PreparerOpenCv (called by everything here) loads GDI+,
+'   then OpenCV's native library with RTLD_DEEPBIND, on Linux, so that both read and write JPEG.
+'   A test that touches OpenCV before any drawing calls PreparerOpenCv itself.
 Imports Femto
 Imports OpenCvSharp
 Imports OpenCvSharp.Extensions
