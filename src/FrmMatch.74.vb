@@ -98,7 +98,7 @@ Partial Public Class frmMatch
             Dim cheminImage = Path.Combine(dossierTraces, $"{Path.GetFileNameWithoutExtension(photo.Fichier)}_videau.png")
             ' The search runs off the UI thread. Any exception it throws surfaces at the Await and
             ' is reported in the catch below.
-            banc = Await Task.Run(Function() RechercherVideauSurBanc(cheminWarp, cheminImage))
+            banc = Await Task.Run(Function() LocaliserVideauBande(cheminWarp, cheminImage))
         Catch ex As Exception
             lignesReponse.Add($"{ligneReponse} — recherche du videau impossible : {ex.Message}")
             Return lignesReponse
