@@ -61,6 +61,8 @@ Public Class frmAide
         Catch ex As Exception
 
             ' Any failure to start WebView2 lands here, and the form closes either way.
+            ' Under Mono the control paints through user32's BeginPaint, which is absent: hide it.
+            If Environment.OSVersion.Platform = PlatformID.Unix Then webAide.Visible = False
             If ActiverAideDansNavigateurSiEchec Then
                 OuvrirAideDansNavigateur(fichierAide)
             End If
