@@ -3,13 +3,27 @@ Imports Femto
 ' The licence check stays in force: offline and with no key stored, nothing is authorised.
 Public Class LicenceTests
 
+    Private Shared ReadOnly FichierCle As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "BackGammon", "Transcription", "Licence", "cle.txt")
+
     <Fact>
     Public Sub SansCleEnregistreeLeControleRepondAucuneCle()
-        Dim fichier = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "BackGammon", "Transcription", "Licence", "cle.txt")
-        If File.Exists(fichier) Then File.Delete(fichier)
+        If File.Exists(FichierCle) Then File.Delete(FichierCle)
         Dim res = Licence.Controler()
         Assert.Equal(Licence.EtatLicence.AucuneCle, res.Etat)
         Assert.False(res.Autorise)
+    End Sub
+
+    <Fact>
+    Public Sub UneCleBienFormeeEstRefuseeHorsLigne()
+        ' The licence site cannot be reached here: the well-formed key is not authorised.
+        Licence.EnregistrerCle("ABCDE-FGHJK-LMNPQ-RSTUV-WXYZ2")
+        Try
+            Dim res = Licence.Controler()
+            Assert.Equal(Licence.EtatLicence.ControleImpossible, res.Etat)
+            Assert.False(res.Autorise)
+        Finally
+            File.Delete(FichierCle)
+        End Try
     End Sub
 
     <Fact>
