@@ -292,7 +292,7 @@ Partial Public Class frmWarpCalibrationV2
     ''' EtapeMateriel, which sits outside the numbered steps. Renumbering a step means updating
     ''' every matching entry here.
     ''' </summary>
-    Private Shared ReadOnly EtapesParMotDuSujet As (String, Integer())() = {
+    Private Shared ReadOnly EtapesParMotDuSujet As (Motif As String, Etapes As Integer())() = {
         ("cadre", New Integer() {3}),
         ("zone", New Integer() {3}),
         ("rectangle", New Integer() {2}),

@@ -43,7 +43,7 @@ Partial Public Class frmWarpCalibrationV2
 
     End Function
 
-    Private Async Sub PrendrePhotoParClic()
+    Private Async Sub PrendrePhotoParClic() Handles btnPhoto.Click
 
         If _photoEnCours Then
             AfficherStatut("Photo déjà en cours…")
@@ -113,6 +113,31 @@ Partial Public Class frmWarpCalibrationV2
             ActiverBoutonsCouleurs(True)
         End Try
 
+    End Sub
+
+    ''' <summary>
+    ''' Mode d'étalonnage associé à un bouton de couleur (Aucun pour tout autre objet).
+    ''' </summary>
+    Private Function ModeDuBoutonCouleur(sender As Object) As CheckerCalibrationMode
+        If sender Is btnChecker1 Then Return CheckerCalibrationMode.Joueur1
+        If sender Is btnChecker2 Then Return CheckerCalibrationMode.Joueur2
+        If sender Is btnDice1 Then Return CheckerCalibrationMode.Dice1
+        If sender Is btnDice2 Then Return CheckerCalibrationMode.Dice2
+        If sender Is btnCube Then Return CheckerCalibrationMode.Cube
+        If sender Is btnFlecheClaire Then Return CheckerCalibrationMode.FlecheClaire
+        If sender Is btnFlecheSombre Then Return CheckerCalibrationMode.FlecheSombre
+        If sender Is btnFond Then Return CheckerCalibrationMode.Fond
+        If sender Is btnBordure Then Return CheckerCalibrationMode.Bordure
+        Return CheckerCalibrationMode.Aucun
+    End Function
+
+    ''' <summary>
+    ''' Active ou désactive les neuf boutons de couleur (désactivés pendant la photo).
+    ''' </summary>
+    Private Sub ActiverBoutonsCouleurs(actif As Boolean)
+        For Each b As Button In {btnChecker1, btnChecker2, btnDice1, btnDice2, btnCube, btnFlecheClaire, btnFlecheSombre, btnFond, btnBordure}
+            b.Enabled = actif
+        Next
     End Sub
 
     Private Enum BordCadre As Integer

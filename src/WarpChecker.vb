@@ -61,3 +61,13 @@ Public Class WarpCheckerSample
     Public Property MaxHSV As Scalar
     Public Property PixelCount As Integer
 End Class
+''' <summary>
+''' Shape of a sampled object in warp pixels: the diameter of the largest disc inside it (one
+''' checker, even in a pile), the width and height of its bounding box and its outline area.
+''' </summary>
+Public Class WarpObjectShapeSample
+    Public Property Diameter As Double
+    Public Property Width As Integer
+    Public Property Height As Integer
+    Public Property Area As Double
+End Class

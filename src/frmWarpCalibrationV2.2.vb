@@ -101,6 +101,24 @@ Partial Public Class frmWarpCalibrationV2
         toolTip.SetToolTip(btnRechercheCamera, "Rechercher la caméra IP Webcam sur le réseau local")
         toolTip.SetToolTip(btnVerifierCadres, "Vérification de l'installation (dames en position de départ, dés et videau posés) : cadres, dames, lumière, reflets, netteté, dés et videau. Dit quoi régler s'il le faut.")
     End Sub
+
+    ''' <summary>
+    ''' Recherche la caméra sur le réseau local (bouton « Rechercher » ou menu de
+    ''' l'adresse) ; l'adresse trouvée passe en tête du profil et dans la zone de saisie.
+    ''' </summary>
+    Private Async Sub RechercherCamera_Click(sender As Object, e As EventArgs) Handles btnRechercheCamera.Click
+        If _rechercheCameraEnCours Then Return
+        _rechercheCameraEnCours = True
+        btnRechercheCamera.Enabled = False
+        Try
+            Dim adresse As String = Await ModuleCapture.RechercherCameraAsync(New Progress(Of String)(AddressOf AfficherStatut))
+            ' EnregistrerAdresseTrouvee met à jour le profil et lève AdressesCameraChangees.
+            If adresse IsNot Nothing Then ModuleCapture.EnregistrerAdresseTrouvee(adresse)
+        Finally
+            _rechercheCameraEnCours = False
+            btnRechercheCamera.Enabled = True
+        End Try
+    End Sub
 #End Region
 
 #Region "V7.31/V7.32 : assistant d'étapes"
@@ -117,6 +135,28 @@ Partial Public Class frmWarpCalibrationV2
             Return
         End If
         btnVerifierCadres_Click(btnVerifierCadres, EventArgs.Empty)
+    End Sub
+
+    ''' <summary>
+    ''' Vérification de l'installation : nouvelle photo, cadres corrigés jusqu'à
+    ''' stabilité, puis bilan de l'installation. Le bouton reste désactivé pendant ce temps.
+    ''' </summary>
+    Private Async Sub btnVerifierCadres_Click(sender As Object, e As EventArgs) Handles btnVerifierCadres.Click
+        btnVerifierCadres.Enabled = False
+        Try
+            ' Sans nouvelle photo, la vérification porte sur la photo précédente.
+            If ActiverPhotoNeuveVerification Then Await PrendrePhotoAsync()
+            If picSource.Image Is Nothing Then
+                AfficherStatut("Pas de photo du plateau : vérifiez la caméra (étape 1), puis cliquez de nouveau sur « Vérification ».")
+                Return
+            End If
+            Dim cadres As ControleCadres.Resultat = ControleCadres.Analyser(_warpCalibration, _derniersResultatsZones)
+            ' -1 : aucun cadre n'a pu être contrôlé (pas assez de dames vues).
+            Dim corriges As Integer = If(cadres.Cadres.Any(Function(c) c.Niveau >= 0), CorrigerCadresJusquaStabilite(cadres, PassesVerificationMax), -1)
+            AfficherBilanInstallation(cadres, corriges)
+        Finally
+            btnVerifierCadres.Enabled = True
+        End Try
     End Sub
 
 

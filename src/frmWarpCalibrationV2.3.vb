@@ -48,7 +48,7 @@ Partial Public Class frmWarpCalibrationV2
     ''' <summary>Correspondance mot du sujet → étape(s) à reprendre. Sert à
     ''' convertir le sujet d'un réglage (libellé du bilan) en numéro(s)
     ''' d'étape : la liste du bilan est ainsi directement actionnable.</summary>
-    Private Shared ReadOnly EtapesParMotDuSujet As (Motif As String, Etapes As Integer())()
+    'Private Shared ReadOnly EtapesParMotDuSujet As (Motif As String, Etapes As Integer())()
 
 #End Region
 

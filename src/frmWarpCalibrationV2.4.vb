@@ -315,6 +315,12 @@ Partial Public Class frmWarpCalibrationV2
         End If
     End Sub
 
+    ' Fenêtre affichée : l'assistant entre à l'étape 1 (Caméra) et prend une première photo.
+    Private Sub frmWarpCalibrationV2_Shown(sender As Object, e As EventArgs) Handles Me.Shown
+        AllerEtape(EtapeCamera, False)
+        PrendrePhotoParClic()
+    End Sub
+
     Private Sub LimiterFenetreAEcran()
         If Me.WindowState = FormWindowState.Normal Then
             Dim zone As Rectangle = Screen.FromControl(Me).WorkingArea

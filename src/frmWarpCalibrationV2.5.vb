@@ -86,7 +86,7 @@ Partial Public Class frmWarpCalibrationV2
 
     ' Message que TreeView.BeginUpdate / EndUpdate envoient pour geler / dégeler le
     ' dessin.
-    Private Const WM_SETREDRAW As Integer = 11
+    'Private Const WM_SETREDRAW As Integer = 11
     ' Imbrication des gels.
 
     ' Suspend / rétablit le dessin du formulaire (BeginUpdate / EndUpdate, comme font
@@ -99,13 +99,14 @@ Partial Public Class frmWarpCalibrationV2
             _gelDessin += 1
             ' Only the outermost freeze sends WM_SETREDRAW; nested freezes only raise the count,
             ' so a caller freezing inside a frozen block does not unfreeze it early.
-            If _gelDessin = 1 Then EnvoyerMessageFenetre(Me.Handle, WM_SETREDRAW, IntPtr.Zero, IntPtr.Zero)
+            ' user32 n'existe que sous Windows (Mono : le gel est sauté, le dessin se fait quand même).
+            If _gelDessin = 1 AndAlso Environment.OSVersion.Platform = PlatformID.Win32NT Then EnvoyerMessageFenetre(Me.Handle, WM_SETREDRAW, IntPtr.Zero, IntPtr.Zero)
         Else
             ' An unfreeze with no pending freeze is ignored, so the count never goes below zero.
             If _gelDessin > 0 Then
                 _gelDessin -= 1
                 If _gelDessin = 0 Then
-                    EnvoyerMessageFenetre(Me.Handle, WM_SETREDRAW, New IntPtr(1), IntPtr.Zero)
+                    If Environment.OSVersion.Platform = PlatformID.Win32NT Then EnvoyerMessageFenetre(Me.Handle, WM_SETREDRAW, New IntPtr(1), IntPtr.Zero)
                     ' Turning drawing back on does not repaint what changed while frozen, so the
                     ' form is redrawn once here.
                     Me.Refresh()

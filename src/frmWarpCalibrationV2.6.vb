@@ -108,7 +108,7 @@ Partial Public Class frmWarpCalibrationV2
             ' The width is at least 240, or the text width plus MargeCanevasPoignees if that is
             ' larger.
             _btnEnregistrerEtTerminer.Size = New Size(Math.Max(240, TextRenderer.MeasureText(_btnEnregistrerEtTerminer.Text, _btnEnregistrerEtTerminer.Font).Width + MargeCanevasPoignees), 46)
-            AddHandler _btnEnregistrerEtTerminer.Click, AddressOf TerminerEtalonnage
+            AddHandler _btnEnregistrerEtTerminer.Click, AddressOf EnregistrerEtTerminer
             btnQuitter.Parent.Controls.Add(_btnEnregistrerEtTerminer)
             _bulleOutilsEtapes.SetToolTip(_btnEnregistrerEtTerminer, "Enregistre le profil (ProfilActuel.json) et ferme l'étalonnage.")
         End If
@@ -324,6 +324,19 @@ Partial Public Class frmWarpCalibrationV2
         End Try
     End Function
 
+    Private Sub AllerEtapePrecedente(sender As Object, e As EventArgs)
+        AllerEtape(_etape - 1, True)
+    End Sub
+
+    Private Sub AllerEtapeSuivante(sender As Object, e As EventArgs)
+        AllerEtape(_etape + 1, True)
+    End Sub
+
+    ' La hauteur de la barre suit le texte de l'étape quand le libellé change de taille.
+    Private Sub LibelleEtapeRedimensionne(sender As Object, e As EventArgs)
+        AjusterHauteurBarreEtapes()
+    End Sub
+
     Private Sub EnregistrerEtTerminer()
         _warpCalibration.AutoSaveCalibration()
         ' In a modal dialog, setting DialogResult closes the form. Otherwise the form is closed
@@ -351,6 +364,15 @@ Partial Public Class frmWarpCalibrationV2
                 btnVerifierCadres.Left = x
             End If
         End If
+    End Sub
+
+    ' Les boutons de fin d'étapes suivent la taille du bandeau d'outils et du tableau des images.
+    Private Sub RedisposerPanel4(sender As Object, e As EventArgs)
+        AlignerBoutonVerification()
+    End Sub
+
+    Private Sub RedisposerTableau3(sender As Object, e As EventArgs)
+        AlignerBoutonVerification()
     End Sub
 
     Private Sub AfficherStatut(message As String)

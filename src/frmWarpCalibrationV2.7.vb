@@ -589,6 +589,57 @@ Partial Public Class frmWarpCalibrationV2
 #Enable Warning CA1822 ' Marquez les membres comme étant static
 
     ''' <summary>
+    ''' Couleur de l'objet cliqué dans le plateau redressé : médiane d'un carré de 13 px centré
+    ''' sur le point (les repères dessinés sur les dames et les points d'un dé n'y pèsent pas),
+    ''' et sa valeur HSV à l'échelle d'OpenCV. Nothing si le point est hors de l'image.
+    ''' </summary>
+    Private Shared Function AnalyzeObjectColor(bmp As Drawing.Bitmap, pt As Point) As WarpCheckerSample
+        Const rayon As Integer = 6
+        If pt.X < 0 OrElse pt.Y < 0 OrElse pt.X >= bmp.Width OrElse pt.Y >= bmp.Height Then Return Nothing
+        ' The crop reaches one window beyond the point, so the window of the point lies inside it.
+        Dim zone As OpenCvSharp.Rect = New OpenCvSharp.Rect(pt.X - 2 * rayon, pt.Y - 2 * rayon, 4 * rayon + 1, 4 * rayon + 1).Intersect(New OpenCvSharp.Rect(0, 0, bmp.Width, bmp.Height))
+        Using image As OpenCvSharp.Mat = OpenCvSharp.Extensions.BitmapConverter.ToMat(bmp),
+              extrait As New OpenCvSharp.Mat(image, zone), lisse As New OpenCvSharp.Mat(), hsv As New OpenCvSharp.Mat()
+            OpenCvSharp.Cv2.MedianBlur(extrait, lisse, 2 * rayon + 1)
+            Using pixel As New OpenCvSharp.Mat(lisse, New OpenCvSharp.Rect(pt.X - zone.X, pt.Y - zone.Y, 1, 1))
+                OpenCvSharp.Cv2.CvtColor(pixel, hsv, OpenCvSharp.ColorConversionCodes.BGR2HSV)
+                Dim bgr As OpenCvSharp.Vec3b = pixel.At(Of OpenCvSharp.Vec3b)(0, 0)
+                Dim teinte As OpenCvSharp.Vec3b = hsv.At(Of OpenCvSharp.Vec3b)(0, 0)
+                Return New WarpCheckerSample With {
+                    .DisplayColor = Drawing.Color.FromArgb(bgr.Item2, bgr.Item1, bgr.Item0),
+                    .MeanHSV = New OpenCvSharp.Scalar(teinte.Item0, teinte.Item1, teinte.Item2)}
+            End Using
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' Forme de l'objet cliqué : contour extérieur, contenant le point, des pixels dont chaque
+    ''' canal est à ColorTolerance au plus de la couleur mesurée. Nothing si aucun ne le contient.
+    ''' </summary>
+    Private Shared Function AnalyzeObjectShape(bmp As Drawing.Bitmap, pt As Point, couleur As Drawing.Color) As WarpObjectShapeSample
+        Dim contours As OpenCvSharp.Point()() = Nothing
+        Dim hierarchie As OpenCvSharp.HierarchyIndex() = Nothing
+        Using image As OpenCvSharp.Mat = OpenCvSharp.Extensions.BitmapConverter.ToMat(bmp), masque As New OpenCvSharp.Mat()
+            OpenCvSharp.Cv2.InRange(image, New OpenCvSharp.Scalar(couleur.B - ColorTolerance, couleur.G - ColorTolerance, couleur.R - ColorTolerance),
+                                    New OpenCvSharp.Scalar(couleur.B + ColorTolerance, couleur.G + ColorTolerance, couleur.R + ColorTolerance), masque)
+            OpenCvSharp.Cv2.FindContours(masque, contours, hierarchie, OpenCvSharp.RetrievalModes.External, OpenCvSharp.ContourApproximationModes.ApproxSimple)
+            ' External outlines never nest, so at most one contains the point; a die pip inside
+            ' the outline still counts as the die.
+            Dim contour As OpenCvSharp.Point() = contours.FirstOrDefault(Function(c) OpenCvSharp.Cv2.PointPolygonTest(c, New OpenCvSharp.Point2f(pt.X, pt.Y), False) >= 0)
+            If contour Is Nothing Then Return Nothing
+            Using plein As New OpenCvSharp.Mat(masque.Size(), OpenCvSharp.MatType.CV_8UC1, OpenCvSharp.Scalar.All(0)), distances As New OpenCvSharp.Mat()
+                ' Filled, so the marks drawn at a checker's centre leave no hole in it.
+                OpenCvSharp.Cv2.DrawContours(plein, {contour}, -1, OpenCvSharp.Scalar.All(255), -1)
+                OpenCvSharp.Cv2.DistanceTransform(plein, distances, OpenCvSharp.DistanceTypes.L2, OpenCvSharp.DistanceTransformMasks.Mask5)
+                Dim mini, maxi As Double
+                OpenCvSharp.Cv2.MinMaxLoc(distances, mini, maxi)
+                Dim boite As OpenCvSharp.Rect = OpenCvSharp.Cv2.BoundingRect(contour)
+                Return New WarpObjectShapeSample With {.Diameter = 2 * maxi, .Width = boite.Width, .Height = boite.Height, .Area = OpenCvSharp.Cv2.ContourArea(contour)}
+            End Using
+        End Using
+    End Function
+
+    ''' <summary>
     ''' Rafraîchit l'apparence des boutons d'étalonnage des couleurs du plateau.
     ''' Chaque bouton affiche la couleur étalonnée de son objet, si elle existe ;
     ''' sinon il reprend l'apparence par défaut (couleur de bouton et de texte natives).
