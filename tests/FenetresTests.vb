@@ -1,6 +1,6 @@
 Imports Femto
 
-' The Configuration window that frmMatch opens, and the update check at start.
+' The Configuration and New match windows that frmMatch opens, and the update check at start.
 Public Class FenetresTests
 
     <Fact>
@@ -23,6 +23,27 @@ Public Class FenetresTests
             ConfigurationFemto.Actuelle.Enregistrer()
             Langue.Appliquer("fr")
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub UnNomDeJoueurVideEstRefuse()
+        Dim boites As New List(Of String)
+        Using f As New frmNewMatch, minuterie As New Timer With {.Interval = 200}
+            f.Show()
+            f.Controls("txtBlanc").Text = ""
+            ' The refusal is a message box: note its title and close it.
+            AddHandler minuterie.Tick, Sub()
+                                           For Each boite In Application.OpenForms.Cast(Of Form)().Where(Function(x) x IsNot f).ToList()
+                                               boites.Add(boite.Text)
+                                               boite.Close()
+                                           Next
+                                       End Sub
+            minuterie.Start()
+            f.btnOK_Click(Nothing, EventArgs.Empty)
+            Assert.Equal({"Champ obligatoire"}, boites)
+            Assert.Same(f.Controls("txtBlanc"), f.ActiveControl)
+            Assert.Equal(DialogResult.None, f.DialogResult)
+        End Using
     End Sub
 
     <Fact>
