@@ -57,8 +57,10 @@ Public Module PhotosPlateau
         SyncLock _verrou
             If _openCvPret OrElse Environment.OSVersion.Platform <> PlatformID.Unix Then Return
             _openCvPret = True
-            ' GDI+ first, so that it binds the system libjpeg; then OpenCV with RTLD_NOW |
-            ' RTLD_DEEPBIND, so that it binds its own.
+            ' WinForms first (Mono's opens GTK 2; GTK 3, which OpenCV brings, loaded before it aborts
+            ' the process), then GDI+, so that it binds the system libjpeg; then OpenCV with
+            ' RTLD_NOW | RTLD_DEEPBIND, so that it binds its own.
+            Application.DoEvents()
             Using New Bitmap(1, 1)
             End Using
             dlopen(Path.Combine(Path.GetDirectoryName(GetType(WarpEngine).Assembly.Location), "libOpenCvSharpExtern.so"), 2 Or 8)
