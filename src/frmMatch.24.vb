@@ -341,6 +341,62 @@ Partial Public Class frmMatch
         _iconeDiffere = New IconeDiffereLstMoves(lvMoves, Function() _differe, 2, 3)
     End Sub
 
+    ' Info-bulle de la liste des coups : libellé discret du différé.
+    Private _infobulleDiffere As ToolTip
+
+    ''' <summary>
+    ''' Met à jour l'affichage du différé : icônes des coups dans lvMoves, photo d'un coup
+    ''' différé retirée du plateau hors consultation, et libellé discret du différé (§5.14) en
+    ''' info-bulle de la liste des coups.
+    ''' </summary>
+    Private Sub RafraichirAffichageDiffere()
+        If _iconeDiffere IsNot Nothing Then _iconeDiffere.Rafraichir()
+        If Not _inspecting Then MasquerPhotoSurPlateau()
+        Dim texte = ""
+        If _differe IsNot Nothing AndAlso _differe.NombreCoupsDifferes > 0 Then
+            texte = _differe.LigneStatistiques() & If(_recalageAuDecrochageImminent, " ; recalage du plateau imminent", "") &
+                If(_erreursMemorisationDiffere > 0, $" ; {_erreursMemorisationDiffere} coup(s) non mémorisé(s), dernière erreur : {_derniereErreurMemorisationDiffere}", "")
+        End If
+        If _infobulleDiffere Is Nothing Then _infobulleDiffere = New ToolTip()
+        _infobulleDiffere.SetToolTip(lvMoves, texte)
+    End Sub
+
+    ''' <summary>
+    ''' Retire du plateau la photo d'un coup différé ; le panneau libère son image.
+    ''' </summary>
+    Private Sub MasquerPhotoSurPlateau()
+        boardPanel.PhotoPlateau = Nothing
+    End Sub
+
+    ''' <summary>
+    ''' Clic sur la cellule d'un coup différé encore « ???? » : sa photo est montrée sur le
+    ''' plateau, chaque moitié du warp sur sa moitié du plateau (cadres de zones du profil), en
+    ''' mode consultation. Vrai si le clic est ainsi traité ; sinon la photo est retirée.
+    ''' </summary>
+    Private Function InspecterPhotoDiffere(itemIndex As Integer, isWhiteColumn As Boolean) As Boolean
+        Dim image As Bitmap = Nothing
+        Dim coup As CoupDiffere = Nothing
+        If _differe IsNot Nothing AndAlso _differe.EstCoupDiffere(itemIndex, isWhiteColumn) Then
+            coup = _differe.CoupParCellule(itemIndex, isWhiteColumn)
+            If coup.Etat = EtatDiffere.ARetraiter Then image = _differe.ChargerPhoto(coup.FichierPhoto)
+        End If
+        ' A move read live, reprocessed, or without a photo is looked at through its XGID.
+        If image Is Nothing Then
+            MasquerPhotoSurPlateau()
+            Return False
+        End If
+        If Not _inspecting Then EntrerModeInspection()
+        ' Frames 0 and 1 are the warp's left half, 2 and 3 its right half.
+        Dim moitie = Function(a As Integer, b As Integer) Rectangle.Round(RectangleF.Union(_warpCalibration.CadreZone(a), _warpCalibration.CadreZone(b)))
+        boardPanel.PhotoPlateau = New PhotoPlateauLive With {.Image = image, .SourceGauche = moitie(0, 1), .SourceDroite = moitie(2, 3)}
+        _inspectedItemIndex = itemIndex
+        _inspectedIsWhiteColumn = isWhiteColumn
+        RefreshStatus(Traduction.Tr("frmMatch.etat.PhotoCoupDiffere", "Photo du coup différé de {0} (ligne {1}) — cliquez à nouveau sur cette ligne pour revenir à la position actuelle.",
+            NomJoueurCouleur(JoueurDepuisCouleurInterne(coup.JoueurAuTrait)), (itemIndex + 1).ToString()))
+        Return True
+    End Function
+
+
     ''' <summary>
     ''' Ouvre le différe pour un nouveau match. Les mémoires de mouvement (les
     ''' detections juste avant un coup) et les erreurs de memorisation sont remises a zero.

@@ -467,4 +467,119 @@ Partial Public Class frmMatch
         End Try
     End Sub
 
+    ''' <summary>Inscrit en différé le coup que l'analyse n'a pas compris : « ???? » dans la
+    ''' notation, précédé des dés lus, et dans le différé avec sa photo et les détections de la
+    ''' photo. Au décrochage, la période s'ouvre d'abord (position et notation d'avant le coup,
+    ''' photo de départ), puis le plateau est recalé sur la photo quand c'est possible.</summary>
+    Private Sub InscrireCoupDiffere(warpFileName As String, couleurJoueur As Integer, desAffiches As List(Of Integer),
+            xgidAvant As String, message As String, enDiffereAuDepart As Boolean, resultat As ResultatEtatApplicatif)
+        If _differe Is Nothing OrElse (couleurJoueur <> 1 AndAlso couleurJoueur <> 2) Then Return
+        Dim joueur = JoueurDepuisCouleurInterne(couleurJoueur)
+        Dim decrochage = Not _differe.EnDiffere
+        If decrochage Then
+            ' La notation d'avant le coup sert au rattrapage.
+            _notationAvantDecrochage = _notationAvantDernierCoup
+            _differe.Decrocher(xgidAvant)
+            EnregistrerPhotoDepartPeriode(warpFileName, couleurJoueur)
+        End If
+        ' Only dice 1 to 6 are kept, higher first: [3, 5] gives "53", written as "53: ????".
+        Dim desLus = String.Join("", If(desAffiches, New List(Of Integer)).Where(Function(d) d >= 1 AndAlso d <= 6).OrderByDescending(Function(d) d))
+        _moveManager.SetCurrentPlayer(joueur)
+        _currentTurnDice = desLus
+        _currentTurnMoves.Clear()
+        _currentTurnMoves.Add("????")
+        SaveTurn()
+        _moveManager.EndTurn()
+        If lvMoves.Items.Count = 0 Then Return
+        ' The move just saved is on the last row, in its player's column.
+        Dim ligne = lvMoves.Items(lvMoves.Items.Count - 1)
+        Dim numero As Integer
+        Integer.TryParse(ligne.Text, numero)
+        Dim texte = If(message, "")
+        Dim raison = If(texte.StartsWith("Aucun déplacement vu", StringComparison.Ordinal), RaisonDiffere.AucunDeplacementVu,
+            If(enDiffereAuDepart, RaisonDiffere.PendantDiffere,
+            If(texte.StartsWith("Dés illisibles", StringComparison.Ordinal), RaisonDiffere.DesIllisibles,
+            If(resultat Is Nothing OrElse resultat.DetecteClair Is Nothing, RaisonDiffere.PositionIllisible, RaisonDiffere.AucunCoupLegal))))
+        Dim coup As New CoupDiffere With {
+            .IndexLigne = ligne.Index, .NumeroManche = _match.CurrentGame, .NumeroCoup = numero,
+            .JoueurAuTrait = couleurJoueur, .ColonneBlanc = (joueur = PlayerColor.White), .Raison = raison,
+            .MessageAnalyse = texte, .DesLus = desLus,
+            .ValeurVideau = boardPanel.CubeValue, .ProprietaireVideau = If(boardPanel.CubeOwner, ""),
+            .PenduleBlancMs = CLng(_tempsBlanc.TotalMilliseconds), .PenduleNoirMs = CLng(_tempsNoir.TotalMilliseconds)}
+        Try
+            _differe.AjouterCoup(coup, warpFileName)
+            ' Les détections de la photo contrôlent, au retraitement, le départ de la période et la saisie.
+            If resultat IsNot Nothing AndAlso resultat.DetecteClair IsNot Nothing AndAlso coup.FichierPhoto <> "" Then
+                _detectionsCoupsDifferes(coup.FichierPhoto) = (resultat.DetecteClair, resultat.DetecteFonce, resultat.Inconnus, resultat.MasqueInconnus)
+            End If
+        Catch ex As Exception
+            _erreursMemorisationDiffere += 1
+            _derniereErreurMemorisationDiffere = ex.Message
+        End Try
+        _dernierWarpDiffere = warpFileName
+        JournaliserEvenement($"Coup de {NomJoueurCouleur(joueur)} inscrit en différé « {desLus}: ???? » ({raison}{If(decrochage, ", décrochage", "")}) : {texte}")
+        RafraichirAffichageDiffere()
+        ' Au décrochage, le plateau est recalé sur la photo dès que la caméra est libre.
+        If decrochage AndAlso RecalageAuDecrochagePossible() Then
+            _recalageAuDecrochageImminent = True
+            RafraichirAffichageDiffere()
+            LancerRecalageApresDecrochage(warpFileName, couleurJoueur)
+        End If
+    End Sub
+
+    ''' <summary>Pendant un différé, un coup où aucun déplacement n'est vu ne bloque pas la
+    ''' partie : il est inscrit en différé, et le faisceau avancé par l'analyse est gardé pour
+    ''' le coup suivant. Hors différé, rien n'est fait (False) : le joueur doit jouer.</summary>
+    Private Function DiffererAucunDeplacementVu(warpFileName As String, couleurJoueur As Integer, desEffectifs As List(Of Integer),
+            xgidAvant As String, message As String, enDiffere As Boolean, resultat As ResultatEtatApplicatif) As Boolean
+        If Not enDiffere OrElse Not DiffereEnCours() Then Return False
+        InscrireCoupDiffere(warpFileName, couleurJoueur, desEffectifs, xgidAvant, message, enDiffere, resultat)
+        If resultat IsNot Nothing AndAlso resultat.FaisceauSuivant IsNot Nothing Then
+            _faisceau = resultat.FaisceauSuivant
+            ProposerCoupsDuFaisceau(resultat.FaisceauSuivant, True)
+        End If
+        Return True
+    End Function
+
+    ''' <summary>Rattrapage conclu : les coups retrouvés sont déjà réinscrits dans la notation
+    ''' (RattraperCoupsDifferes) ; la période rattrapée quitte le différé, photos comprises, et
+    ''' le direct reprend.</summary>
+    Private Sub TerminerRattrapage()
+        Dim nombre = If(_differe.PeriodeEnCours Is Nothing, 0, _differe.PeriodeEnCours.Coups.Count)
+        Try
+            _differe.AbandonnerPeriodeRattrapee()
+        Catch ex As Exception
+        End Try
+        JournaliserEvenement($"Rattrapage : {nombre} coup(s) en différé retrouvé(s) par les coups légaux et inscrit(s), retour au direct.")
+        _notationAvantDecrochage = Nothing
+        _instantaneDiffere = Nothing
+        OublierIndicesPhoto()
+        RafraichirAffichageDiffere()
+    End Sub
+
+    ''' <summary>Réancrage conclu : la période est resynchronisée sur la position sûre d'avant
+    ''' le coup courant (RattraperCoupsDifferes) ; ses coups restent « ???? » pour le
+    ''' retraitement.</summary>
+    Private Sub TerminerReancrage(warpFileName As String)
+        JournaliserEvenement($"Réancrage : retour au direct, coup(s) « ???? » gardé(s) pour le retraitement ({_raisonSansRattrapage}).")
+        TerminerSuiviHypothese(warpFileName, _xgidDepartRattrapage)
+    End Sub
+
+    ''' <summary>L'hypothèse suivie pendant le différé est confirmée : la période est
+    ''' resynchronisée sur la position d'avant le coup courant, avec la photo de ce coup ; ses
+    ''' coups restent « ???? » pour le retraitement et le direct reprend.</summary>
+    Private Sub TerminerSuiviHypothese(warpFileName As String, xgidAvant As String)
+        If Not DiffereEnCours() Then Return
+        Try
+            Using photo = LireWarp(warpFileName)
+                _differe.Resynchroniser(xgidAvant, photo)
+            End Using
+        Catch ex As Exception
+        End Try
+        _notationAvantDecrochage = Nothing
+        _instantaneDiffere = Nothing
+        OublierIndicesPhoto()
+        RafraichirAffichageDiffere()
+    End Sub
+
 End Class
