@@ -346,6 +346,29 @@ Partial Public Class frmMatch
         _menuCorrectionCoup.Show(lvMoves, e.Location)
     End Sub
 
+    ''' <summary>Vrai si la cellule porte un coup du différé encore à retraiter : « Recaler
+    ''' maintenant » le propose alors à la place de la correction.</summary>
+    Private Function CelluleRecalable(ligne As ListViewItem, blanc As Boolean) As Boolean
+        If _differe Is Nothing OrElse ligne Is Nothing Then Return False
+        Dim coup As CoupDiffere = _differe.CoupParCellule(ligne.Index, blanc)
+        Return coup IsNot Nothing AndAlso coup.Etat = EtatDiffere.ARetraiter
+    End Function
+
+    ''' <summary>« Recaler maintenant » : les coups « ???? » du différé sont retraités tout de suite,
+    ''' pendule arrêtée ; TerminerRetraitement passe la main à TerminerRecalageEnCoursDeMatch.</summary>
+    Private Sub LancerRecalageEnCoursDeMatch()
+        If RetraitementEnCours Then Return
+        _penduleAvantRecalage = tmrClock.Enabled
+        tmrClock.Stop()
+        _recalageEnCoursDeMatch = True
+        ' The follow-up refreshes the deferred display once the processing has ended.
+        If Not LancerRetraitementFinDeMatch(AddressOf RafraichirAffichageDiffere) Then
+            _recalageEnCoursDeMatch = False
+            If _penduleAvantRecalage Then tmrClock.Start()
+            _penduleAvantRecalage = False
+        End If
+    End Sub
+
     ''' <summary>Coup mémorisé (avec son analyse) affiché dans la cellule de <paramref name="ligne"/> et
     ''' de la colonne <paramref name="blanc"/> : d'abord par la ligne qui lui est attachée, sinon par le
     ''' numéro de coup et la manche de la ligne, qui lui est alors rattachée. <c>Nothing</c> si aucun.</summary>

@@ -530,4 +530,111 @@ Partial Public Class frmMatch
             .Ligne = ligne}
     End Function
 
+    ''' <summary>Valide le coup retraité joué sur le plateau de correction : la saisie est
+    ''' d'abord confrontée à la photo du coup, puis inscrite (cellule, .mat, XGID), le coup est
+    ''' marqué retraité ; le dernier coup d'une période est confronté à la position de la
+    ''' resynchronisation, un coup qui sort la 15e dame termine la manche ; puis coup suivant.</summary>
+    Private Sub ValiderCoupRetraitement()
+        Dim coup = _coupDiffereRetraite
+        Dim memorise = _coupMemoriseRetraite
+        If coup Is Nothing OrElse memorise Is Nothing Then Return
+        Dim etatApres = EtatDuPlateauCorrection()
+        Dim fort = Math.Max(_de1Correction, _de2Correction)
+        Dim faible = Math.Min(_de1Correction, _de2Correction)
+        Dim jeu As New JeuCandidat With {.Etat = etatApres, .Coups = New List(Of CoupApplicatif)(_jeuEnCorrection), .De1 = fort, .De2 = faible}
+        ' Un jeu qui explique mieux la photo du coup est signalé avant d'inscrire la saisie.
+        Dim detection As (Integer(), Integer(), Integer(), Integer()) = Nothing
+        If coup.FichierPhoto <> "" AndAlso _detectionsCoupsDifferes.TryGetValue(coup.FichierPhoto, detection) Then
+            Dim ecart = EcartVisible(etatApres, detection.Item1, detection.Item2, coup.JoueurAuTrait, Nothing, detection.Item3, detection.Item4, False)
+            Dim mieux = MeilleurJeuQueSaisi(_etatAvantRetraite, coup.JoueurAuTrait, ecart, detection)
+            If mieux IsNot Nothing Then
+                Dim boutons As New Dictionary(Of String, DialogResult)
+                boutons.Add(Traduction.Tr("retraitement.btnRecommencer", "Recommencer la saisie"), DialogResult.Retry)
+                boutons.Add(Traduction.Tr("retraitement.btnSaisirQuandMeme", "Saisir quand même"), DialogResult.No)
+                If ChoixRetraitement(Traduction.Tr("retraitement.msgMeilleurJeu", "La saisie laisse {0} écart(s) avec la photo du coup ; ce jeu l'explique mieux : {1}.", ecart.ToString(), mieux),
+                        Traduction.Tr("retraitement.titre", "Retraitement du différé"), boutons) = DialogResult.Retry Then
+                    RecommencerCoupCorrection()
+                    Return
+                End If
+            End If
+        End If
+        Dim nouveau = TexteJeuDirect(jeu, coup.JoueurAuTrait)
+        TerminerCorrectionCoupSouris()
+        ReecrireCelluleRetraitement(memorise, coup.NumeroManche, nouveau)
+        Dim xgidApres As String = ""
+        Try
+            ' The board shows each position before its XGID is read.
+            Dim positionAvant = PositionXgidDeEtat(_etatAvantRetraite)
+            AppliquerEtatAuPlateau(etatApres)
+            xgidApres = CaptureCurrentXGID(JoueurDepuisCouleurInterne(3 - coup.JoueurAuTrait))
+            Dim indiceXgid = If(memorise.Blanc, 6, 7)
+            If memorise.Ligne.SubItems.Count > indiceXgid Then memorise.Ligne.SubItems(indiceXgid).Text = xgidApres
+            ReecrireLignesXgidRetraitement(memorise.Numero, memorise.Blanc, coup.NumeroManche, nouveau, fort, faible, positionAvant, PositionDeXgid(xgidApres))
+        Catch ex As Exception
+        End Try
+        _differe.MarquerRetraite(coup, fort.ToString() & faible.ToString(), nouveau, xgidApres)
+        _dernierRetraite = (coup, etatApres)
+        RafraichirAffichageDiffere()
+        ' Contrôle de resynchronisation (§5.13) au dernier coup d'une période.
+        Dim periode = _differe.PeriodeDe(coup)
+        If periode IsNot Nothing AndAlso periode.Coups.LastOrDefault() Is coup AndAlso Not _differe.ControleResynchro(periode) Then
+            Dim attendu = EtatDepuisXgidRetraitement(periode.XgidResynchro)
+            If attendu IsNot Nothing Then
+                Dim boutons As New Dictionary(Of String, DialogResult)
+                boutons.Add(Traduction.Tr("retraitement.btnReprendrePeriode", "Reprendre la période"), DialogResult.Retry)
+                boutons.Add(Traduction.Tr("retraitement.btnGarderPeriode", "Garder la saisie"), DialogResult.No)
+                If ChoixRetraitement(Traduction.Tr("retraitement.msgResynchro", "Les coups retraités de la période {0} ne mènent pas à la position où le direct a repris ({1} écart(s)).{2}Un coup de la période est sans doute mal saisi.",
+                        periode.Numero.ToString(), EcartVisibleEntreEtats(etatApres, attendu).ToString(), vbCrLf),
+                        Traduction.Tr("retraitement.titre", "Retraitement du différé"), boutons) = DialogResult.Retry Then
+                    ReprendrePeriodeRetraitement(periode)
+                    Return
+                End If
+                RecalerCoupsDuDirectApresPeriode(coup, memorise, etatApres, attendu)
+            End If
+        End If
+        SignalerQuinziemeDameRetraitee(coup, etatApres, memorise, nouveau, fort, faible)
+        RetraiterCoupSuivant()
+    End Sub
+
+    ''' <summary>Coups proposés par le suivi pour ce coup différé (CoupsProposes : « source/
+    ''' destination » en numérotation interne, 25 barre, 0 sortie, séparés par des espaces),
+    ''' s'ils s'appliquent à la position de départ retenue ; Nothing sinon.</summary>
+    Private Function CoupProposeApplicable(coup As CoupDiffere, etatAvant As EtatJeu) As List(Of CoupApplicatif)
+        If coup Is Nothing OrElse etatAvant Is Nothing OrElse If(coup.DesProposes, "").Length <> 2 Then Return Nothing
+        ' La proposition n'a été calculée que depuis cette position.
+        If coup.CleAvantProposee <> etatAvant.Cle() Then Return Nothing
+        Dim coups As New List(Of CoupApplicatif)
+        For Each jeton In If(coup.CoupsProposes, "").Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
+            Dim m = Regex.Match(jeton, "^(\d+)/(\d+)")
+            If Not m.Success Then Return Nothing
+            coups.Add(New CoupApplicatif With {.Source = CInt(m.Groups(1).Value), .Destination = CInt(m.Groups(2).Value)})
+        Next
+        Return coups
+    End Function
+
+    ''' <summary>Proposition du suivi assez sûre pour être jouée d'office : photo expliquée à
+    ''' une dame près, jet lu d'accord, un seul jeu et pas de chemin proche, photo suivante
+    ''' expliquée elle aussi (critère D du banc).</summary>
+    Private Function PropositionSure(coup As CoupDiffere) As Boolean
+        Return coup.EcartPhotoPropose >= 0 AndAlso coup.EcartPhotoPropose <= 1 AndAlso coup.PenaliteDesPropose = 0 AndAlso
+            Not coup.PlusieursJeuxPropose AndAlso coup.EcartPhotoSuivantePropose >= 0 AndAlso coup.EcartPhotoSuivantePropose <= 1 AndAlso
+            Not coup.CheminsProchesPropose
+    End Function
+
+    ''' <summary>Joue les coups proposés sur le plateau de correction ; vrai s'ils y mènent à la
+    ''' position proposée, sinon le coup est recommencé.</summary>
+    Private Function JouerCoupPropose(coup As CoupDiffere, propose As List(Of CoupApplicatif)) As Boolean
+        For Each c In propose
+            If Not JouerVersCorrection(c.Source, c.Destination) Then
+                RecommencerCoupCorrection()
+                Return False
+            End If
+        Next
+        If EtatDuPlateauCorrection().Cle() <> coup.CleApresProposee Then
+            RecommencerCoupCorrection()
+            Return False
+        End If
+        AfficherPlateauCorrection()
+        Return True
+    End Function
 End Class

@@ -388,6 +388,60 @@ Partial Public Class frmMatch
         suite?.Invoke()
     End Sub
 
+    ' Termine le retraitement lancé en cours de match (« Recaler maintenant ») : ferme les
+    ' photos ; si la période en cours est entièrement retraitée, le direct repart de la
+    ' position atteinte par son dernier coup (période resynchronisée), sinon le plateau
+    ' reprend sa position d'avant. La notation est sauvegardée, le différé reste ouvert pour
+    ' la suite du match (ni archivé ni vidé) et la pendule repart si elle tournait.
+    Private Sub TerminerRecalageEnCoursDeMatch(complet As Boolean)
+        _recalageEnCoursDeMatch = False
+        _coupDiffereRetraite = Nothing
+        _coupMemoriseRetraite = Nothing
+        _fileRetraitement.Clear()
+        FermerPhotoRetraitement()
+        FermerPhotoDepartPeriode()
+        Dim periode = If(_differe Is Nothing, Nothing, _differe.PeriodeEnCours)
+        Dim dernier = If(periode Is Nothing, Nothing, periode.Coups.LastOrDefault())
+        Dim etatRecale = If(complet AndAlso dernier IsNot Nothing AndAlso dernier.Etat = EtatDiffere.Retraite, EtatDepuisXgidRetraitement(dernier.XgidApres), Nothing)
+        If etatRecale IsNot Nothing Then
+            ' The reached position becomes the reference the next photo is compared with.
+            _etatPrecedent = etatRecale.VersDictionnaire()
+            _barrePrecedente = (etatRecale.BarreClair, etatRecale.BarreFoncee)
+            _sortiesPrecedentes = (etatRecale.SortiesClair, etatRecale.SortiesFoncee)
+            _etatPrecedentSauvegarde = etatRecale.VersDictionnaire()
+            _barrePrecedenteSauvegarde = _barrePrecedente
+            _sortiesPrecedentesSauvegarde = _sortiesPrecedentes
+            AppliquerEtatAuPlateau(etatRecale)
+            _snapshotAvantCoup = _boardManager.CloneSnapshot()
+            Try
+                _differe.Resynchroniser(dernier.XgidApres, Nothing)
+            Catch ex As Exception
+            End Try
+            _notationAvantDecrochage = Nothing
+            _instantaneDiffere = Nothing
+            OublierIndicesPhoto()
+        ElseIf _etatFinalAvantRetraitement IsNot Nothing Then
+            AppliquerEtatAuPlateau(_etatFinalAvantRetraitement)
+        End If
+        _etatFinalAvantRetraitement = Nothing
+        Try
+            WriteGameFile()
+        Catch ex As Exception
+        End Try
+        RefreshBoardUI()
+        Dim reste = If(_differe Is Nothing, 0, _differe.NombreARetraiter)
+        RefreshStatus(If(etatRecale IsNot Nothing,
+                Traduction.Tr("retraitement.etat.Recale", "Recalage terminé : le direct repart de la position retrouvée."),
+                If(reste = 0,
+                Traduction.Tr("retraitement.etat.Termine", "Retraitement terminé : tous les coups sont inscrits."),
+                Traduction.Tr("retraitement.etat.Interrompu", "Retraitement interrompu : {0} coup(s) restent « ???? ».", reste.ToString()))))
+        If _penduleAvantRecalage Then tmrClock.Start()
+        _penduleAvantRecalage = False
+        Dim suite = _suiteRetraitement
+        _suiteRetraitement = Nothing
+        suite?.Invoke()
+    End Sub
+
 #End Region
 
 #Region "Retraitement — renvoi d'un coup déjà entré"
