@@ -120,6 +120,12 @@ Partial Public Class frmMatch
         End Try
     End Function
 
+    ''' <summary>Retient la position recalée, que reprend le XGID « avant le coup » du prochain
+    ''' coup inscrit (AvantCoupXgidApresRecalage).</summary>
+    Private Sub NoterPositionRecaleePourXgid(xgid As String)
+        _positionXgidRecalee = PositionDeXgid(xgid)
+    End Sub
+
     Private Sub EcrireFichierXgidCoups()
         If String.IsNullOrEmpty(_saveFileName) Then Return
         Try

@@ -564,6 +564,17 @@ Partial Public Class frmMatch
 
     End Sub
 
+    ''' <summary>État porté par le délégué de l'abandon : la pendule, arrêtée le temps de la
+    ''' confirmation, repart si l'abandon n'a pas lieu et si elle tournait.</summary>
+    Private NotInheritable Class EventStates
+        Public Formulaire As frmMatch
+        Public PenduleEnMarche As Boolean
+
+        Public Sub ReprendrePartie()
+            If PenduleEnMarche Then Formulaire.tmrClock.Start()
+        End Sub
+    End Class
+
     ''' <summary>Calcule la valeur d'une fin de manche pour @gagnant selon l'état du plateau, et sa nature</summary>
     ''' <param name="gagnant">Joueur qui gagne la manche</param>
     ''' <returns>Le nombre de points de la victoire et sa nature sous forme de chaîne de caractères</returns>
