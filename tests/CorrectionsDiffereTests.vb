@@ -135,6 +135,8 @@ Public Class CorrectionsDiffereTests
 
         Assert.Equal(1, differe.NombreARetraiter)
         Assert.True(CBool(Champ(_f, "CorrectionCoupEnCours")))
+        ' « Annuler » stops the reprocessing and closes its photo windows.
+        Appeler(_f, "InterrompreRetraitement")
     End Sub
 
 End Class

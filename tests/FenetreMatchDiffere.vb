@@ -5,9 +5,13 @@
 Imports System.Reflection
 Imports Femto
 
+' The window's set-up configures program-wide state (ModuleCapture's camera, WinForms on its
+' thread), so test classes run one after the other.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 Public Module FenetreMatchDiffere
 
-    Private Const Prives As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public
+    Private Const Prives As BindingFlags = BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.NonPublic Or BindingFlags.Public
 
     ' A window with a new manual match (start position, no clock); the .mat goes to dossier.
     Public Function NouveauMatch(dossier As String) As frmMatch
