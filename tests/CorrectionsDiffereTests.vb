@@ -1,7 +1,8 @@
 Imports Femto
 Imports Femto.BackgammonTypes
 
-' Corrections (job 9) and deferred moves (job 11) in the main window, behind the licence check.
+' Corrections (job 9), deferred moves (job 11) and recalage (job 12) in the main window, behind the
+' licence check.
 ' Black plays first from the start position; its right move is 53: 13/8 13/10.
 Public Class CorrectionsDiffereTests
     Implements IDisposable
@@ -137,6 +138,27 @@ Public Class CorrectionsDiffereTests
         Assert.True(CBool(Champ(_f, "CorrectionCoupEnCours")))
         ' « Annuler » stops the reprocessing and closes its photo windows.
         Appeler(_f, "InterrompreRetraitement")
+    End Sub
+    ' Job 12: in automatic mode the décrochage re-anchors the board on the move's photo at once;
+    ' the move found there with the dice read replaces « ???? » and live play goes on.
+    <Fact>
+    Public Sub AuDecrochageLePlateauEstRecaleSurLaPhotoDuCoup()
+        ' The calibration profile of the drawn photos, loaded as after a calibration.
+        Dim profil = Path.Combine(_dossier, "profil.json")
+        PhotosPlateau.ProfilPourPhoto().SaveModel(profil)
+        DirectCast(Champ(_f, "_warpCalibration"), WarpCalibration).LoadModel(profil)
+        Fixer(_f, "_modeAutomatique", True)
+        Dim differe = MettreLeCoupNoirEnDiffere()
+        ' The recalage waits for the camera, then reads the photo, on the window's message loop.
+        Dim limite = DateTime.Now.AddSeconds(30)
+        While CelluleNoire().Text.Contains("????") AndAlso DateTime.Now < limite
+            Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        End While
+
+        Assert.Equal("53: 13/8 13/10", CelluleNoire().Text)
+        Assert.Contains("  1) " & Space(38) & "53: 13/8 13/10", Mat())
+        Assert.False(differe.EnDiffere)
     End Sub
 
 End Class
