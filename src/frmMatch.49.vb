@@ -596,18 +596,18 @@ Partial Public Class frmMatch
         RetraiterCoupSuivant()
     End Sub
 
-    ''' <summary>Coups proposés par le suivi pour ce coup différé (CoupsProposes : « source/
-    ''' destination » en numérotation interne, 25 barre, 0 sortie, séparés par des espaces),
-    ''' s'ils s'appliquent à la position de départ retenue ; Nothing sinon.</summary>
+    ''' <summary>Coups proposés par le suivi pour ce coup différé (CoupsProposes, écrit par
+    ''' CoderCoupsProposes : « source/destination/dé », 25 barre, 0 sortie), s'ils s'appliquent
+    ''' à la position de départ retenue ; Nothing sinon.</summary>
     Private Function CoupProposeApplicable(coup As CoupDiffere, etatAvant As EtatJeu) As List(Of CoupApplicatif)
         If coup Is Nothing OrElse etatAvant Is Nothing OrElse If(coup.DesProposes, "").Length <> 2 Then Return Nothing
         ' La proposition n'a été calculée que depuis cette position.
         If coup.CleAvantProposee <> etatAvant.Cle() Then Return Nothing
         Dim coups As New List(Of CoupApplicatif)
         For Each jeton In If(coup.CoupsProposes, "").Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
-            Dim m = Regex.Match(jeton, "^(\d+)/(\d+)")
+            Dim m = Regex.Match(jeton, "^(\d+)/(\d+)/(\d)")
             If Not m.Success Then Return Nothing
-            coups.Add(New CoupApplicatif With {.Source = CInt(m.Groups(1).Value), .Destination = CInt(m.Groups(2).Value)})
+            coups.Add(New CoupApplicatif With {.Source = CInt(m.Groups(1).Value), .Destination = CInt(m.Groups(2).Value), .De = CInt(m.Groups(3).Value)})
         Next
         Return coups
     End Function
@@ -625,7 +625,7 @@ Partial Public Class frmMatch
     ''' position proposée, sinon le coup est recommencé.</summary>
     Private Function JouerCoupPropose(coup As CoupDiffere, propose As List(Of CoupApplicatif)) As Boolean
         For Each c In propose
-            If Not JouerVersCorrection(c.Source, c.Destination) Then
+            If Not JouerDeCorrection(c.Source, c.De) Then
                 RecommencerCoupCorrection()
                 Return False
             End If
@@ -637,4 +637,5 @@ Partial Public Class frmMatch
         AfficherPlateauCorrection()
         Return True
     End Function
+
 End Class
