@@ -146,6 +146,12 @@ Partial Public Class frmMatch
         End Try
     End Sub
 
+    ' Adresses e-mail de la feuille de match, pour l'envoi du .mat aux joueurs.
+    Private Sub MemoriserEmailsJoueurs(emailBlanc As String, emailNoir As String)
+        _emailBlanc = If(emailBlanc, "").Trim()
+        _emailNoir = If(emailNoir, "").Trim()
+    End Sub
+
     Private Async Sub StartNewMatch(Optional depart As DepartXgid = Nothing)
         ' Any position correction in progress is cancelled before the licence check and the
         ' dialog.

@@ -20,6 +20,7 @@ Public Class WarpCalibration
     Public Const CameraIpWebcamUrlParDefaut As String = "http://192.168."
     Public Property CameraIpWebcamUrl As String
     Public Property CheminExecutableXG As String
+    Public Property AdresseScriptEnvoiMat As String
     Public Const NomCouleurClaireParDefaut As String = "Blanc"
     Public Const NomCouleurFonceeParDefaut As String = "Noir"
     Public Property NomCouleurClaire As String
@@ -935,6 +936,7 @@ Public Class WarpCalibration
         DateModification = Date.Now
         CameraIpWebcamUrl = CameraIpWebcamUrlParDefaut
         CheminExecutableXG = ""
+        AdresseScriptEnvoiMat = LicenceConfig.AdresseEnvoiMat
         NomCouleurClaire = NomCouleurClaireParDefaut
         NomCouleurFoncee = NomCouleurFonceeParDefaut
         WarpWidth = LargeurWarpMinimale

@@ -333,6 +333,20 @@ Partial Public Class frmMatch
         End Try
     End Function
 
+    Private Sub EnregistrerMatDepuisEditeur(sender As Object, e As EventArgs)
+        EnregistrerMatEdite(True)
+    End Sub
+
+    Private Sub RechargerMatDansEditeur(sender As Object, e As EventArgs)
+        ' The file on disk replaces the text, unsaved edits included.
+        ChargerMatDansEditeur(_fichierMatEdite)
+    End Sub
+
+    Private Sub EnregistrerEtOuvrirMatDansXG(sender As Object, e As EventArgs)
+        ' XG opens the saved file only: a failed save opens nothing.
+        If EnregistrerMatEdite(True) Then OuvrirMatDansXG()
+    End Sub
+
     Private Sub AfficherFenetreEditeurMat(fichier As String)
         If _fenetreEditeurMat Is Nothing OrElse _fenetreEditeurMat.IsDisposed Then
             _editeurMat = Nothing
@@ -364,6 +378,12 @@ Partial Public Class frmMatch
         If Not _fenetreEditeurMat.Visible Then _fenetreEditeurMat.Show(Me)
         _fenetreEditeurMat.Activate()
         _editeurMat.Focus()
+    End Sub
+
+    Private Sub FenetreEditeurMatFermee(sender As Object, e As FormClosedEventArgs)
+        ' A closed window is disposed: the next opening builds a new window and a new editor.
+        _fenetreEditeurMat = Nothing
+        _editeurMat = Nothing
     End Sub
 
     Private Sub AjusterTailleFenetreEditeurMat(zone As Rectangle)

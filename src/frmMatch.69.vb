@@ -14,6 +14,33 @@ Partial Public Class frmMatch
     ' Envoi du fichier .mat du match par e-mail (la licence de ce PC est l'identité).
     ' ==========================================================
 
+    ' Adresses e-mail des joueurs saisies dans la feuille de match, Blanc d'abord.
+    Private Function AdressesEnvoiMat() As List(Of String)
+        ' Blank addresses are left out, and one address given for both players is kept once.
+        Return {_emailBlanc, _emailNoir}.Where(Function(a) Not String.IsNullOrWhiteSpace(a)).Select(Function(a) a.Trim()).Distinct(StringComparer.OrdinalIgnoreCase).ToList()
+    End Function
+
+    ' Adresse du script d'envoi du site de licence, réglée dans le profil ("" : pas d'envoi).
+    Private Function AdresseScriptEnvoiMat() As String
+        Return If(_warpCalibration?.AdresseScriptEnvoiMat, "").Trim()
+    End Function
+
+    ' Bouton d'envoi de l'éditeur du .mat : le texte est enregistré, puis envoyé sans autre question.
+    Private Function BoutonEnvoiMat() As Button
+        ' With no sending script there is nothing to send to, so the editor shows no button.
+        If AdresseScriptEnvoiMat() = "" Then Return Nothing
+        Dim bouton As New Button With {.Text = Tr("frmMatch.mat.EnregistrerEnvoyer", "Enregistrer et envoyer aux joueurs"), .AutoSize = True}
+        AddHandler bouton.Click, Sub(sender As Object, e As EventArgs) EnvoyerMatEnCoursAuxJoueurs()
+        Return bouton
+    End Function
+
+    ' Fin de match sans éditeur : l'envoi du .mat est proposé aux joueurs qui ont donné une adresse.
+    Private Async Sub ProposerEnvoiMat()
+        ' Without a .mat on disk or an address on the match sheet nothing is offered.
+        If String.IsNullOrEmpty(_saveFileName) OrElse Not File.Exists(_saveFileName) OrElse AdressesEnvoiMat().Count = 0 Then Return
+        Await EnvoyerMatAuxJoueursAsync(Path.GetFullPath(_saveFileName), True)
+    End Sub
+
     ' Envoie le fichier .mat aux joueurs par e-mail (via le site + licence).
     Private Async Function EnvoyerMatAuxJoueursAsync(fichier As String, demanderConfirmation As Boolean) As Task
         ' Stops a second send from starting while a post is still being awaited. The repeated call
