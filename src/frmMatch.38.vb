@@ -361,6 +361,28 @@ Partial Public Class frmMatch
     End Function
 
     ''' <summary>
+    ''' At start: old archives beside the executable are copied to the archive root, the match folders
+    ''' are sorted, then the previous sessions' photos (warp_*.png at the top of the Warp folder; an
+    ''' archived match keeps its copies) are deleted. The subfolders (Dice, Decor, Verification,
+    ''' Matchs) stay. A file that cannot be deleted is left.
+    ''' </summary>
+    Private Shared Sub NettoyerDossierWarpAuDemarrage()
+        CopierAnciennesArchivesMatchs()
+        NettoyerArchivesMatchs(DossierRacineArchivesMatchs())
+        Try
+            Dim dossierWarp As String = Path.Combine(AppContext.BaseDirectory, "Warp")
+            If Not Directory.Exists(dossierWarp) Then Return
+            For Each fichier As String In Directory.GetFiles(dossierWarp, MotifPhotoCoupArchive)
+                Try
+                    File.Delete(fichier)
+                Catch
+                End Try
+            Next
+        Catch ex As Exception
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' Sorts each match folder in a fixed order. A short match last written before this session
     ''' began goes to the recycle bin. Any other folder with a recorded move is kept, and so is one
     ''' touched in the last 24 hours. Everything else goes to the recycle bin. The whole pass

@@ -17,6 +17,10 @@ Partial Public Class frmMatch
     Private Const FractionMinChangementPhotoAvantCoup As Double = 0.005
     
     <DllImport("user32.dll")>
+    Private Shared Function SetWindowsHookEx(idHook As Integer, lpfn As ProcCrochetClavier, hMod As IntPtr, dwThreadId As UInteger) As IntPtr
+    End Function
+
+    <DllImport("user32.dll")>
     Private Shared Function UnhookWindowsHookEx(hhk As IntPtr) As Boolean
     End Function
     
@@ -46,6 +50,10 @@ Partial Public Class frmMatch
     Private _ctrlEnfonce As Boolean
     Private _ctrlSeulEnCours As Boolean
     Private _crochetClavier As IntPtr
+    ' Kept in a field: Windows calls the procedure through this delegate, which must outlive the hook.
+    Private _procCrochetClavier As ProcCrochetClavier
+    ' user32 exists only on Windows; elsewhere (Mono) the key path uses the WinForms equivalents.
+    Private Shared ReadOnly User32Disponible As Boolean = Environment.OSVersion.Platform = PlatformID.Win32NT
     Private _touchesPenduleEnfoncees As HashSet(Of Integer)
     Private ReadOnly _chronoVerrou As Object
     Private _chronoTour As Stopwatch
@@ -124,6 +132,15 @@ Partial Public Class frmMatch
         Return scan = 1 OrElse scan = ScanMoinsPave
     End Function
 
+    Private Sub InstallerCrochetClavier()
+        ' Without user32 (Mono) there is no hook: the clocks are pressed with the mouse.
+        If _crochetClavier <> IntPtr.Zero OrElse Not User32Disponible Then Return
+        _procCrochetClavier = AddressOf CrochetClavierProc
+        ' Thread 0: a low-level hook sees the keys of the whole desktop, so the clocks answer even
+        ' when another window has the focus.
+        _crochetClavier = SetWindowsHookEx(WH_KEYBOARD_LL, _procCrochetClavier, Marshal.GetHINSTANCE(GetType(frmMatch).Module), 0UI)
+    End Sub
+
     Private Sub RetirerCrochetClavier()
         If _crochetClavier = IntPtr.Zero Then
             Return
@@ -185,7 +202,7 @@ Partial Public Class frmMatch
 
         ' Every event is passed on, including those that pressed a clock, so this hook never
         ' swallows keys.
-        Return CallNextHookEx(_crochetClavier, nCode, wParam, lParam)
+        Return If(User32Disponible, CallNextHookEx(_crochetClavier, nCode, wParam, lParam), IntPtr.Zero)
     End Function
 
     ''' <summary>
@@ -219,12 +236,12 @@ Partial Public Class frmMatch
     End Sub
 
     Private Function PauseClavierAutorisee() As Boolean
-        If Not IsHandleCreated OrElse IsDisposed OrElse Not _matchInitialized OrElse Not IsWindowEnabled(Handle) Then
+        If Not IsHandleCreated OrElse IsDisposed OrElse Not _matchInitialized OrElse Not If(User32Disponible, IsWindowEnabled(Handle), Enabled) Then
             Return False
         End If
 
         Dim processusPremierPlan As UInteger = 0UI
-        GetWindowThreadProcessId(GetForegroundWindow(), processusPremierPlan)
+        If User32Disponible Then GetWindowThreadProcessId(GetForegroundWindow(), processusPremierPlan)
         Dim applicationAuPremierPlan As Boolean = processusPremierPlan = CUInt(Process.GetCurrentProcess().Id)
         ' If the foreground window's process differs, an active form of this application still
         ' counts as foreground.
@@ -255,17 +272,18 @@ Partial Public Class frmMatch
     End Function
 
     Private Shared Function CtrlOuAltEnfoncee() As Boolean
+        If Not User32Disponible Then Return (Control.ModifierKeys And (Keys.Control Or Keys.Alt)) <> Keys.None
         Return (GetAsyncKeyState(VK_CONTROL) And &H8000) <> 0 OrElse
             (GetAsyncKeyState(VK_MENU) And &H8000) <> 0
     End Function
 
     Private Function PenduleClavierAutorisee(scan As Integer) As Boolean
-        If Not IsHandleCreated OrElse IsDisposed OrElse Not IsWindowEnabled(Handle) Then
+        If Not IsHandleCreated OrElse IsDisposed OrElse Not If(User32Disponible, IsWindowEnabled(Handle), Enabled) Then
             Return False
         End If
 
         Dim processusPremierPlan As UInteger = 0UI
-        GetWindowThreadProcessId(GetForegroundWindow(), processusPremierPlan)
+        If User32Disponible Then GetWindowThreadProcessId(GetForegroundWindow(), processusPremierPlan)
         Dim applicationAuPremierPlan As Boolean = processusPremierPlan = CUInt(Process.GetCurrentProcess().Id)
         If Not applicationAuPremierPlan AndAlso Form.ActiveForm IsNot Nothing Then
             applicationAuPremierPlan = True

@@ -68,6 +68,39 @@ Partial Public Class frmMatch
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Statistics of each player (index 0 White, 1 Black) for one game, or for the whole match when
+    ''' manche is 0, from the turns of the move list. A double counts its pips four times. The first
+    ''' turn of a game is its player's start; on the same row White's cell comes first.
+    ''' </summary>
+    Private Function CalculerStatistiques(ByVal manche As Integer) As StatistiquesJoueurs
+        Dim s As New StatistiquesJoueurs
+        Dim tours = ToursDepuisNotation()
+        TracerEcartStatistiques(tours)
+        tours = tours.Where(Function(t) manche = 0 OrElse t.Manche = manche).ToList
+        For Each groupe In tours.GroupBy(Function(t) t.Manche)
+            Dim premier = groupe.OrderBy(Function(t) t.Numero).ThenBy(Function(t) If(t.Blanc, 0, 1)).First
+            s.Demarrages(If(premier.Blanc, 0, 1)) += 1
+        Next
+        For Each t In tours
+            Dim j = If(t.Blanc, 0, 1)
+            s.Tours(j) += 1
+            If t.De1 = t.De2 Then s.Doubles(j) += 1
+            s.Pips(j) += If(t.De1 = t.De2, 4 * t.De1, t.De1 + t.De2)
+            If t.CannotMove Then s.CannotMove(j) += 1
+            If t.CoupIllegal Then s.CoupsIllegaux(j) += 1
+            ' The photo reading noted for the turn is compared with the roll of the list; a roll
+            ' drawn at random has no reading to compare.
+            Dim lus As Integer() = Nothing
+            If Not t.JetAuHasard AndAlso _lecturesDesTours.TryGetValue($"{t.Manche}|{t.Numero}|{If(t.Blanc, "B", "N")}", lus) Then
+                Dim ecart = EcartLectureDes(lus, t.De1, t.De2)
+                s.DesMalLus(j) += ecart.Absentes
+                s.DesNonLus(j) += ecart.Erreurs
+            End If
+        Next
+        Return s
+    End Function
+
     ' Construit le texte d'un bloc statistique (titre + ligne Score + lignes de tours).
     Private Function BlocStatistique(ByVal titre As String, ByVal s As StatistiquesJoueurs) As String
         Dim nomBlanc = NomJoueurAffiche(PlayerColor.White)
@@ -347,6 +380,7 @@ Partial Public Class frmMatch
         AjouterMenuCorrectionPosition()
         AjouterCorrectionCoup()
         AjouterMenuConfiguration()
+        InstallerMenuEnvoiMatchs()
         ' Menus are added before TraduireFenetre, so their items are already on the window when it
         ' is translated.
         Langue.TraduireFenetre(Me)
