@@ -1,0 +1,190 @@
+Imports System.IO.Compression
+Imports System.Runtime.InteropServices
+Imports System.Windows.Forms
+Imports Femto
+
+' The main window's end of a match and .mat editor (job 10), keyboard (job 7), match archives
+' (job 20), matches sent to the author (job 21) and the .mat sent to the players (job 22), each
+' from a match set up right after the licence check (FenetreMatchFin).
+<Collection("Fenêtre principale")>
+Public Class FinMatchTests
+
+    Private Shared Function Fichier(nom As String) As String
+        Dim dossier = Path.Combine(Path.GetTempPath(), "femto-fin")
+        Directory.CreateDirectory(dossier)
+        Return Path.Combine(dossier, nom)
+    End Function
+
+    Private Shared Function Bouton(fenetre As Control, texte As String) As Button
+        For Each enfant As Control In fenetre.Controls
+            If TypeOf enfant Is Button AndAlso enfant.Text = texte Then Return CType(enfant, Button)
+            Dim trouve = Bouton(enfant, texte)
+            If trouve IsNot Nothing Then Return trouve
+        Next
+        Return Nothing
+    End Function
+
+    <Fact>
+    Public Sub LaFinDuMatchRemplitLesStatistiquesEtEcritLeResultatDansLeMat()
+        Dim f = Ouvrir()
+        Try
+            NouveauMatch(f, Fichier("fin.mat"))
+            Using r As New Repondeur(Function(fenetre, texte) DialogResult.OK)
+                ' Opening roll 5 (White) and 3 (Black): White plays 8/3 6/3 on the board and
+                ' validates; Black resigns.
+                Appeler(f, "TaperDeManuel", 5)
+                Appeler(f, "TaperDeManuel", 3)
+                Appeler(f, "BoardPanel_PointClicked", Nothing, New PointClickedEventArgs(3))
+                Appeler(f, "BoardPanel_PointClicked", Nothing, New PointClickedEventArgs(3))
+                Appeler(f, "BoardPanel_DiceClicked", Nothing, EventArgs.Empty)
+                Appeler(f, "btnAbandon_Click", Nothing, EventArgs.Empty)
+                Assert.True(Attendre(Function() Lire(f, "_editeurMat") IsNot Nothing), String.Join(" | ", r.Textes))
+            End Using
+            Dim mat = File.ReadAllText(CStr(Lire(f, "_saveFileName")))
+            ' Resigning with checkers in the winner's home board gives a backgammon.
+            Assert.Contains("Wins 3 point and the match", mat)
+            Dim grille As DataGridView = Lire(f, "_grilleStatistiques")
+            Dim ligne = Function(libelle As String) grille.Rows.Cast(Of DataGridViewRow)().Single(Function(l) CStr(l.Cells(0).Value) = libelle)
+            Assert.Equal({1, 1}, {CInt(ligne("Coups joués").Cells(1).Value), CInt(ligne("Coups joués").Cells(2).Value)})
+            Assert.Equal({1, 0}, {CInt(ligne("Démarrages").Cells(1).Value), CInt(ligne("Démarrages").Cells(2).Value)})
+            Assert.Equal(8, CInt(ligne("Pips tirés").Cells(1).Value))
+        Finally
+            f.Close()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub LEditeurEnregistreSonTexteEtLOuvreDansLeProgrammeDAnalyse()
+        Dim f = Ouvrir()
+        Try
+            NouveauMatch(f, Fichier("editeur.mat"))
+            Dim mat = CStr(Lire(f, "_saveFileName"))
+            Appeler(f, "WriteGameFile")
+            ' The analysis program stand-in (stubs/AnalyseMat) is built beside the tests.
+            Dim analyse = Path.Combine(Path.GetDirectoryName(GetType(FinMatchTests).Assembly.Location), "AnalyseMat.exe")
+            Dim ouvertures = Path.Combine(Path.GetDirectoryName(analyse), "Ouvertures.txt")
+            File.Delete(ouvertures)
+            CType(Lire(f, "_warpCalibration"), WarpCalibration).CheminExecutableXG = analyse
+            Appeler(f, "AfficherFenetreEditeurMat", Path.GetFullPath(mat))
+            Dim editeur As TextBox = Lire(f, "_editeurMat")
+            editeur.Text = editeur.Text.Replace("Essai", "Open d'essai")
+            Bouton(CType(Lire(f, "_fenetreEditeurMat"), Form), "Enregistrer").PerformClick()
+            Assert.Equal(editeur.Text, File.ReadAllText(mat))
+            Using r As New Repondeur()
+                Bouton(CType(Lire(f, "_fenetreEditeurMat"), Form), "Enregistrer et ouvrir dans XG").PerformClick()
+                Assert.True(Attendre(Function() File.Exists(ouvertures)), String.Join(" | ", r.Textes))
+            End Using
+            Assert.Equal(Path.GetFullPath(mat), File.ReadAllText(ouvertures).Trim())
+        Finally
+            f.Close()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub UneToucheDeZoneAppuieSurLaPendule()
+        Dim f = Ouvrir()
+        Try
+            NouveauMatch(f, Fichier("clavier.mat"), diagnostic:=True)
+            ' KBDLLHOOKSTRUCT of the Esc key (left zone, scan code 1): virtual key, scan code, flags.
+            Dim touche = Marshal.AllocHGlobal(24)
+            Marshal.WriteInt32(touche, 0, &H1B)
+            Marshal.WriteInt32(touche, 4, 1)
+            Marshal.WriteInt32(touche, 8, 0)
+            Appeler(f, "CrochetClavierProc", 0, New IntPtr(&H100), touche)
+            Marshal.FreeHGlobal(touche)
+            ' Before the opening roll is validated, the clock answers with this message.
+            Assert.True(Attendre(Function() Statut(f) = "Validez d'abord le premier jet"), Statut(f))
+        Finally
+            f.Close()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub LeDossierDArchiveDuMatchTientSesFichiers()
+        ' An archive left beside the executable (here the test runner) by an older version is
+        ' copied at start.
+        Dim ancienne = Path.Combine(AppContext.BaseDirectory, "Warp", "Matchs", "Ancien")
+        Directory.CreateDirectory(ancienne)
+        File.WriteAllText(Path.Combine(ancienne, "Ancien.mat"), "1 point match")
+        Dim f = Ouvrir()
+        Try
+            Assert.True(File.Exists(Path.Combine(CStr(Appeler(Nothing, "DossierRacineArchivesMatchs")), "Ancien", "Ancien.mat")))
+            NouveauMatch(f, Fichier("archive.mat"))
+            Using photo As New Bitmap(40, 30)
+                Appeler(f, "EnregistrerWarp", photo, "warp_01.png")
+            End Using
+            Appeler(f, "JournaliserPhotoArchive", "warp_01.png", "Conforme")
+            Appeler(f, "WriteGameFile")
+            Dim dossier = Path.Combine(CStr(Appeler(Nothing, "DossierRacineArchivesMatchs")), Path.GetFileNameWithoutExtension(CStr(Lire(f, "_saveFileName"))))
+            Assert.True(Attendre(Function() File.Exists(Path.Combine(dossier, "warp_01.png"))))
+            Assert.Contains("(inscrit)", File.ReadAllText(Path.Combine(dossier, "Photos.txt")))
+            Assert.True(File.Exists(Path.Combine(dossier, Path.GetFileName(CStr(Lire(f, "_saveFileName"))))))
+            Assert.True(File.Exists(Path.ChangeExtension(Path.Combine(dossier, Path.GetFileName(CStr(Lire(f, "_saveFileName")))), ".xgid")))
+            Assert.True(File.Exists(Path.Combine(dossier, "Profil", "ProfilActuel.json")))
+        Finally
+            f.Close()
+            Directory.Delete(Path.GetDirectoryName(ancienne), True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub UnMatchArchiveEstZippeSurLeBureau()
+        ' An archive of an earlier match: its photo log with a recorded move, and 20 photos.
+        Dim dossier = Path.Combine(CStr(Appeler(Nothing, "DossierRacineArchivesMatchs")), "Match_zip")
+        Directory.CreateDirectory(dossier)
+        File.WriteAllText(Path.Combine(dossier, "Photos.txt"), "warp_01.png ; statut=Conforme ; coup 1 (inscrit)")
+        For i = 1 To 20
+            File.WriteAllBytes(Path.Combine(dossier, $"warp_{i:00}.png"), {0})
+        Next
+        Dim bureau = Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory)
+        Directory.CreateDirectory(bureau)
+        Dim zip = Path.Combine(bureau, "Match_zip.zip")
+        File.Delete(zip)
+        Dim f = Ouvrir()
+        Try
+            ' The list dialog: every match checked, then « Créer les fichiers zip »; the trash
+            ' question is answered No.
+            Using r As New Repondeur(Function(fenetre, texte)
+                                         Dim liste = fenetre.Controls.OfType(Of CheckedListBox)().FirstOrDefault()
+                                         If liste Is Nothing Then Return If(texte.StartsWith("Mettre à la Corbeille"), DialogResult.No, DialogResult.OK)
+                                         For i = 0 To liste.Items.Count - 1
+                                             liste.SetItemChecked(i, True)
+                                         Next
+                                         Return DialogResult.OK
+                                     End Function)
+                CType(Lire(f, "_menuEnvoiMatchs"), ToolStripMenuItem).PerformClick()
+                Assert.True(Attendre(Function() r.Textes.Any(Function(t) t.StartsWith("Mettre à la Corbeille"))), String.Join(" | ", r.Textes))
+            End Using
+            Using archive = ZipFile.OpenRead(zip)
+                Assert.Equal(21, archive.Entries.Count)
+            End Using
+            Assert.True(Directory.Exists(dossier))
+        Finally
+            f.Close()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub LEnvoiDuMatEstRefuseSansAdressePuisSansLicence()
+        Dim f = Ouvrir()
+        Try
+            NouveauMatch(f, Fichier("envoi.mat"))
+            Appeler(f, "WriteGameFile")
+            Appeler(f, "AfficherFenetreEditeurMat", Path.GetFullPath(CStr(Lire(f, "_saveFileName"))))
+            Using r As New Repondeur(Function(fenetre, texte) DialogResult.OK)
+                Dim envoi = Bouton(CType(Lire(f, "_fenetreEditeurMat"), Form), "Enregistrer et envoyer aux joueurs")
+                envoi.PerformClick()
+                Assert.True(Attendre(Function() r.Textes.Count = 1))
+                Assert.StartsWith("Aucune adresse e-mail", r.Textes(0))
+                ' The match sheet now names a player's address: no licence is stored on this PC.
+                Appeler(f, "MemoriserEmailsJoueurs", "alice@exemple.fr", "")
+                envoi.PerformClick()
+                Assert.True(Attendre(Function() r.Textes.Count = 2))
+                Assert.StartsWith("L'envoi passe par le site de licence", r.Textes(1))
+            End Using
+        Finally
+            f.Close()
+        End Try
+    End Sub
+
+End Class
