@@ -53,6 +53,58 @@ Partial Public Class frmMatch
         Return ctx
     End Function
 
+    ''' <summary>Mémorise, dans _notationAvantDernierCoup, la notation et le plateau d'avant le coup
+    ''' à venir : lignes du .mat, ligne de Blanc en attente, numéro du tour, liste des coups (nombre
+    ''' de lignes et copie de la dernière), nombre de lignes du .xgid.</summary>
+    Private Sub MemoriserNotationAvantCoup()
+        Dim nombreLignes As Integer = lvMoves.Items.Count
+        _notationAvantDernierCoup = New InstantaneNotation With {
+            .Lignes = New List(Of String)(_gameLines),
+            .EnAttente = _pendingWhiteLine,
+            .NumeroTour = _turnNumber,
+            .NombreLignes = nombreLignes,
+            .DerniereLigne = If(nombreLignes > 0, CType(lvMoves.Items(nombreLignes - 1).Clone(), ListViewItem), Nothing),
+            .NombreLignesXgid = _lignesXgidCoups.Count,
+            .PlateauAvant = If(_boardManager Is Nothing, Nothing, _boardManager.CloneSnapshot()),
+            .PremierCoupXgidDeManche = _premierCoupXgidDeManche}
+    End Sub
+
+    ''' <summary>Remet la notation et le plateau mémorisés dans _notationAvantDernierCoup. La dernière
+    ''' ligne de la liste est réécrite sur place (d'autres mémoires la désignent). Les fichiers sont
+    ''' réécrits par l'appelant ou au coup suivant.</summary>
+    Private Sub RestaurerNotationAvantCoup()
+        Dim n As InstantaneNotation = _notationAvantDernierCoup
+        If n Is Nothing Then Return
+        While lvMoves.Items.Count > n.NombreLignes
+            lvMoves.Items.RemoveAt(lvMoves.Items.Count - 1)
+        End While
+        If n.DerniereLigne IsNot Nothing AndAlso lvMoves.Items.Count = n.NombreLignes Then
+            Dim ligne As ListViewItem = lvMoves.Items(lvMoves.Items.Count - 1)
+            While ligne.SubItems.Count > n.DerniereLigne.SubItems.Count
+                ligne.SubItems.RemoveAt(ligne.SubItems.Count - 1)
+            End While
+            For i As Integer = 0 To n.DerniereLigne.SubItems.Count - 1
+                If i < ligne.SubItems.Count Then ligne.SubItems(i).Text = n.DerniereLigne.SubItems(i).Text Else ligne.SubItems.Add(n.DerniereLigne.SubItems(i).Text)
+            Next
+            ligne.Tag = n.DerniereLigne.Tag
+            ligne.BackColor = n.DerniereLigne.BackColor
+        End If
+        _gameLines.Clear()
+        _gameLines.AddRange(n.Lignes)
+        _pendingWhiteLine = n.EnAttente
+        _turnNumber = n.NumeroTour
+        If _lignesXgidCoups.Count > n.NombreLignesXgid Then
+            _lignesXgidCoups.RemoveRange(n.NombreLignesXgid, _lignesXgidCoups.Count - n.NombreLignesXgid)
+        End If
+        _currentTurnMoves.Clear()
+        _currentTurnDice = ""
+        If n.PlateauAvant IsNot Nothing AndAlso _boardManager IsNot Nothing Then
+            _boardManager.RestoreSnapshot(n.PlateauAvant)
+            _snapshotAvantCoup = _boardManager.CloneSnapshot()
+        End If
+        _premierCoupXgidDeManche = n.PremierCoupXgidDeManche
+    End Sub
+
     Private Sub MemoriserDiffereAvantCoup()
         If _differe IsNot Nothing Then
             _instantaneDiffere = _differe.PrendreInstantane()

@@ -161,6 +161,23 @@ Partial Public Class frmMatch
     End Function
 
     ''' <summary>
+    ''' Ligne du .mat où chaque coup inconnu porte deux dés, comme XG les attend : « 5: ???? » reçoit
+    ''' un second dé, « ???? » deux dés, tirés de façon stable du texte qui les précède (classe et) ;
+    ''' les espaces qui suivent sont réduits pour garder les colonnes. Chaque ligne ainsi complétée
+    ''' est notée une fois au journal.
+    ''' </summary>
+    Private Function LigneMatAvecDeuxDes(ligne As String) As String
+        If String.IsNullOrEmpty(ligne) OrElse Not ligne.Contains("????") Then Return ligne
+        Dim remplacement As New et With {.bwh = ligne}
+        remplacement.bwi = MotifCoupInconnuUnDe.Replace(ligne, AddressOf remplacement.bwj)
+        Dim resultat As String = MotifCoupInconnuSansDe.Replace(remplacement.bwi, AddressOf remplacement.bwk)
+        If resultat <> ligne AndAlso _lignesDeuxDesTracees.Add(ligne) Then
+            JournaliserEvenement(String.Format(".mat : dés tirés pour un coup inconnu « {0} » -> « {1} ».", ligne.Trim(), resultat.Trim()))
+        End If
+        Return resultat
+    End Function
+
+    ''' <summary>
     ''' Double quotes become single quotes so the value cannot close the quoted field early.
     ''' Whitespace runs collapse to one space, and an empty name becomes "Match". Each output line,
     ''' prefix included, holds at most 130 characters.

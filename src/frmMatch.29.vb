@@ -139,6 +139,94 @@ Partial Public Class frmMatch
     End Sub
 
     ''' <summary>
+    ''' Inscrit le tour du joueur courant (_currentTurnDice, _currentTurnMoves) : cellule de la liste
+    ''' des coups, ligne du .mat (celle de Blanc attend le coup de Noir dans _pendingWhiteLine), bloc
+    ''' du .xgid (en-tête, XGID avant et après le coup ; XGID du videau pour une action de videau),
+    ''' puis réécrit les fichiers du match. Le tour inscrit est ensuite vidé.
+    ''' </summary>
+    Private Sub SaveTurn()
+        Dim joueur As BackgammonTypes.PlayerColor = _moveManager.CurrentPlayer
+        Dim blanc As Boolean = joueur = BackgammonTypes.PlayerColor.White
+        Dim adversaire As BackgammonTypes.PlayerColor = If(blanc, BackgammonTypes.PlayerColor.Black, BackgammonTypes.PlayerColor.White)
+        Dim des As String = If(_currentTurnDice, "").Trim()
+        ' "53: 8/5 6/5", "5: ????", or an action of the cube with no dice: "Doubles ==> 2".
+        Dim texte As String = If(des = "", "", des & ": ") & String.Join(" ", _currentTurnMoves)
+        Dim texteFichier As String = FileAnnounceText(texte)
+
+        If blanc Then
+            ' White always opens a row; a White row still waiting for Black is closed alone first.
+            If Not String.IsNullOrEmpty(_pendingWhiteLine) Then
+                _gameLines.Add(_pendingWhiteLine.TrimEnd())
+                _pendingWhiteLine = ""
+                If lvMoves.Items.Count > 0 AndAlso Convert.ToString(lvMoves.Items(lvMoves.Items.Count - 1).Tag) = "white" Then
+                    lvMoves.Items(lvMoves.Items.Count - 1).Tag = "complete"
+                End If
+            End If
+            _turnNumber += 1
+            Dim nouvelleLigne As New ListViewItem(_turnNumber.ToString())
+            nouvelleLigne.SubItems.AddRange({_match.CurrentGame.ToString(), texte, "", "", "", CaptureCurrentXGID(BackgammonTypes.PlayerColor.Black)})
+            nouvelleLigne.Tag = "white"
+            lvMoves.Items.Add(nouvelleLigne)
+            ' White's column is 38 characters wide; Black's move completes the line.
+            _pendingWhiteLine = PrefixeCoupMat(_turnNumber) & texteFichier.PadRight(38)
+        ElseIf Not String.IsNullOrEmpty(_pendingWhiteLine) Then
+            Dim ligne As ListViewItem = lvMoves.Items(lvMoves.Items.Count - 1)
+            ligne.SubItems(3).Text = texte
+            ligne.Tag = "complete"
+            ligne.SubItems.Add(CaptureCurrentXGID(BackgammonTypes.PlayerColor.White))
+            _gameLines.Add(_pendingWhiteLine & texteFichier)
+            _pendingWhiteLine = ""
+        Else
+            _turnNumber += 1
+            Dim nouvelleLigne As New ListViewItem(_turnNumber.ToString())
+            nouvelleLigne.SubItems.AddRange({_match.CurrentGame.ToString(), "", texte, "", "", "", CaptureCurrentXGID(BackgammonTypes.PlayerColor.White)})
+            nouvelleLigne.Tag = "complete"
+            lvMoves.Items.Add(nouvelleLigne)
+            _gameLines.Add(PrefixeCoupMat(_turnNumber) & "".PadRight(38) & texteFichier)
+        End If
+
+        ' Bloc du .xgid : FileAnnounceText ne décale que les annonces du videau.
+        _lignesXgidCoups.Add($"{_turnNumber}) {If(blanc, "Blanc", "Noir")} — manche {_match.CurrentGame} — {texte}")
+        If des = "" AndAlso texteFichier <> texte Then
+            _lignesXgidCoups.Add("    videau        : " & CaptureCurrentXGID(adversaire))
+        Else
+            Dim de1 As Integer = 0, de2 As Integer = 0
+            If des.Length = 2 AndAlso Char.IsDigit(des(0)) AndAlso Char.IsDigit(des(1)) Then
+                de1 = AscW(des(0)) - 48
+                de2 = AscW(des(1)) - 48
+            End If
+            Dim xgidAvant As String = Nothing
+            ' After a catch-up the position before the first replayed move was captured apart.
+            If Not String.IsNullOrEmpty(_xgidDepartRattrapage) Then
+                xgidAvant = LigneAvecDes(_xgidDepartRattrapage, de1, de2)
+                _xgidDepartRattrapage = ""
+            End If
+            If xgidAvant Is Nothing Then
+                ' The first move of a game starts from the standard starting position.
+                Dim plateauAvant As New BoardManager With {.CubeMaximum = _boardManager.CubeMaximum}
+                If _premierCoupXgidDeManche OrElse _snapshotAvantCoup Is Nothing Then plateauAvant.ResetStartingPosition() Else plateauAvant.RestoreSnapshot(_snapshotAvantCoup)
+                xgidAvant = plateauAvant.ExportXGID(joueur, de1, de2, _match.CubeValue, _match.CubeOwner, _match.Score1, _match.Score2, _isCrawfordGame, _matchLength)
+            End If
+            xgidAvant = AvantCoupXgidApresRecalage(AvantCoupXgidVerifie(xgidAvant, joueur, de1, de2))
+            _lignesXgidCoups.Add(PrefixeAvantCoupXgid & xgidAvant)
+            _lignesXgidCoups.Add(PrefixeApresCoupXgid & CaptureCurrentXGID(adversaire))
+            ' Dés lus pour ce coup : l'adversaire qui présente le videau les laisse en place.
+            _joueurDernierCoupEnregistre = joueur
+            _desDernierCoupEnregistre = New List(Of (De As Integer, Xbie As Double, Ybie As Double))(If(_desLusDerniereCapture, New List(Of (Valeur As Integer, X As Double, Y As Double))()))
+        End If
+        ' The board as it is now is the position before the next move.
+        _snapshotAvantCoup = _boardManager.CloneSnapshot()
+        _premierCoupXgidDeManche = False
+
+        EnregistrerStatistiquesTour(blanc)
+        AttacherCoupMemorise(blanc, texte)
+        _currentTurnMoves.Clear()
+        _currentTurnDice = ""
+        lvMoves.EnsureVisible(lvMoves.Items.Count - 1)
+        WriteGameFile()
+    End Sub
+
+    ''' <summary>
     ''' Returns the point's counts in Blanc, Noir order; when White is not the light side, the
     ''' snapshot's counts are swapped.
     ''' </summary>
