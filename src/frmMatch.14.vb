@@ -85,6 +85,28 @@ Partial Public Class frmMatch
         End Using
     End Function
 
+    ''' <summary>Jeux légaux d'un double pour le joueur (Blanc ou Noir) depuis l'état donné.</summary>
+    Private Function EnumererJeuxDoubles(etat As EtatJeu, blanc As Boolean, de As Integer) As List(Of ChoixJeuCorrection)
+        Return EnumererJeusDistincts(etat, blanc, de, de)
+    End Function
+
+    ''' <summary>
+    ''' Jeux légaux du jet (le plus grand dé d'abord), un par position d'arrivée. Les positions que
+    ''' la photo ne distingue pas (même vue) forment un seul choix, montré par l'exemple de son
+    ''' premier jeu.
+    ''' </summary>
+    Private Function EnumererJeusDistincts(etat As EtatJeu, blanc As Boolean, de1 As Integer, de2 As Integer) As List(Of ChoixJeuCorrection)
+        Dim couleur As Integer = CouleurInterne(If(blanc, PlayerColor.White, PlayerColor.Black))
+        Dim groupes As New List(Of List(Of JeuCandidat))
+        For Each jeu In JeuxLegaux(etat, couleur, Math.Max(de1, de2), Math.Min(de1, de2))
+            Dim groupe = groupes.FirstOrDefault(Function(g) MemeVue(g(0).Etat, jeu.Etat))
+            If groupe Is Nothing Then groupes.Add(New List(Of JeuCandidat) From {jeu}) Else groupe.Add(jeu)
+        Next
+        Return groupes.Select(Function(g) New ChoixJeuCorrection With {
+            .Jeu = g(0),
+            .Texte = TexteJeuDirect(g(0), couleur) & If(g.Count > 1, Traduction.Tr("correctionCoup.memeVue", " (même vue : {0} jeux)", g.Count), "")}).ToList()
+    End Function
+
     ''' <summary>
     ''' Ajoute la variation d'un coup (état avant → état après) à un état cible cumulé.
     ''' </summary>

@@ -533,6 +533,22 @@ Partial Public Class frmMatch
     End Function
 
     ''' <summary>
+    ''' Charge, en pips, des dames que la photo voit sur les flèches au-delà des piles de l'état
+    ''' (5 dames au plus par pile) : autant de dames que l'état met à la barre ou dans les sorties,
+    ''' à 25 pips chacune comme une dame à la barre. Les flèches marquées dans le masque (dames vues
+    ''' sans couleur) ne comptent pas.
+    ''' </summary>
+    Private Shared Function ChargeDameBarreEtSortie(etat As EtatJeu, detecte As Integer(), masque As Integer()) As Integer
+        If etat Is Nothing OrElse detecte Is Nothing Then Return 0
+        Dim enTrop = 0
+        For p = 1 To 24
+            If masque IsNot Nothing AndAlso masque(p) <> 0 Then Continue For
+            enTrop += Math.Max(0, detecte(p) - Math.Min(5, Math.Max(etat.Clair(p), etat.Fonce(p))))
+        Next
+        Return 25 * enTrop
+    End Function
+
+    ''' <summary>
     ''' Compte les dames des deux premières places de chaque pile qui n'ont pas été vues.
     ''' </summary>
     Private Shared Function DamesNonVuesBasDePile(etat As EtatJeu, detecteClair As Integer(), detecteFonce As Integer()) As Integer

@@ -282,6 +282,14 @@ Partial Public Class frmMatch
         Return $"{Math.Max(de1, de2)}{Math.Min(de1, de2)}"
     End Function
 
+    ''' <summary>Code les coups proposés pour un coup différé (CoupDiffere.CoupsProposes) :
+    ''' « source/destination/dé » par coup, en numéros de zone (25 = barre, 0 = sortie), suivi de
+    ''' « * » pour une prise, séparés par des espaces ; "" sans coup. Par exemple « 13/8/5 8/5/3* ».</summary>
+    Private Shared Function CoderCoupsProposes(coups As List(Of CoupApplicatif)) As String
+        If coups Is Nothing Then Return ""
+        Return String.Join(" ", coups.Select(Function(c) $"{c.Source}/{c.Destination}/{c.De}{If(c.Prise, "*", "")}"))
+    End Function
+
     ''' <summary>Avant l'inscription du coup lui-même : rejoue les coups retrouvés
     ''' (en restaurant la notation d'avant décrochage pour un rattrapage), pour que le
     ''' coup courant soit joué depuis la position sûre retrouvée.</summary>

@@ -117,6 +117,11 @@ Partial Public Class frmMatch
         End If
     End Sub
 
+    ''' <summary>La manche est engagée : premier lancer fait ou tour déjà joué.</summary>
+    Private Function MancheDejaCommencee() As Boolean
+        Return Not _firstRollPending OrElse _turnNumber > 0
+    End Function
+
     ''' <summary>
     ''' Only the first failing condition is reported. The check runs only for a created match in
     ''' automatic or parallel-diagnostic mode, before the first move, with no photo being analysed.

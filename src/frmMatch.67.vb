@@ -504,6 +504,75 @@ Partial Public Class frmMatch
             Return sb.ToString()
         End Function
 
+        ''' <summary>Vrai si une dame de la couleur peut jouer le dé vers une flèche libre (moins de
+        ''' deux dames adverses) : dans son sens de jeu, ou à l'envers (sens) quand enArriere.</summary>
+        Public Function PeutBougerDe(enArriere As Boolean, de As Integer, couleur As Integer, adverse As Integer, sens As Integer) As Boolean
+            Return SourceBougerDe(enArriere, de, couleur, adverse, sens) > 0
+        End Function
+
+        ''' <summary>Joue le dé sur cet état avec la dame la plus en arrière qui le peut (prise d'une
+        ''' dame adverse seule comprise) et renvoie le coup, p. ex. « 13/8 » ou, à l'envers, « 8/13* ».
+        ''' "" si aucune dame ne le peut.</summary>
+        Public Function BougerDe(enArriere As Boolean, de As Integer, couleur As Integer, sens As Integer) As String
+            Dim adverse As Integer = 3 - couleur
+            Dim source As Integer = SourceBougerDe(enArriere, de, couleur, adverse, sens)
+            If source = 0 Then Return ""
+            Dim destination As Integer = source + If(enArriere, sens, -sens) * de
+            Dim prise As Boolean = Dames(adverse)(destination) = 1
+            If prise Then
+                Dames(adverse)(destination) = 0
+                AjouterBarre(adverse, 1)
+            End If
+            Dames(couleur)(source) -= 1
+            Dames(couleur)(destination) += 1
+            Return $"{PointJoueurZone(couleur, source)}/{PointJoueurZone(couleur, destination)}{If(prise, "*", "")}"
+        End Function
+
+        ' Flèche de départ du dé : la plus en arrière dans le sens de jeu de la couleur (sens est le
+        ' sens contraire), 0 si aucune.
+        Private Function SourceBougerDe(enArriere As Boolean, de As Integer, couleur As Integer, adverse As Integer, sens As Integer) As Integer
+            Dim pas As Integer = If(enArriere, sens, -sens) * de
+            For i As Integer = 0 To 23
+                Dim source As Integer = If(sens > 0, 24 - i, i + 1)
+                Dim destination As Integer = source + pas
+                If Dames(couleur)(source) > 0 AndAlso destination >= 1 AndAlso destination <= 24 AndAlso Dames(adverse)(destination) < 2 Then Return source
+            Next
+            Return 0
+        End Function
+
+        ''' <summary>Flèches (numéros du joueur) où la pile de la couleur, telle que la caméra la voit
+        ''' (5 dames au plus), diffère des dames vues de cette couleur : « 8:3/2 » pour 3 attendues et
+        ''' 2 vues, séparées par des espaces.</summary>
+        Public Function Fleches(couleur As Integer, detecteClair() As Integer, detecteFonce() As Integer, inconnus() As Integer, masqueInconnus() As Integer) As String
+            Dim detecte() As Integer = If(couleur = 1, detecteClair, detecteFonce)
+            Dim ecarts As New List(Of String)
+            For p As Integer = 1 To 24
+                Dim attendu As Integer = Math.Min(5, Dames(couleur)(p))
+                Dim vu As Integer = DamesVues(p, attendu, detecte, inconnus, masqueInconnus)
+                If vu <> attendu Then ecarts.Add($"{PointJoueurZone(couleur, p)}:{attendu}/{vu}")
+            Next
+            Return String.Join(" ", ecarts)
+        End Function
+
+        ''' <summary>Sorties de la couleur dans cet état, et dames de ses piles que la photo ne montre
+        ''' pas : « sorties 2 (non vues 1) ».</summary>
+        Public Function StringSorties(couleur As Integer, detecteClair() As Integer, detecteFonce() As Integer, inconnus() As Integer, masque() As Integer) As String
+            Dim detecte() As Integer = If(couleur = 1, detecteClair, detecteFonce)
+            Dim nonVues As Integer = 0
+            For p As Integer = 1 To 24
+                Dim attendu As Integer = Math.Min(5, Dames(couleur)(p))
+                nonVues += Math.Max(0, attendu - DamesVues(p, attendu, detecte, inconnus, masque))
+            Next
+            Return $"sorties {Sorties(couleur)} (non vues {nonVues})"
+        End Function
+
+        ' Dames de la couleur vues sur la flèche : les détectées, complétées jusqu'à la pile attendue
+        ' par les dames vues sans couleur (sur une flèche marquée dans le masque, s'il y en a un).
+        Private Shared Function DamesVues(p As Integer, attendu As Integer, detecte() As Integer, inconnus() As Integer, masque() As Integer) As Integer
+            Dim sansCouleur As Integer = If(inconnus Is Nothing OrElse (masque IsNot Nothing AndAlso masque(p) = 0), 0, inconnus(p))
+            Return detecte(p) + Math.Min(sansCouleur, Math.Max(0, attendu - detecte(p)))
+        End Function
+
         ''' <summary>Dictionnaire Point → (Clair, Fonce).</summary>
         Public Function VersDictionnaire() As Dictionary(Of Integer, (Clair As Integer, Fonce As Integer))
             Dim d As New Dictionary(Of Integer, (Clair As Integer, Fonce As Integer))()
