@@ -223,7 +223,17 @@ Partial Public Class frmMatch
         Next
     End Sub
 
+    ' Installe le listener des traces sur disque (un fichier par jour, dossier Femto\Traces des
+    ' données locales), quand TraceDisque l'active.
     Private Sub InstallerTraceFichier()
+        If Not TraceDisque.TracesActives OrElse _traceFichier IsNot Nothing Then Exit Sub
+        Try
+            _traceFichier = New TraceVersFichier(IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Femto", "Traces"))
+            Trace.Listeners.Add(_traceFichier)
+        Catch
+            ' Sans dossier de traces, Femto démarre sans elles.
+            _traceFichier = Nothing
+        End Try
     End Sub
 
     ' Retire le listener (cote principal, a la fermeture explicite du formulaire).

@@ -64,6 +64,13 @@ Partial Public Class frmMatch
     Private _mutexFemto As Threading.Mutex
     Private _mutexFemtoPris As Boolean
     Private _secondFemto As Boolean
+    ' Sous Mono, un mutex nommé ne vaut que dans son processus : l'instance unique y est un verrou
+    ' flock (LOCK_EX | LOCK_NB) sur un fichier, que le système rend à la fin du processus. Comme le
+    ' mutex, il est repris sans attente par le même processus (compté dans _prisesInstanceFemto).
+    Private Declare Function flock Lib "libc" (fd As Integer, operation As Integer) As Integer
+    Private Const VerrouExclusifSansAttente As Integer = 2 Or 4
+    Private Shared _fichierInstanceFemto As IO.FileStream
+    Private Shared _prisesInstanceFemto As Integer
 
     Private ReadOnly _aleaAbandon As Random
 #End Region
@@ -159,6 +166,21 @@ Partial Public Class frmMatch
     ''' <summary>Prend l'instance unique de Femto. Renvoie True si cette instance est seule en fonctionnement</summary>
     Private Function PrendreInstanceUnique() As Boolean
         Try
+            If Environment.OSVersion.Platform = PlatformID.Unix Then
+                If _fichierInstanceFemto Is Nothing Then
+                    Dim dossier As String = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Femto")
+                    IO.Directory.CreateDirectory(dossier)
+                    Dim fichier As New IO.FileStream(IO.Path.Combine(dossier, "InstanceUnique.verrou"), IO.FileMode.OpenOrCreate, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
+                    If flock(fichier.SafeFileHandle.DangerousGetHandle().ToInt32(), VerrouExclusifSansAttente) <> 0 Then
+                        fichier.Dispose()
+                        Return False
+                    End If
+                    _fichierInstanceFemto = fichier
+                End If
+                _prisesInstanceFemto += 1
+                _mutexFemtoPris = True
+                Return True
+            End If
             ' On crée le mutex nommé et on tente d'en prendre la main sans attendre
             _mutexFemto = New Threading.Mutex(False, NomMutexFemto)
             Try
@@ -186,6 +208,14 @@ Partial Public Class frmMatch
                 ' calls.
                 If _mutexFemtoPris Then _mutexFemto.ReleaseMutex()
                 _mutexFemto.Dispose()
+            End If
+            ' Fermer le fichier rend le verrou flock, à la dernière prise du processus.
+            If _mutexFemtoPris AndAlso _fichierInstanceFemto IsNot Nothing Then
+                _prisesInstanceFemto -= 1
+                If _prisesInstanceFemto = 0 Then
+                    _fichierInstanceFemto.Dispose()
+                    _fichierInstanceFemto = Nothing
+                End If
             End If
 
         Catch ex As Exception
