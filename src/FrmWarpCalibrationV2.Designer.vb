@@ -407,6 +407,7 @@ Partial Class frmWarpCalibrationV2
         ' 
         AutoScaleDimensions = New SizeF(7F, 15F)
         AutoScaleMode = AutoScaleMode.Font
+        Font = New Font("Segoe UI", 9F)
         ClientSize = New Size(1440, 810)
         Controls.Add(TableLayoutPanel1)
         Name = "frmWarpCalibrationV2"

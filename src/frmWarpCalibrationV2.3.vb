@@ -236,6 +236,9 @@ Partial Public Class frmWarpCalibrationV2
                                                           infoVerdict.SetToolTip(lblVerdict, lblVerdict.Text)
                                                       End Sub
 
+                                ' Mono : une boîte remplie de plusieurs polices avant d'avoir sa poignée plante
+                                ' à la création de celle-ci (Line.RecalculateLine) ; elle est donc créée avant.
+                                Dim poigneeBoite As IntPtr = txt.Handle
                                 RemplirBilan(txt, lignes, conseilLu, reprise, indispensable)
                                 ' Any way of closing other than the resume button cancels the
                                 ' proposed step.

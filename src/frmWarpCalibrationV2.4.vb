@@ -396,7 +396,9 @@ Partial Public Class frmWarpCalibrationV2
                     picSource.Margin = Padding.Empty
                     picSource.BorderStyle = BorderStyle.None
                     picSource.Location = New Point(0, 0)
-                    picSource.SizeMode = PictureBoxSizeMode.Normal
+                    ' Mono draws no part of the picture box when it shows a 24-bit photo larger than
+                    ' itself unscaled (Normal), so there it fits the photo (Zoom) before Paint redraws it.
+                    picSource.SizeMode = If(Environment.OSVersion.Platform = PlatformID.Win32NT, PictureBoxSizeMode.Normal, PictureBoxSizeMode.Zoom)
                     panneau.Controls.Add(picSource)
                 Finally
                     parent.ResumeLayout(True)

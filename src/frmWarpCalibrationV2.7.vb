@@ -622,6 +622,11 @@ Partial Public Class frmWarpCalibrationV2
         Using image As OpenCvSharp.Mat = OpenCvSharp.Extensions.BitmapConverter.ToMat(bmp), masque As New OpenCvSharp.Mat()
             OpenCvSharp.Cv2.InRange(image, New OpenCvSharp.Scalar(couleur.B - ColorTolerance, couleur.G - ColorTolerance, couleur.R - ColorTolerance),
                                     New OpenCvSharp.Scalar(couleur.B + ColorTolerance, couleur.G + ColorTolerance, couleur.R + ColorTolerance), masque)
+            ' Closing bridges the 5 px circles that UpdateWarp draws over the checkers it found, so
+            ' they no longer cut the object (or a die lying under one) into pieces.
+            Using noyau As OpenCvSharp.Mat = OpenCvSharp.Cv2.GetStructuringElement(OpenCvSharp.MorphShapes.Ellipse, New OpenCvSharp.Size(9, 9))
+                OpenCvSharp.Cv2.MorphologyEx(masque, masque, OpenCvSharp.MorphTypes.Close, noyau)
+            End Using
             OpenCvSharp.Cv2.FindContours(masque, contours, hierarchie, OpenCvSharp.RetrievalModes.External, OpenCvSharp.ContourApproximationModes.ApproxSimple)
             ' External outlines never nest, so at most one contains the point; a die pip inside
             ' the outline still counts as the die.
