@@ -274,6 +274,27 @@ Public Module ModuleCapture
         Return File.Exists(nomFichier)
     End Function
 
+    ''' <summary>
+    ''' Redresse la dernière photo prise avec le profil, sans correction colorimétrique, et
+    ''' l'enregistre dans <paramref name="fichier"/> (PNG). reussi dit si le warp a été écrit ;
+    ''' un profil qui ne permet pas le redressement lève son exception.
+    ''' </summary>
+    Public Sub SauvegarderWarpClair(ByRef reussi As Boolean, profil As WarpCalibration, fichier As String)
+        reussi = False
+        Dim photo As String = Nothing
+        SyncLock _verrouPhotos
+            If _photosEnMemoire.Count > 0 Then photo = _photosEnMemoire.Last().Key
+        End SyncLock
+        If photo Is Nothing OrElse profil Is Nothing OrElse String.IsNullOrEmpty(fichier) Then Return
+        ' PhotoSourceTournee may return the same bitmap; disposing a bitmap twice is harmless.
+        Using image As Bitmap = OuvrirPhoto(photo), tournee As Bitmap = profil.PhotoSourceTournee(image),
+              warp As Bitmap = New WarpEngine().CorrectPerspective(tournee, profil)
+            Directory.CreateDirectory(Path.GetDirectoryName(fichier))
+            warp.Save(fichier, Imaging.ImageFormat.Png)
+        End Using
+        reussi = True
+    End Sub
+
     Private Sub EcrireJournalCamera(chronoTotal As Stopwatch, reussie As Boolean)
     End Sub
 
