@@ -8,6 +8,12 @@ Public Class DicePipAnalysis
     Public Property IsReliable() As Boolean
     Public Property Center() As Point2f
     Public Property AngleDeg() As Double
+    ''' <summary>
+    ''' Axes of the pip pattern in camera (straightened image) coordinates: unit vectors along
+    ''' AngleDeg and at right angles to it. Nothing when the pattern gives no orientation (a
+    ''' single pip).
+    ''' </summary>
+    Public Property CameraAlignedVectors() As Point2f()
     Public Property PipCount() As Integer
     Public Property DetectedPeakCount() As Integer
     Public Property BrightPips() As Boolean

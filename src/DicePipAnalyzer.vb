@@ -233,6 +233,7 @@ Public Class DicePipAnalyzer
             .IsReliable = quatre.IsReliable,
             .Center = centreCarre,
             .AngleDeg = quatre.AngleDeg,
+            .CameraAlignedVectors = quatre.CameraAlignedVectors,
             .PipCount = 5,
             .DetectedPeakCount = quatre.DetectedPeakCount,
             .BrightPips = quatre.BrightPips,
@@ -812,6 +813,7 @@ Public Class DicePipAnalyzer
                     .IsReliable = apparaitCentre,
                     .Center = centre,
                     .AngleDeg = orientationDeg,
+                    .CameraAlignedVectors = If(positionsPeak2.Count >= 2, VecteursAlignesCamera(orientationDeg), Nothing),
                     .PipCount = positionsPeak2.Count,
                     .DetectedPeakCount = positionsPeak.Count,
                     .BrightPips = siPointsClairs,
@@ -1580,6 +1582,14 @@ Public Class DicePipAnalyzer
             Case Else
                 Return 0.0
         End Select
+    End Function
+
+    ''' <summary>
+    ''' Vecteurs unitaires des deux axes du dé, le long de l'orientation puis à angle droit.
+    ''' </summary>
+    Private Shared Function VecteursAlignesCamera(orientationDeg As Double) As Point2f()
+        Dim a As Double = orientationDeg * Math.PI / 180.0
+        Return {New Point2f(CSng(Math.Cos(a)), CSng(Math.Sin(a))), New Point2f(CSng(-Math.Sin(a)), CSng(Math.Cos(a)))}
     End Function
 
     ''' <summary>
