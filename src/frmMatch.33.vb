@@ -378,4 +378,46 @@ Partial Public Class frmMatch
         Return meilleurRatio
     End Function
 
+    ''' <summary>
+    ''' Mesure, pour chaque dé retenu lu « 1 », l'écart entre son point et le centre du corps du
+    ''' dé : barycentre des pixels de la couleur étalonnée des dés dans le cadre du candidat, à
+    ''' défaut le centre du candidat. Un « 1 » décentré de plus de SeuilExcentrageUnPoint taille
+    ''' de dé est une lecture douteuse : la valeur 1 rejoint les dés douteux de la capture.
+    ''' </summary>
+    Private Sub MesurerCentrageUnSurCorpsDuDe(retenus As List(Of DiceCandidateEvaluation), src As Mat)
+        If retenus Is Nothing OrElse src Is Nothing OrElse src.Empty() OrElse _warpCalibration Is Nothing Then Return
+        ' Without a calibrated size, the die is taken as 0.6 slot heights, as in EvaluerCandidatsDes.
+        Dim taille As Double = TailleDeEtalonnee()
+        If taille <= 0 Then taille = 0.6 * _warpCalibration.SlotHeight
+        If taille <= 0 Then Return
+        Dim couleursDes As New List(Of Color)
+        If _warpCalibration.IsCalibratedDice1 Then couleursDes.Add(_warpCalibration.Dice1Color)
+        If _warpCalibration.IsCalibratedDice2 Then couleursDes.Add(_warpCalibration.Dice2Color)
+        For Each de As DiceCandidateEvaluation In retenus
+            If de Is Nothing OrElse de.Candidate Is Nothing OrElse de.Analysis Is Nothing OrElse Not de.Analysis.IsValid OrElse de.Analysis.PipCount <> 1 Then Continue For
+            Dim corps As New Point2d(de.Candidate.Center.X, de.Candidate.Center.Y)
+            Dim cadre As Rect = de.Candidate.Bounds.Intersect(New Rect(0, 0, src.Width, src.Height))
+            Dim nombre As Integer = 0, sommeX As Double = 0, sommeY As Double = 0
+            If couleursDes.Count > 0 Then
+                For y As Integer = cadre.Top To cadre.Bottom - 1
+                    For x As Integer = cadre.Left To cadre.Right - 1
+                        ' Vec3b pixels are B, G, R, so Item2, Item1, Item0 are passed as R, G, B.
+                        Dim pixel As Vec3b = src.At(Of Vec3b)(y, x)
+                        If couleursDes.Any(Function(c) DistanceCouleur(pixel.Item2, pixel.Item1, pixel.Item0, c) <= 60) Then
+                            nombre += 1
+                            sommeX += x
+                            sommeY += y
+                        End If
+                    Next
+                Next
+            End If
+            If nombre > 0 Then corps = New Point2d(sommeX / nombre, sommeY / nombre)
+            Dim point As Point2f = If(de.Analysis.Points IsNot Nothing AndAlso de.Analysis.Points.Count > 0, de.Analysis.Points(0), de.Analysis.Center)
+            Dim ecart As Double = Math.Sqrt((point.X - corps.X) ^ 2 + (point.Y - corps.Y) ^ 2)
+            If ecart > SeuilExcentrageUnPoint * taille AndAlso Not _desDouteuxDerniereCapture.Contains(1) Then
+                _desDouteuxDerniereCapture.Add(1)
+            End If
+        Next
+    End Sub
+
 End Class

@@ -310,6 +310,15 @@ Partial Public Class frmMatch
     End Function
 
     ''' <summary>
+    ''' Vrai quand la tache du videau centrée en (x ; y) est à l'endroit d'un dé lu : son centre
+    ''' tombe à moins d'une demi-hauteur de slot du centre du dé.
+    ''' </summary>
+    Private Shared Function DeLuSurTache(de As DiceDetectionResult, x As Double, y As Double, hauteurSlot As Double) As Boolean
+        If de Is Nothing Then Return False
+        Return Math.Sqrt((de.Center.X - x) ^ 2 + (de.Center.Y - y) ^ 2) < 0.5 * hauteurSlot
+    End Function
+
+    ''' <summary>
     ''' Returns True, meaning the dice may look like the cube, when there is no calibration or no
     ''' die colour is calibrated. A blob under a read die is then rejected rather than kept.
     ''' </summary>

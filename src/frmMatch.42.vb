@@ -376,4 +376,10 @@ Partial Public Class frmMatch
         End Try
     End Sub
 
+    ''' <summary>Trace de mise au point : sortie Debug, recueillie par les écouteurs de Trace
+    ''' (journal de trace, banc d'essai).</summary>
+    Private Shared Sub ConsoleDebug(texte As String)
+        Debug.WriteLine(texte)
+    End Sub
+
 End Class
