@@ -857,4 +857,90 @@ Partial Public Class frmMatch
 
     End Function
 
+    ''' <summary>
+    ''' Lit les dés du coup sur le warp existant ou, à défaut, sur la photo redressée avec le
+    ''' profil : candidats détectés et lus un à un, choix de la paire, relectures, « 1 » douteux,
+    ''' puis valeurs lues. Remplit valeurs (lectures fiables), detections (dés retenus) et mesures
+    ''' (valeur et centre de chaque dé lu) ; reussi dit si une image a été lue, erreurFinale compte
+    ''' les dés non lus. Renvoie les candidats retenus (« #rang:valeur »).
+    ''' </summary>
+    Private Function LireDesCoupAvecFallback(ByRef reussi As Boolean, profil As WarpCalibration, photo As String, warpExistant As String,
+                                             dossierModeles As String, valeurs As List(Of Integer), detections As List(Of DiceDetectionResult),
+                                             mesures As List(Of (Valeur As Integer, X As Double, Y As Double)), ByRef erreurFinale As Integer) As String
+        reussi = False
+        erreurFinale = 2
+        Dim src As Mat
+        If Not String.IsNullOrEmpty(warpExistant) AndAlso WarpDisponible(warpExistant) Then
+            src = LireWarp(warpExistant)
+        ElseIf Not String.IsNullOrEmpty(photo) AndAlso ModuleCapture.PhotoDisponible(photo) Then
+            ' Repli : la photo est redressée ici comme pour le warp enregistré.
+            Using image As Bitmap = ModuleCapture.OuvrirPhoto(photo), tournee As Bitmap = profil.PhotoSourceTournee(image),
+                  warp As Bitmap = _warpEngine.CorrectPerspective(tournee, profil), brute As Mat = BitmapConverter.ToMat(warp)
+                src = New Mat()
+                If brute.Channels() = 4 Then
+                    Cv2.CvtColor(brute, src, ColorConversionCodes.BGRA2BGR)
+                Else
+                    brute.CopyTo(src)
+                End If
+            End Using
+        Else
+            Return ""
+        End If
+
+        Using src
+            If src.Empty() Then Return ""
+            reussi = True
+            Dim slotHeight As Double = _warpCalibration.SlotHeight
+
+            ' Candidats (au plus 40, comme au contrôle de départ), puis lecture de chacun ; ceux
+            ' écartés comme dames servent à la récupération.
+            Dim ecartes As New List(Of DiceDetectionResult)
+            Dim localises As List(Of DiceDetectionResult)
+            Using trace As Mat = src.Clone()
+                localises = DetecterDes(src, trace, 40, ecartes)
+            End Using
+            Dim evaluations As List(Of DiceCandidateEvaluation) = EvaluerCandidatsDes(src, localises)
+
+            ' Paire retenue, relectures des dés collés ou partageant un point, faces vues de biais.
+            Dim selections As List(Of DiceCandidateEvaluation) = SelectionnerCentresPourPaire(evaluations, slotHeight, src)
+            DeclarerDesDeuxFacesIllisibles(selections, evaluations)
+            RelireDesCollesSepares(selections, src)
+            RelireDePointCommun(selections, src)
+            CompleterTroisPointCentralManque(selections, src)
+            ReluOuConfirmerSixReguliers(selections)
+            CorrigerSixAvecFaceDeCote(selections)
+            AjouterAlternativeUnPourDeuxFaceDeCote(selections)
+
+            ' « 1 » douteux : mis en doute (après le déclassement des « 1 » peu ronds, qui remplace
+            ' les suspects), remplacés par un dé lu, puis les dés écartés comme dames récupérés.
+            MettreEnDouteLesUns(selections)
+            RemplacerUnDouteuxParDeLu(selections, evaluations)
+            RemplacerDeSurCaseOccupee(selections, evaluations)
+            RecupererDesEcartesCommeDame(selections, ecartes, src, slotHeight)
+            CompterUnsDouteux(selections)
+            MemoriserCentresUnsDouteux(selections)
+            Dim paire As DicePairAnalysis = AnalyserPaireDes(selections)
+            AjouterAlternativesDeLaPaire(selections, paire)
+
+            Dim nomBase As String = IO.Path.GetFileNameWithoutExtension(If(String.IsNullOrEmpty(warpExistant), photo, warpExistant))
+            _dernierDiceOutputDirectoryDes = dossierModeles
+            _dernierBaseFileNameDes = nomBase
+            LireDesEtVignettes(src, selections, dossierModeles, nomBase, valeurs)
+            JournaliserReconnaissanceDes(dossierModeles, nomBase, selections, paire)
+
+            For Each selection As DiceCandidateEvaluation In selections
+                If selection Is Nothing OrElse selection.Candidate Is Nothing OrElse selection.Analysis Is Nothing Then Continue For
+                detections.Add(selection.Candidate)
+                ' Same filter as LireDesEtVignettes, so mesures follows valeurs.
+                If selection.Analysis.IsValid AndAlso selection.Analysis.IsReliable Then
+                    Dim centre As Point2d = CentreLecture(selection)
+                    mesures.Add((selection.Analysis.PipCount, centre.X, centre.Y))
+                End If
+            Next
+            erreurFinale = Math.Max(0, 2 - valeurs.Count)
+            Return String.Join(" ; ", selections.Where(Function(s) s IsNot Nothing AndAlso s.Analysis IsNot Nothing).
+                                   Select(Function(s) String.Format("#{0}:{1}", s.GeographicRank, s.Analysis.PipCount)))
+        End Using
+    End Function
+
 End Class

@@ -149,7 +149,9 @@ Partial Public Class frmMatch
         Dim resumeCorrection = ""
         ' Runs on the thread pool so the interface stays responsive. Every other argument was
         ' computed beforehand on the calling thread.
-        Dim resultRejoueur = Await Task.Run(Function() CalculerMouvementEtat(_etatPrecedent, couleurAuTrait, valeurs, retourPossible, premierDeManche, totauxMax, dameMinMax, dameMaxMax))
+        Dim resultRejoueur = Await Task.Run(Function() CalculerMouvementEtat(chemin, _etatPrecedent, barrePrecedente, sortiesPrecedentes, couleurAuTrait, valeurs, retourPossible, premierDeManche, totauxMax, dameMinMax, dameMaxMax,
+                                                                          desLocalisesCapture, desSuspectsCapture, nbUnsDouteuxCapture, centresUnsDouteuxCapture, remplacantsRefuses,
+                                                                          alternativesPossibles, desDouteusCapture, lignesTour, False))
 
         If resultRejoueur Is Nothing Then Return ("analyse impossible", "", resumeDes, "", "", "", Nothing)
         ' CRLF must be replaced before LF. In the other order, a CR would be left behind in the
@@ -257,7 +259,7 @@ Partial Public Class frmMatch
             Dim detectionsDes As New List(Of DiceDetectionResult)
             Dim mesuresDes As New List(Of (Valeur As Integer, X As Double, Y As Double))
 
-            Dim valeurCandidate = Await Task.Run(Function() ModuleCapture.LireDesCoupAvecFallback(_reussi, _warpCalibration, photoPriseVector, warpExistant, templatesDirectory, diceValues, detectionsDes, mesuresDes, erreurFinale))
+            Dim valeurCandidate = Await Task.Run(Function() LireDesCoupAvecFallback(_reussi, _warpCalibration, photoPriseVector, warpExistant, templatesDirectory, diceValues, detectionsDes, mesuresDes, erreurFinale))
             _desLocalisesDerniereCapture = detectionsDes
             ' Comparaison avec les dés lus à la capture précédente.
             _desImmobilesDerniereCapture = _comparerDesAvecCapturePrecedente AndAlso DesImmobiles(_desLusDerniereCapture, mesuresDes)
