@@ -283,4 +283,34 @@ Partial Public Class frmMatch
         End Try
     End Function
 
+    ''' <summary>
+    ''' Contrôle videau d'une photo de coup, hors du thread de l'interface : détection des dames
+    ''' n°1 (gardée pour comparer la photo au plateau), videau sur sa bande (à une place permise
+    ''' par son propriétaire) et sur la surface de jeu, zone et couleur du videau de la photo.
+    ''' Renvoie True quand le videau au centre a quitté sa position (proposition de doublement).
+    ''' </summary>
+    Private Function TraiterVideauPourPropose(warpFileName As String, damesAttendues As Integer(,), desLocalises As List(Of DiceDetectionResult),
+                                              proprietaire As String, valeur As Integer, ByRef detail As String) As Boolean
+        Using warp As Mat = LireWarp(warpFileName), annote As Mat = warp.Clone()
+            If warp.Empty() Then
+                detail = "warp absent"
+                Return False
+            End If
+            _zonesDerniereVerificationVideau = CheckerDetector.AnalyserPlateau(_warpCalibration, warp, annote, ConstruireSlotsOccupesParDes(desLocalises))
+        End Using
+        _videauBandePhoto = FiltrerVideauSelonProprietaire(LocaliserVideauBande(warpFileName), proprietaire)
+        _videauSurfacePhoto = LocaliserVideauSurPlateau(warpFileName, damesAttendues, desLocalises)
+        _videauTrouvePhoto = _videauBandePhoto.Trouve
+        _videauXPhoto = _videauBandePhoto.X
+        _videauYPhoto = _videauBandePhoto.Y
+        ' The previous zone is released once replaced; the reference keeps its own clone.
+        Dim zoneAvant As Mat = _zoneVideauPhoto
+        _zoneVideauPhoto = ExtraireZoneVideauGrisFichier(warpFileName)
+        zoneAvant?.Dispose()
+        _couleurVideauPhoto = MesurerCouleurVideau(warpFileName)
+        detail = String.Format("videau {0} ({1}) : {2}", valeur, PlaceVideauAffichee(_videauBandePhoto.Place), _videauBandePhoto.Detail)
+        ' Only a cube in the middle can be offered from its neutral place.
+        Return proprietaire = "center" AndAlso VideauAQuitteSaPosition()
+    End Function
+
 End Class
