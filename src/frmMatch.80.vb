@@ -133,8 +133,19 @@ Partial Public Class frmMatch
             Dim coupRefuse As Boolean
 
             ' --- Analyse directe sur les zones du plateau ---
-            Await Task.Run(Sub()
-                           End Sub)
+            Dim analyse As New ko(Nothing) With {
+                .cth = journal, .cti = desLocalises, .ctj = desSuspects,
+                .ctm = alternativesFaceDeCote, .ctn = New List(Of Integer)(_desDouteuxDerniereCapture), .cto = unsDouteux,
+                .ctt = New kn(Nothing) With {.csu = warpFileName, .csv = couleurPendule, .csw = desConnus, .csy = Me}}
+            Await Task.Run(Sub() analyse.AnalyserPremierCoup())
+            desLus = analyse.ctk
+            mouvementsLus = analyse.ctl
+            coupsApplicatifs = analyse.ctp
+            caracterisation = analyse.ctr
+            etatCorrige = analyse.cts
+            ' The analysis sets csx when the photo shows that the other colour played.
+            ouvertureAttribueeParPhoto = analyse.ctt.csx
+            couleurPendule = analyse.ctt.csv
             ' --- Fin analyse des zones ---
 
             ' Coup d'ouverture : la photo montre que c'est l'autre couleur que
