@@ -46,7 +46,6 @@ Partial Public Class frmMatch
             ' analysis produced none.
             Dim desEffectifsTour As List(Of Integer) = Nothing
             Dim listeMouvementsApplicatif As List(Of (Integer, Integer, Integer)) = Nothing
-            Dim ocrPixels As Byte(,) = Nothing
 
             ' --- BARRES ET SORTIES CONNUES AVANT LE COUP ---
             Dim barreAvant As (Integer, Integer) = _barrePrecedente
@@ -97,44 +96,25 @@ Partial Public Class frmMatch
 
             ' ON LANCE L'ANALYSE DU COUP EN TÂCHE DE FOND POUR GARDER L'INTERFACE RÉACTIVE
             Await Task.Run(Sub()
-                               ' With appliquer False the analysis only reports the new position;
-                               ' the form applies it itself with AppliquerEtatAuPlateau.
-                               EtatGenese.AnalyserDeplacement(photoPath:=warpFileName,
-                                                              etatPrecedent:=etatAvantCoup,
-                                                              couleurJoueur:=couleurJoueur,
-                                                              desConnus:=desConnus,
-                                                              totauxVisibles:=totauxVisibles,
-                                                              detailCoup:=detailCoup,
-                                                              meilleurJeuForce:=meilleurJeuForce,
-                                                              appliquer:=False,
-                                                              etatApresCoup:=etatApresCoup,
-                                                              listeMouvements:=listeMouvementsIA,
-                                                              correctionOrientation:=correctionOrientation,
-                                                              coupIllegal:=coupIllegalIA,
-                                                              cannotMoveIllegal:=cannotMoveIllegal,
-                                                              couleurGuideDessAvant:=dessAvant,
-                                                              cheminWarpMoyenneGeneree:=cheminWarpMoyenne,
-                                                              pixelsDerniereMoyenne:=ocrPixels,
-                                                              desEffectifsUtilises:=desEffectifsTour,
-                                                              cheminOrientationsLues:=OrientationsLuesDerniereCapture, cheminOrientationsReference:=OrientationsReferencePlateauVideau,
-                                                              tracesVerification:=tracesVerification,
-                                                              cableCoupIllegalGuideParPartie:=_signalerCoupsIllegaux,
-                                                              barreAvantEffective:=barreAvant, sortiesAvantEffectives:=sortiesAvant,
-                                                              dessAvantGuideParPartie:=dessAvant,
-                                                              dessMaximumGuideParPartie:=dessMax,
-                                                              sortieGuidageVisible:=sortieVisible,
-                                                              coupApplicatifs:=listeMouvementsApplicatif,
-                                                              bloqueVrai:=blocageIllegal,
-                                                              correctionOuverture:=correctionOuvertureRequise,
-                                                              recalage:=recalage,
-                                                              desLocalisesUnitaires:=desLocalises,
-                                                              desSuspectsUnitaires:=desSuspects,
-                                                              unsDouteuxCapture:=unsDouteux,
-                                                              centresUnsDouteuxCapture:=centresUnsDouteux,
-                                                              remplacantsRefusesCapture:=remplacantsRefuses,
-                                                              instantCongele:=instantCongeleDiffere,
-                                                              decisionDiffere:=decisionDiffere,
-                                                              contexteDiffere:=contexteDiffere)
+                               ' The analysis only reports the new position; the form applies it
+                               ' itself with AppliquerEtatAuPlateau.
+                               Dim resultat As ResultatEtatApplicatif = CalculerMouvementEtat(warpFileName, etatAvantCoup, barreAvant, sortiesAvant, couleurJoueur, desConnus,
+                                   sortieVisible, False, totauxVisibles, dessAvant, dessMax, desLocalises, desSuspects, unsDouteux, centresUnsDouteux, remplacantsRefuses,
+                                   alternativesAvantCoup, douteuxAvantCoup, tracesVerification, meilleurJeuForce, alternativesPrecCorrection, etatRestaurationPrec, retenueCorrection)
+                               If resultat Is Nothing Then Return
+                               decisionDiffere = DeciderEtConvertirDiffere(resultat, tracesVerification, contexteDiffere, couleurJoueur, desConnus)
+                               instantCongeleDiffere = resultat
+                               etatApresCoup = resultat.EtatFinal
+                               listeMouvementsIA = resultat.Coups
+                               desEffectifsTour = resultat.DesJoues
+                               correctionOrientation = resultat.Statut
+                               coupIllegalIA = resultat.CoupIllegal
+                               cannotMoveIllegal = resultat.CannotMoveIllegal
+                               blocageIllegal = resultat.CannotMoveIllegal
+                               detailCoup = resultat.ExempleCoupLegal
+                               signalementPendule = resultat.Message
+                               recalage = resultat.Recalage
+                               etatAConfirmer = resultat.JetsAConfirmer
                            End Sub)
 
             ChronoEtape("(retour interface)")
@@ -450,6 +430,77 @@ Partial Public Class frmMatch
             ' position. Only the message is shown.
             Me.RefreshStatus(Traduction.Tr("frmMatch.etat.ErreurPendantAnalyseDeplacement", "Erreur pendant l'analyse du déplacement : {0}", ex.Message))
         End Try
+    End Function
+
+    ''' <summary>
+    ''' Calcul du mouvement de l'état sur le warp d'un coup : dames lues guidées par la partie (dés
+    ''' masquant leurs cases), « 1 » douteux levés ou remplacés, barre lue en direct, puis croisement
+    ''' des jeux candidats et des jets. Avec les autres jeux du coup précédent, ce coup corrige au
+    ''' besoin le précédent (retenue). La référence du décor et la photo d'avant le coup suivent le
+    ''' coup lu. Nothing quand le warp est illisible.
+    ''' </summary>
+    Private Function CalculerMouvementEtat(warpFileName As String, etatPrecedent As Dictionary(Of Integer, (Clair As Integer, Fonce As Integer)),
+                                           barrePrecedente As (Clair As Integer, Fonce As Integer), sortiesPrecedentes As (Clair As Integer, Fonce As Integer),
+                                           couleur As Integer, valeurs As List(Of Integer), retourPossible As Boolean, premierDeManche As Boolean,
+                                           totauxMax As (Integer, Integer), dameMin As Integer(,), dameMax As Integer(,),
+                                           desLocalises As List(Of DiceDetectionResult), desSuspects As List(Of OpenCvSharp.Point),
+                                           unsDouteux As Integer, centresUnsDouteux As List(Of Point2d), remplacantsRefuses As List(Of (Point2d, Point2d, Integer)),
+                                           alternativesDes As List(Of (Integer, Integer)), desDouteux As List(Of Integer),
+                                           lignes As List(Of String), meilleurJeuForce As Boolean,
+                                           Optional alternativesPrecedent As List(Of JeuCandidat) = Nothing, Optional etatInscritPrecedent As EtatJeu = Nothing,
+                                           Optional ByRef retenue As EssaiCoupPrecedent = Nothing) As ResultatEtatApplicatif
+        Dim zonesCamera As List(Of CheckerDetector.ZoneDetectionResult)
+        Dim slotsOccupes As HashSet(Of String)
+        Dim arriveesDecor As HashSet(Of Integer)
+        Using warp As Mat = LireWarp(warpFileName)
+            If warp Is Nothing OrElse warp.Empty() Then Return Nothing
+            Using image As Mat = warp.Clone(), annote As Mat = warp.Clone()
+                ' Without dice localised on the capture, the fallback search keeps away from the suspects.
+                slotsOccupes = ConstruireSlotsOccupesParDes(If(desLocalises IsNot Nothing AndAlso desLocalises.Count > 0, desLocalises, DetecterDesPourMasqueRepli(warp, desSuspects)))
+                arriveesDecor = FlechesSlot0ChangeesSelonDecor(warp, slotsOccupes, lignes)
+                ' A player who can bear off this turn may have fewer checkers than the game holds, so
+                ' the second pass does not complete his.
+                zonesCamera = CheckerDetector.AnalyserPlateau(_warpCalibration, image, annote, slotsOccupes, totauxMax.Item1, totauxMax.Item2,
+                                                              Not (retourPossible AndAlso couleur = 1), Not (retourPossible AndAlso couleur = 2), dameMin, couleur, dameMax)
+            End Using
+        End Using
+        Dim zones As List(Of CheckerDetector.ZoneDetectionResult) = ZonesDansRepereJeu(zonesCamera)
+        Dim slotsMasques As HashSet(Of String) = SlotsDansRepereJeu(slotsOccupes)
+
+        ' « 1 » douteux : sans dame dessous, comptés comme dés lus ; sur une dame vue, remplacés par
+        ' le dé lu refusé plus tôt.
+        Dim desMoteur As New List(Of Integer)(If(valeurs, New List(Of Integer)()))
+        Dim unsMoteur As Integer = unsDouteux
+        Dim leves As Integer = CompterUnsSansDameSousLui(centresUnsDouteux, unsMoteur, desMoteur, zonesCamera, slotsOccupes, dameMin, lignes)
+        For i As Integer = 1 To leves
+            desMoteur.Add(1)
+        Next
+        unsMoteur -= leves
+        AppliquerUnSurDameVue(remplacantsRefuses, centresUnsDouteux, zonesCamera, desMoteur, unsMoteur, lignes)
+
+        Dim resultat As ResultatEtatApplicatif
+        PreparerBarreEnDirect(warpFileName, couleur, etatPrecedent, barrePrecedente.Clair, lignes)
+        Try
+            resultat = AnalyserTourParEtatApplicatif(zones, etatPrecedent, barrePrecedente, sortiesPrecedentes, couleur, desMoteur, lignes,
+                                                     premierDeManche, False, True, meilleurJeuForce, slotsMasques, alternativesDes, desDouteux, unsMoteur, arriveesDecor)
+            If alternativesPrecedent IsNot Nothing Then
+                retenue = EssayerCoupPrecedentAlternatif(resultat, alternativesPrecedent, etatInscritPrecedent, etatPrecedent, barrePrecedente, sortiesPrecedentes, zones, couleur, desMoteur, lignes,
+                                                         slotsMasques, alternativesDes, desDouteux, unsMoteur, arriveesDecor, True, meilleurJeuForce, True)
+                If retenue IsNot Nothing Then resultat = retenue.Resultat
+            End If
+        Finally
+            OublierBarreEnDirect()
+        End Try
+
+        ' As for the opening move: a refused move leaves the decor reference, and only a recorded
+        ' one becomes the photo before the next move.
+        If resultat.Statut <> "CoupRefuse" Then
+            Task.Run(Sub() MettreAJourReferenceDecorTour(warpFileName, zones, resultat, slotsOccupes))
+        End If
+        If StatutsCoupEnregistre.Contains(resultat.Statut) Then
+            MemoriserPhotoAvantCoup(warpFileName, "coup " & resultat.Statut, String.IsNullOrEmpty(resultat.Recalage))
+        End If
+        Return resultat
     End Function
 
 End Class
