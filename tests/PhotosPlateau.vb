@@ -61,6 +61,11 @@ Public Module PhotosPlateau
             ' RTLD_DEEPBIND, so that it binds its own.
             Using New Bitmap(1, 1)
             End Using
+            ' WinForms' X11 driver loads GTK 2 when it starts; OpenCV needs GTK 3. With a display,
+            ' GTK 2 comes first, or its symbols bind to GTK 3 and the first window aborts the process.
+            If Environment.GetEnvironmentVariable("DISPLAY") IsNot Nothing Then
+                Dim ecran As Rectangle = System.Windows.Forms.SystemInformation.WorkingArea
+            End If
             dlopen(Path.Combine(Path.GetDirectoryName(GetType(WarpEngine).Assembly.Location), "libOpenCvSharpExtern.so"), 2 Or 8)
         End SyncLock
     End Sub
@@ -90,7 +95,7 @@ Public Module PhotosPlateau
     End Sub
 
     Private Sub DessinerDe(scene As Mat, cx As Integer, cy As Integer, valeur As Integer)
-        Dim d As Integer = CoteDe \ 2, q As Integer = 12
+        Dim d As Integer = CoteDe \ 2, q As Integer = 11
         Cv2.Rectangle(scene, New Rect(cx - d, cy - d, CoteDe, CoteDe), Bgr(De), -1)
         Dim points As New List(Of (Integer, Integer))
         If valeur Mod 2 = 1 Then points.Add((0, 0))

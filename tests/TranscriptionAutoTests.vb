@@ -1,0 +1,84 @@
+Imports System.Windows.Forms
+Imports Femto
+
+' Automatic transcription (job 5): a press on the clock of the player who has moved takes the
+' camera's photo, reads the move and writes it in the move list.
+Public Class TranscriptionAutoTests
+
+    Private Const Depart As String = "-b----E-C---eE---c-e----B-"
+    ' White's 31 from the starting position: 8/5 6/5.
+    Private Const Apres As String = "-b---BD-B---eE---c-e----B-"
+
+    <Fact>
+    Public Sub LaPhotoApresLeCoupEstLueCommeLeCoupJoue()
+        Dim dossier As String = Path.Combine(Path.GetTempPath(), "femto-auto-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(dossier)
+        Dim profil As WarpCalibration = PhotosPlateau.ProfilPourPhoto()
+        profil.CameraIpWebcamUrl = "http://127.0.0.1:8182"
+        profil.SaveModel(CalibrationProfileStore.GetCurrentProfilePath())
+        PhotosPlateau.EcrirePhoto(Path.Combine(dossier, "01.jpg"), Depart, videau:=1)
+        Dim camera = Serveurs.Demarrer({"--camera", "8182", dossier})
+        Dim warps As String = Path.Combine(AppContext.BaseDirectory, "Warp")
+        Dim warpsAvant As String() = If(Directory.Exists(warps), Directory.GetFiles(warps), {})
+        Try
+            SurFilFenetre(
+                Sub()
+                    Using f As New frmMatch()
+                        f.CreateControl()
+                        ' The window's start, as frmMain_Load builds it for a match.
+                        For Each etape In {"InitializeBoard", "InitializeDiceControls", "InitialiserDiffere", "InitializeClockClickHandlers"}
+                            Appeler(f, etape)
+                        Next
+                        ' Behind Licence.AutoriserNouveauMatch, StartNewMatch with the dialog answered:
+                        ' automatic mode, a match from the starting position given as an XGID, White on roll.
+                        Dim bm As New BoardManager()
+                        bm.ResetStartingPosition()
+                        Dim xgid = Nouveau("DepartXgid")
+                        xgid.Texte = "XGID=" & Depart & ":0:0:1:00:0:0:0:7:10"
+                        xgid.Position = bm.CloneSnapshot()
+                        FixerChamp(f, "_modeAutomatique", True)
+                        FixerChamp(f, "_blancEstClair", True)
+                        FixerChamp(f, "_match", New BackgammonTypes.MatchState With {.Player1 = "Blanc", .Player2 = "Noir", .CurrentGame = 1, .MatchLength = 7, .Pendule = 30, .Delai = 12, .CubeOwner = "Center"})
+                        FixerChamp(f, "_matchLength", 7)
+                        FixerChamp(f, "_effectiveMatchLength", 7)
+                        FixerChamp(f, "_saveFileName", Path.Combine(dossier, "match.mat"))
+                        Appeler(f, "DemarrerDiffereMatch")
+                        FixerChamp(f, "_matchInitialized", True)
+                        Appeler(f, "InitNewGame")
+                        Appeler(f, "InitialiserPendule", 30, 12)
+                        ' The start check's photo (camera's photo 1) becomes the photo before the move,
+                        ' and the XGID position the game's, as when the check finds it conforming.
+                        Dim capture As Task = Appeler(f, "CaptureAndCreateWarpAsync", False, 0, Nothing)
+                        Attendre(Function() capture.IsCompleted)
+                        Dim verif As String = capture.GetType().GetProperty("Result").GetValue(capture).WarpFileName
+                        Assert.True(File.Exists(verif), "warp de la photo de départ")
+                        Appeler(f, "MemoriserPhotoAvantCoup", verif, "départ conforme", True)
+                        CType(Champ(f, "_boardManager"), BoardManager).RestoreSnapshot(xgid.Position)
+                        Appeler(f, "DemarrerDepuisXgid", xgid)
+
+                        ' White plays 31 (8/5 6/5), leaves the dice, and presses the clock.
+                        PhotosPlateau.EcrirePhoto(Path.Combine(dossier, "02.jpg"), Apres, 3, 1, videau:=1)
+                        File.SetLastWriteTimeUtc(Path.Combine(dossier, "02.jpg"), DateTime.UtcNow.AddSeconds(5))
+                        Dim pendule As Control = Champ(f, "pnlClockWhite")
+                        Appeler(f, "ClockControl_Click", pendule, EventArgs.Empty)
+                        Attendre(Function() Not CBool(Champ(f, "_appuiAnalyseEnCours")))
+
+                        Dim plateau As BoardManager = Champ(f, "_boardManager")
+                        Assert.Equal(Apres, plateau.ExportXGID(BackgammonTypes.PlayerColor.Black, 0, 0, 1, "center", 0, 0, False, 7).Substring(5, 26))
+                        Dim ligne As ListViewItem = CType(Champ(f, "lvMoves"), ListView).Items.Cast(Of ListViewItem)().Last()
+                        Assert.Equal("31: 8/5 6/5", ligne.SubItems(2).Text)
+                        ' The dice were read on the photo, not only deduced from the move.
+                        Dim desLus As (Integer, Integer) = Champ(f, "_desLusDernierAppui")
+                        Assert.Equal((3, 1), (Math.Max(desLus.Item1, desLus.Item2), Math.Min(desLus.Item1, desLus.Item2)))
+                    End Using
+                End Sub)
+        Finally
+            camera.Stop()
+            Directory.Delete(dossier, True)
+            For Each warp In Directory.GetFiles(warps).Except(warpsAvant)
+                File.Delete(warp)
+            Next
+        End Try
+    End Sub
+
+End Class
