@@ -172,6 +172,17 @@ Partial Public Class frmMatch
             If etatApresCoup IsNot Nothing Then
                 AppliquerEtatAuPlateau(etatApresCoup)
             End If
+            ' As for the opening move, the position after the move becomes the reference of the next
+            ' comparison and the previous one its backup; a refused move or the wrong player's keeps
+            ' both.
+            If etatApresCoup IsNot Nothing AndAlso correctionOrientation <> "CoupRefuse" AndAlso correctionOrientation <> "MauvaisJoueur" Then
+                _etatPrecedentSauvegarde = _etatPrecedent
+                _barrePrecedenteSauvegarde = _barrePrecedente
+                _sortiesPrecedentesSauvegarde = _sortiesPrecedentes
+                _etatPrecedent = etatApresCoup.VersDictionnaire()
+                _barrePrecedente = (etatApresCoup.BarreClair, etatApresCoup.BarreFoncee)
+                _sortiesPrecedentes = (etatApresCoup.SortiesClair, etatApresCoup.SortiesFoncee)
+            End If
 
             ' --- LE COUP RECONSTRUIT EST INSCRIT DANS LA NOTATION ---
             If listeMouvementsIA IsNot Nothing AndAlso listeMouvementsIA.Count > 0 Then
