@@ -248,8 +248,8 @@ Partial Public Class frmMatch
         Return String.Join(", ", parties)
     End Function
 
-    ' Cherche, en remplaçant l'un des deux dés lus par une autre valeur jouable,
-    ' le jet le plus proche de la lecture ; jet reçoit ce jet (plus grand dé d'abord).
+    ' Cherche, en remplaçant l'un des deux dés lus par une valeur qui ne permet aucun coup,
+    ' le jet bloqué le plus proche de la lecture ; jet reçoit ce jet (plus grand dé d'abord).
     Private Shared Function JetBloqueParUnDe(etat As EtatJeu, couleur As Integer, desLus As List(Of Integer), alternativesDes As List(Of (Integer, Integer)), ByRef jet As (Integer, Integer)) As Boolean
         jet = (0, 0)
         ' Only the first two read dice are used; jet stays (0, 0) when False is returned.
@@ -258,19 +258,20 @@ Partial Public Class frmMatch
         If des.Any(Function(d) d < 1 OrElse d > 6) Then Return False
         ' Un dé est jouable s'il permet au moins un coup
         Dim jouable As Func(Of Integer, Boolean) = Function(d As Integer) CoupsPossibles(etat, couleur, d).Count > 0
-        ' The search is rejected only when neither read die is playable; it does not require one
-        ' of them to be unplayable.
+        ' With neither read die playable the reading itself blocks the player: no die is re-read.
         If des.All(Function(d) Not jouable(d)) Then Return False
         Dim plusPetiteDifference As Integer = Integer.MaxValue
         For i = 0 To 1
             Dim garde = des(i)
             Dim ote = des(1 - i)
-            If jouable(garde) Then
+            ' Blocked means neither die of the roll can be played: the kept die and its new
+            ' partner must both be unplayable.
+            If Not jouable(garde) Then
                 For laisse = 1 To 6
-                    If laisse <> ote AndAlso jouable(laisse) Then
+                    If laisse <> ote AndAlso Not jouable(laisse) Then
                         ' SlotsMinControleGlobalDecor (10) is the cost per pip between the dropped
                         ' die and its replacement. Example: read 6-3 with only the 3 playable; if
-                        ' 5 is playable, replacing the 6 by 5 costs 10 and gives jet (5, 3).
+                        ' 5 is unplayable, replacing the 3 by 5 costs 20 and gives jet (6, 5).
                         Dim contraste = Math.Abs(laisse - ote) * SlotsMinControleGlobalDecor
                         ' A pair listed in alternativesDes as (read value, replacement) costs
                         ' nothing and beats any pip distance.
