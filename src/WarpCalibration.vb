@@ -339,6 +339,24 @@ Public Class WarpCalibration
         Return TournerAngleLibre(image, angle)
     End Function
 
+    ''' <summary>
+    ''' Redresse la photo (fichier, ou sa copie en mémoire) selon cet étalonnage : rotation de la
+    ''' source, puis perspective. L'image redressée est rendue en BGR ; l'appelant la libère.
+    ''' </summary>
+    Public Function WarpImageFromFile(photo As String) As Mat
+        Using image As Bitmap = ModuleCapture.OuvrirPhoto(photo)
+            Dim tournee As Bitmap = PhotoSourceTournee(image)
+            Try
+                Using warp As Bitmap = New WarpEngine().CorrectPerspective(tournee, Me)
+                    Return OpenCvSharp.Extensions.BitmapConverter.ToMat(warp)
+                End Using
+            Finally
+                ' A free angle gives a second bitmap; a multiple of 90 gives the same one back.
+                If tournee IsNot image Then tournee.Dispose()
+            End Try
+        End Using
+    End Function
+
     Public Shared Function TaillePhotoTournee(largeur As Integer, hauteur As Integer, angle As Integer) As Drawing.Size
         ' Cadre englobant la photo tournée de l'angle donné.
         Select Case NormaliserAngle(angle)

@@ -358,6 +358,22 @@ Partial Public Class frmMatch
     End Function
 
     ''' <summary>
+    ''' Exporte les zones du logo dans la même perspective que la photo redressée
+    ''' <paramref name="image"/> (repère du warp), avec la taille et la géométrie de l'étalonnage
+    ''' qui les situent. Sans logo dans l'étalonnage, rien n'est écrit.
+    ''' </summary>
+    Private Sub ExporterLogoMemePerspective(image As String, fichierJson As String)
+        If _warpCalibration Is Nothing OrElse Not _warpCalibration.PlateauAvecLogo Then Return
+        Try
+            Dim zones = {0, 1}.Select(Function(k) _warpCalibration.ZoneLogo(k)).Select(Function(r) New Single() {r.X, r.Y, r.Width, r.Height}).ToArray()
+            Dim export = New With {.Image = image, .Horodatage = DateTime.Now, .WarpWidth = _warpCalibration.WarpWidth,
+                                   .WarpHeight = _warpCalibration.WarpHeight, .Geometrie = _warpCalibration.SignatureGeometrie(), .ZonesLogo = zones}
+            File.WriteAllText(fichierJson, JsonSerializer.Serialize(export, New JsonSerializerOptions With {.WriteIndented = True}))
+        Catch ex As Exception
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' Saves the warp as BGRA, with the alpha channel set to 255 on the logo and 0 on occupied
     ''' slots. Nothing is saved during a bench run, or when the warp is not 3-channel.
     ''' </summary>

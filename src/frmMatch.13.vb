@@ -91,6 +91,30 @@ Partial Public Class frmMatch
     End Function
 
 
+    ''' <summary>Montre la photo de départ refusée (<see cref="DessinerDepartRefuse"/> : flèches en
+    ''' erreur et cadres hors des hauteurs attendues) dans la fenêtre non modale, créée au premier
+    ''' refus ; la ferme si la photo ne peut être dessinée.</summary>
+    Private Sub AfficherPhotoDepartRefuse(warpFileName As String)
+        Dim vue As Bitmap = DessinerDepartRefuse(warpFileName)
+        If vue Is Nothing Then
+            FermerPhotoDepartRefuse()
+            Return
+        End If
+        If _fenetreDepartRefuse Is Nothing OrElse _fenetreDepartRefuse.IsDisposed Then
+            _imageDepartRefuse = New PictureBox() With {.Dock = DockStyle.Fill, .SizeMode = PictureBoxSizeMode.Zoom, .BackColor = Color.Black}
+            _fenetreDepartRefuse = New Form() With {.Owner = Me, .ShowInTaskbar = False, .FormBorderStyle = FormBorderStyle.SizableToolWindow, .StartPosition = FormStartPosition.Manual, .Size = New Drawing.Size(700, 450)}
+            _fenetreDepartRefuse.Controls.Add(_imageDepartRefuse)
+            Dim zone = Screen.FromControl(Me).WorkingArea
+            _fenetreDepartRefuse.Location = New Drawing.Point(Math.Max(zone.Left, zone.Right - 710), zone.Top + 20)
+        End If
+        ' The old image is disposed only once the new one is shown.
+        Dim ancienne As Image = _imageDepartRefuse.Image
+        _imageDepartRefuse.Image = vue
+        ancienne?.Dispose()
+        _fenetreDepartRefuse.Text = Traduction.Tr("frmMatch.depart.TitrePhotoRefusee", "Position de départ refusée — photo de la caméra")
+        If Not _fenetreDepartRefuse.Visible Then _fenetreDepartRefuse.Show()
+    End Sub
+
     ''' <summary>Ferme (et libère) la fenêtre des plans des cadres hors des hauteurs attendues du
     ''' départ. Sans effet si elle n'est pas ouverte.</summary>
     Private Sub FermerPhotoDepartRefuse()

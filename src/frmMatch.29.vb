@@ -165,8 +165,9 @@ Partial Public Class frmMatch
             Return False
         End If
 
+        ' The first count is the normal orientation, where zone n reads XGID point 25 - n.
         Dim zonePourCase = Function(asZero As Boolean) Function(pt As Integer) As (Blanc As Integer, Noir As Integer)
-                Return DamesXgid(depart.Position, pt)
+                Return DamesXgid(depart.Position, If(asZero, 25 - pt, pt))
             End Function
         Dim ecartZero As New List(Of String)
         Dim ecartUn As New List(Of String)

@@ -84,6 +84,7 @@ Partial Public Class frmMatch
             Dim verifPath As String = Path.Combine(
                 verifDir,
                 "verif_" & System.DateTime.Now.ToString("yyyyMMdd_HHmmss_fff") & ".png")
+            _photoControleDepart = verifPath
 
             ' ── Lancement de l'analyse sur thread pool ────────────────────────
             Await Task.Run(Sub()
@@ -120,10 +121,10 @@ Partial Public Class frmMatch
                                Dim couleursInverseesDepart As New HashSet(Of Integer)
                                Dim orientationNormaleDepart As Nullable(Of Boolean) = Nothing
                                _remarqueControleDepart = ""
-                               coupleOK = LectureSupport.ComparerAuDepart(
+                               coupleOK = ComparerAuDepart(
                                    dicErrorDepart,
-                                   varTraces,
-                                   XgidModule.ExtractBeforeFirstGroup(departXgidData),
+                                   messageDepart,
+                                   PositionDeXgid(departConforme?.Texte),
                                    couleursInverseesDepart,
                                    orientationNormaleDepart,
                                    MemeAspectPoints:=True,
@@ -131,7 +132,7 @@ Partial Public Class frmMatch
                                    RemarqueControle:=_remarqueControleDepart)
                                ' The contrast warning is read only while the flag is still 0.
                                ' Exchange sets it to 1, so later checks keep the first warning.
-                               If System.Threading.Interlocked.Exchange(_avertissementContrasteDepartSignale, 1) = 0 Then _avertissementContrasteDepart = LectureSupport.DernierAvertissementContrasteDepart()
+                               If System.Threading.Interlocked.Exchange(_avertissementContrasteDepartSignale, 1) = 0 Then _avertissementContrasteDepart = DernierAvertissementContrasteDepart()
                                ' The fields are replaced by new collections rather than filled.
                                ' The Clear calls at the start acted on the previous instances.
                                _pointsErreurDepart = dicErrorDepart
@@ -140,7 +141,7 @@ Partial Public Class frmMatch
 
                                '****************************** le videau *******************
 
-                               inverseOK = LectureSupport.ComparerVideauAuDepart(ColorPlayer2.Text, inverseCeKo)
+                               inverseOK = ComparerVideauAuDepart(departConforme?.VideauProprietaire, inverseCeKo)
 
                            End Sub)
 
@@ -383,7 +384,8 @@ Partial Public Class frmMatch
                 ' Yes to the first question traces every photo. Yes to the second selects chained
                 ' mode.
                 Dim traceEcrite As String = Await ExecuterBancEssaiAsync(dialogue.SelectedPath, reponseTouteLesPhotos = DialogResult.Yes, reponseDifferes = DialogResult.Yes)
-                If Not String.IsNullOrEmpty(traceEcrite) AndAlso File.Exists(traceEcrite) Then
+                ' Notepad is Windows only; elsewhere the report stays in the match folder.
+                If Not String.IsNullOrEmpty(traceEcrite) AndAlso File.Exists(traceEcrite) AndAlso Environment.OSVersion.Platform = PlatformID.Win32NT Then
                     ' The path is quoted so folders with spaces open correctly in Notepad.
                     Process.Start(New ProcessStartInfo("notepad.exe", """" & traceEcrite & """") With {.UseShellExecute = True})
                 End If

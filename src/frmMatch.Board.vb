@@ -219,8 +219,9 @@ Partial Public Class frmMatch
             Function(position As Dictionary(Of Integer, (Integer, Integer)))
                 Return Function(numeroZone As Integer) As (Integer, Integer)
                            ' Compte attendu (claires, foncées) de la zone ; une zone absente est vide
+                           ' The tables hold (colour, count): colour 1 puts the count on the light side.
                            If position.ContainsKey(numeroZone) Then
-                               Return position(numeroZone)
+                               Return If(position(numeroZone).Item1 = 1, (position(numeroZone).Item2, 0), (0, position(numeroZone).Item2))
                            End If
                            Return (0, 0)
                        End Function
@@ -239,6 +240,80 @@ Partial Public Class frmMatch
         _orientationRetournee = Not CBool(choix)
         _orientationNormaleConfirmee = CBool(choix)
         Return True
+    End Function
+
+    ' Photo redressée du contrôle de départ en cours, et son avertissement de contraste.
+    Private _photoControleDepart As String
+    Private _dernierAvertissementContrasteDepart As String = ""
+
+    ''' <summary>
+    ''' Compare la position lue sur la photo du contrôle de départ à la position de départ
+    ''' attendue : la position standard, ou celle de <paramref name="positionXgid"/> pour un départ
+    ''' .xgid. Les points en erreur vont dans <paramref name="dicError"/>, les flèches aux couleurs
+    ''' inversées dans <paramref name="couleursInversees"/> (si <paramref name="VerifierCouleurDames"/>),
+    ''' l'orientation la plus proche dans <paramref name="orientationNormale"/>. Avec
+    ''' <paramref name="MemeAspectPoints"/>, les cercles confus des zones logo des flèches attendues
+    ''' vides sont des reliquats du décor. Sur refus, <paramref name="message"/> dit pourquoi.
+    ''' </summary>
+    Private Function ComparerAuDepart(dicError As Dictionary(Of Integer, Integer), ByRef message As String, positionXgid As String,
+                                      couleursInversees As HashSet(Of Integer), ByRef orientationNormale As Boolean?,
+                                      MemeAspectPoints As Boolean, VerifierCouleurDames As Boolean,
+                                      ByRef RemarqueControle As String) As Boolean
+        ' The checks below write straight into the caller's collections.
+        _pointsErreurDepart = dicError
+        _pointsCouleursInverseesDepart = If(VerifierCouleurDames, couleursInversees, New HashSet(Of Integer))
+        _dernierAvertissementContrasteDepart = ""
+        Dim depart As DepartXgid = Nothing
+        If Not String.IsNullOrEmpty(positionXgid) Then
+            depart = New DepartXgid With {.Texte = positionXgid, .Position = SnapshotDepuisXgidBanc(positionXgid)}
+        End If
+        ' A point is expected empty when it is empty in both orientations of the board.
+        Dim zoneVide As Func(Of Integer, Boolean) =
+            Function(z As Integer) If(depart Is Nothing,
+                                      Not PositionDepartAttendue.ContainsKey(z),
+                                      DamesXgid(depart.Position, z).Item1 + DamesXgid(depart.Position, z).Item2 + DamesXgid(depart.Position, 25 - z).Item1 + DamesXgid(depart.Position, 25 - z).Item2 = 0)
+        Using warp As Mat = LireWarp(_photoControleDepart), analyse As Mat = warp.Clone()
+            If warp.Empty() Then
+                message = "Photo de contrôle illisible."
+                Return False
+            End If
+            Dim zones = DetecterZonesDepartSansCompletion(warp, analyse, If(MemeAspectPoints, zoneVide, Nothing))
+            Dim conforme As Boolean = If(depart Is Nothing, VerifierPositionDepart(zones, message), VerifierPositionXgid(zones, depart, message))
+            conforme = ControlerBarreEtManquantesDepart(zones, analyse, depart, conforme, message)
+            _dernierAvertissementContrasteDepart = MesurerContrasteDamesDepart(analyse, zones)
+            orientationNormale = _orientationNormaleErreursDepart
+            RemarqueControle = _remarqueControleDepart
+            Return conforme
+        End Using
+    End Function
+
+    ''' <summary>Avertissement de contraste des dames de la dernière comparaison au départ ("" sans
+    ''' avertissement).</summary>
+    Private Function DernierAvertissementContrasteDepart() As String
+        Return _dernierAvertissementContrasteDepart
+    End Function
+
+    ''' <summary>
+    ''' Vérifie, sur la photo du contrôle de départ, que le videau est à sa place de départ : au
+    ''' centre de la bande, ou du côté de son propriétaire <paramref name="couleur"/> ("white",
+    ''' "black") pour un départ .xgid.
+    ''' </summary>
+    Private Function ComparerVideauAuDepart(couleur As String, ByRef message As String) As Boolean
+        Dim placeVideau As String
+        Select Case NormaliserProprietaireVideau(couleur)
+            Case "white" : placeVideau = If(Not _orientationNormaleConfirmee, "bas", "haut")
+            Case "black" : placeVideau = If(Not _orientationNormaleConfirmee, "haut", "bas")
+            Case Else : placeVideau = "centre"
+        End Select
+        Dim videau As VideauBande = LocaliserVideauBande(_photoControleDepart)
+        If videau.Trouve AndAlso videau.Place = placeVideau Then
+            message = ""
+            Return True
+        End If
+        message = If(videau.Trouve,
+                     Traduction.Tr("frmMatch.depart.VideauMalPlace", "Le videau est vu en {0}, il est attendu en {1} de la bande.", videau.Place, placeVideau),
+                     Traduction.Tr("frmMatch.depart.VideauAbsent", "Le videau n'est pas vu sur la bande : posez-le en {0}.", placeVideau))
+        Return False
     End Function
 
     ''' <summary>
