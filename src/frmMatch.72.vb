@@ -235,31 +235,16 @@ Partial Public Class frmMatch
                 ' Lecture hors interface (voir CollecterLectureTraitEtDes dans
                 ' FemtoBgMatch.PriseDecisions.vb) : le thread visuel ne doit pas rester bloqué.
                 Await Task.Run(Sub()
-                    Dim warp As String
-                    If String.IsNullOrEmpty(reprise) Then
-                        warp = WarpImages(_boardBeforeImage)
-                    Else
-                        warp = reprise
-                    End If
+                    ' reprise always holds a photo here: a missing one was captured above.
+                    Dim warp As String = reprise
                     ' Returning here leaves lecture as Nothing, which leads to the
                     ' unreadable-photo branch below.
                     If warp Is Nothing Then Return
                     ' Bande du videau lue sur la photo recadrée.
                     videau = LocaliserVideauBande(warp)
-                    ' Les dés du dernier coup, s'ils sont visibles sur la photo.
-                    If _derniereFleche IsNot Nothing AndAlso Not String.IsNullOrEmpty(_derniereFleche.Deplacement) Then
-                        Dim coupPhoto As String = Nothing
-                        Dim derniersDes = LastDiceDeWarp(warp, _derniereFleche.DesJoues,
-                            _derniereFleche.Deplacement, DossierArchiveMatch(), coupPhoto)
-                        If derniersDes IsNot Nothing Then
-                            JournaliserEvenement($"Warp : le coup du {_derniereFleche.Deplacement} ({_derniereFleche.DesJoues}) est visible sur la photo.")
-                        End If
-                    End If
-                    ' Lecture de la position avec pour référence l'état précédent.
-                    lecture = TwoStepFromWarp(warp, _etatPrecedent, _derniereFleche?.JoueurDesJoues,
-                        _coupInvoqueJoueurImpose, allowDisambiguation:=(_modeAutomatique OrElse reprise Is Nothing),
-                        coupVise:=_derniereFleche, avecDeroule:=True,
-                        backup:=BackupAvant.Last, matchFolder:=DossierArchiveMatch())
+                    ' Lecture de la position ; l'état précédent sert de référence à la position
+                    ' proposée (PositionProposeeRecalage).
+                    lecture = TwoStepFromWarp(warp)
                 End Sub)
             Finally
                 _visionOperationInProgress = False
@@ -296,6 +281,22 @@ Partial Public Class frmMatch
         Finally
             _recalagePhotoEnCours = False
         End Try
+    End Function
+
+    ''' <summary>
+    ''' Lecture d'une photo redressée du recalage en deux temps : les dés d'abord, dont les slots
+    ''' sont écartés, puis les dames, sans attendu puisque la position est à retrouver. Zones au
+    ''' repère caméra (PositionProposeeRecalage les ramène au jeu) ; Nothing si la photo est
+    ''' illisible.
+    ''' </summary>
+    Private Function TwoStepFromWarp(warp As String) As List(Of CheckerDetector.ZoneDetectionResult)
+        Using image As Mat = LireWarp(warp)
+            If image Is Nothing OrElse image.Empty() Then Return Nothing
+            Dim slotsDes As HashSet(Of String) = ConstruireSlotsOccupesParDes(DetecterDesPourMasqueRepli(image, Nothing))
+            Using annote As Mat = image.Clone()
+                Return CheckerDetector.AnalyserPlateau(_warpCalibration, annote, image, slotsDes)
+            End Using
+        End Using
     End Function
 
     ''' <summary>
