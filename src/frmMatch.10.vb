@@ -327,6 +327,11 @@ Partial Public Class frmMatch
         Return (cause, detail, deplacementSeul)
     End Function
 
+    ' Écart entre la photo lue du coup et une position d'arrivée (dames visibles).
+    Private Function EcartPhotoBanc(res As ResultatEtatApplicatif, etat As EtatJeu, couleur As Integer) As Integer
+        Return EcartVisible(etat, res.DetecteClair, res.DetecteFonce, couleur, Nothing, res.Inconnus, res.MasqueInconnus, False)
+    End Function
+
     Private Function NotationJeuBanc(jeu As JeuCandidat, de1 As Integer, de2 As Integer, joueur As PlayerColor) As String
         ' The play is wrapped in a result so the notation comes from the same formatter as the
         ' tracked moves. That makes it comparable with MemeCoupBanc.

@@ -83,6 +83,14 @@ Partial Public Class frmMatch
     End Function
 
     ''' <summary>
+    ''' The photo a journal recalage stands before: logged after it (same timestamp format), for a
+    ''' move of the .xgid. The move's « Avant le coup » is then the recalaged position.
+    ''' </summary>
+    Private Shared Function PhotoDuRecalageJournalBanc(p As PhotoBanc, horodatage As String, entrees As List(Of EntreeXgidBanc)) As Boolean
+        Return String.CompareOrdinal(p.Heure, horodatage) > 0 AndAlso p.NumeroCoup >= 1 AndAlso p.NumeroCoup <= entrees.Count
+    End Function
+
+    ''' <summary>
     ''' Walks back from the photo just before indexCourant. Cancelled, cube and recalibration photos
     ''' are skipped, as are move numbers outside the entries. The first eligible photo of another
     ''' game ends the search with "". An eligible photo whose file is missing is passed over, and
@@ -201,6 +209,13 @@ Partial Public Class frmMatch
     ''' 2". No trace or no such re-read gives 0. A thumbnail counts once, however many re-reads it
     ''' matches.
     ''' </summary>
+    ''' <summary>
+    ''' A re-read point is near a thumbnail centre within DistanceDesImmobilesMaxPx (10 px).
+    ''' </summary>
+    Private Shared Function ReluProcheCentreBanc(r As (Double, Double), x As Double, y As Double) As Boolean
+        Return Math.Sqrt((r.Item1 - x) * (r.Item1 - x) + (r.Item2 - y) * (r.Item2 - y)) <= DistanceDesImmobilesMaxPx
+    End Function
+
     Private Shared Function NombreDeuxRelusRetenusBanc(lignesTrace As List(Of String)) As Integer
         If lignesTrace Is Nothing Then
             Return 0
@@ -542,7 +557,17 @@ Partial Public Class frmMatch
         End If
     End Sub
 
+    ''' <summary>
+    ''' Entrée « Banc d'essai… » posée après l'étalonnage du plateau, comme le contrôle de départ ;
+    ''' DeplacerMenusEtalonnageVersOutils la range ensuite dans les outils.
+    ''' </summary>
     Private Sub AjouterMenuBancEssai()
+        Dim menuParent As ToolStripMenuItem = TryCast(EtalonagePlateauToolStripMenuItem.OwnerItem, ToolStripMenuItem)
+        If menuParent IsNot Nothing Then
+            Dim menuBanc As New ToolStripMenuItem(Traduction.Tr("frmMatch.mnuBancEssai", "Banc d'essai…")) With {.Name = "mnuBancEssai"}
+            AddHandler menuBanc.Click, AddressOf BancEssai_Click
+            menuParent.DropDownItems.Insert(menuParent.DropDownItems.IndexOf(EtalonagePlateauToolStripMenuItem) + 1, menuBanc)
+        End If
     End Sub
 
     Private Function NotationEtapeBanc(e As EtapeRattrapage) As String
