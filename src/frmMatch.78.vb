@@ -81,6 +81,7 @@ Partial Public Class frmMatch
             ' The millisecond timestamp keeps two checks in the same second from overwriting each
             ' other's image.
             Dim verifDir As String = Path.Combine(AppContext.BaseDirectory, "Warp", "Verification")
+            Directory.CreateDirectory(verifDir)
             Dim verifPath As String = Path.Combine(
                 verifDir,
                 "verif_" & System.DateTime.Now.ToString("yyyyMMdd_HHmmss_fff") & ".png")

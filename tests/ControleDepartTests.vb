@@ -1,0 +1,43 @@
+Imports Femto
+
+' The start check (Contrôle de départ): the camera's photo against the starting position.
+Public Class ControleDepartTests
+
+    Private Const Depart As String = "-b----E-C---eE---c-e----B-"
+
+    <Fact>
+    Public Sub LeControleRefuseUneDameDeplaceeEtAccepteLeDepart()
+        Dim dossier = Path.Combine(Path.GetTempPath(), "femto-controle-depart")
+        Directory.CreateDirectory(dossier)
+        Dim profil = PhotosPlateau.ProfilPourPhoto()
+        profil.CameraIpWebcamUrl = "http://127.0.0.1:8182"
+        profil.SaveModel(CalibrationProfileStore.GetCurrentProfilePath())
+        ModuleCapture.ConfigurerDepuisProfil(profil)
+        Dim camera = Serveurs.Demarrer({"--camera", "8182", dossier})
+        Try
+            Using f As New frmMatch()
+                ' The board and its profile, as the window's Load sets them before any match.
+                Appeler(f, "InitializeBoard")
+                ' One white checker of point 6 left on point 5, the cube in the middle.
+                PhotosPlateau.EcrirePhoto(Path.Combine(dossier, "01.jpg"), "-b---AD-C---eE---c-e----B-", videau:=1)
+                AttendreFin(CType(Appeler(f, "VerifierPositionDepartAsync"), Task))
+                Dim erreurs = CType(Champ(f, "_pointsErreurDepart"), Dictionary(Of Integer, Integer))
+                Assert.Equal({5, 6}, erreurs.Keys.OrderBy(Function(p) p).ToArray())
+                Assert.StartsWith("Anomalie au départ", CType(Champ(f, "lblStatusMessage"), Label).Text)
+
+                ' The checker put back: the start is accepted and set on the board.
+                PhotosPlateau.EcrirePhoto(Path.Combine(dossier, "02.jpg"), Depart, videau:=1)
+                File.SetLastWriteTime(Path.Combine(dossier, "02.jpg"), DateTime.Now.AddSeconds(5))
+                AttendreFin(CType(Appeler(f, "VerifierPositionDepartAsync"), Task))
+                Assert.Empty(CType(Champ(f, "_pointsErreurDepart"), Dictionary(Of Integer, Integer)))
+                Assert.StartsWith("Position de départ", CType(Champ(f, "lblStatusMessage"), Label).Text)
+                ' Zone N shows point N on these photos: the board is seen turned round.
+                Assert.True(CBool(Champ(f, "_orientationRetournee")))
+            End Using
+        Finally
+            camera.Stop()
+            Directory.Delete(dossier, True)
+        End Try
+    End Sub
+
+End Class
