@@ -58,9 +58,15 @@ Public Module PhotosPlateau
             If _openCvPret OrElse Environment.OSVersion.Platform <> PlatformID.Unix Then Return
             _openCvPret = True
             ' GDI+ first, so that it binds the system libjpeg; then OpenCV with RTLD_NOW |
-            ' RTLD_DEEPBIND, so that it binds its own.
+            ' RTLD_DEEPBIND, so that it binds its own. WinForms too, as at the program's start:
+            ' its X11 driver loads GTK 2, which aborts once OpenCV's GTK 3 is loaded (the
+            ' context a control installs on the test's thread is taken back off).
             Using New Bitmap(1, 1)
             End Using
+            Dim contexte = Threading.SynchronizationContext.Current
+            Using New Windows.Forms.Control()
+            End Using
+            Threading.SynchronizationContext.SetSynchronizationContext(contexte)
             dlopen(Path.Combine(Path.GetDirectoryName(GetType(WarpEngine).Assembly.Location), "libOpenCvSharpExtern.so"), 2 Or 8)
         End SyncLock
     End Sub
