@@ -7,7 +7,6 @@ Imports Femto
 
 ' The window's set-up configures program-wide state (ModuleCapture's camera, WinForms on its
 ' thread), so test classes run one after the other.
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 Public Module FenetreMatchDiffere
 

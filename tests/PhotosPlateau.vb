@@ -57,17 +57,16 @@ Public Module PhotosPlateau
         SyncLock _verrou
             If _openCvPret OrElse Environment.OSVersion.Platform <> PlatformID.Unix Then Return
             _openCvPret = True
-            ' WinForms first (Mono's opens GTK 2; GTK 3, which OpenCV brings, loaded before it aborts
-            ' the process), then GDI+, so that it binds the system libjpeg; then OpenCV with
-            ' RTLD_NOW | RTLD_DEEPBIND, so that it binds its own.
-            Application.DoEvents()
+            ' GDI+ first, so that it binds the system libjpeg; then OpenCV with RTLD_NOW |
+            ' RTLD_DEEPBIND, so that it binds its own. WinForms too, as at the program's start:
+            ' its X11 driver loads GTK 2, which aborts once OpenCV's GTK 3 is loaded (the
+            ' context a control installs on the test's thread is taken back off).
             Using New Bitmap(1, 1)
             End Using
-            ' WinForms' X11 driver loads GTK 2 when it starts; OpenCV needs GTK 3. With a display,
-            ' GTK 2 comes first, or its symbols bind to GTK 3 and the first window aborts the process.
-            If Environment.GetEnvironmentVariable("DISPLAY") IsNot Nothing Then
-                Dim ecran As Rectangle = System.Windows.Forms.SystemInformation.WorkingArea
-            End If
+            Dim contexte = Threading.SynchronizationContext.Current
+            Using New Windows.Forms.Control()
+            End Using
+            Threading.SynchronizationContext.SetSynchronizationContext(contexte)
             dlopen(Path.Combine(Path.GetDirectoryName(GetType(WarpEngine).Assembly.Location), "libOpenCvSharpExtern.so"), 2 Or 8)
         End SyncLock
     End Sub
