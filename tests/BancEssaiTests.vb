@@ -33,8 +33,8 @@ Public Class BancEssaiTests
         EcrireArchive(dossier, profil)
         Try
             Using f As New frmMatch()
-                FenetreMatchDepart.Appeler(f, "InitializeBoard")
-                Dim rapport = FenetreMatchDepart.Attendre(CType(FenetreMatchDepart.Appeler(f, "ExecuterBancEssaiAsync", dossier, False, False), Task(Of String)))
+                Appeler(f, "InitializeBoard")
+                Dim rapport = Attendre(CType(Appeler(f, "ExecuterBancEssaiAsync", dossier, False, False), Task(Of String)))
                 Dim lignes = File.ReadAllLines(rapport)
                 Assert.Contains("2 photo(s) dans Photos.txt, 2 coup(s) dans le .xgid ; pas de .mat (référence : notation du .xgid).", lignes)
                 ' Each photo is read as the move the match recorded.

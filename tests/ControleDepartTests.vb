@@ -18,24 +18,24 @@ Public Class ControleDepartTests
             Using f As New frmMatch()
                 ' The board and its profile, as the window's Load sets them; then a new match in
                 ' automatic mode, its opening roll to come, as StartNewMatch leaves it.
-                FenetreMatchDepart.Appeler(f, "InitializeBoard")
-                FenetreMatchDepart.FixerChamp(f, "_modeAutomatique", True)
-                FenetreMatchDepart.FixerChamp(f, "_firstRollPending", True)
+                Appeler(f, "InitializeBoard")
+                Fixer(f, "_modeAutomatique", True)
+                Fixer(f, "_firstRollPending", True)
                 ' One white checker of point 6 left on point 5, the cube in the middle.
                 PhotosPlateau.EcrirePhoto(Path.Combine(dossier, "01.jpg"), "-b---AD-C---eE---c-e----B-", videau:=1)
-                FenetreMatchDepart.AttendreFin(CType(FenetreMatchDepart.Appeler(f, "VerifierPositionDepartAsync"), Task))
-                Dim erreurs = CType(FenetreMatchDepart.Champ(f, "_pointsErreurDepart"), Dictionary(Of Integer, Integer))
+                Attendre(CType(Appeler(f, "VerifierPositionDepartAsync"), Task))
+                Dim erreurs = CType(Champ(f, "_pointsErreurDepart"), Dictionary(Of Integer, Integer))
                 Assert.Equal({5, 6}, erreurs.Keys.OrderBy(Function(p) p).ToArray())
-                Assert.StartsWith("Anomalie au départ", CType(FenetreMatchDepart.Champ(f, "lblStatusMessage"), Label).Text)
+                Assert.StartsWith("Anomalie au départ", Statut(f))
 
                 ' The checker put back: the start is accepted and set on the board.
                 PhotosPlateau.EcrirePhoto(Path.Combine(dossier, "02.jpg"), Depart, videau:=1)
                 File.SetLastWriteTime(Path.Combine(dossier, "02.jpg"), DateTime.Now.AddSeconds(5))
-                FenetreMatchDepart.AttendreFin(CType(FenetreMatchDepart.Appeler(f, "VerifierPositionDepartAsync"), Task))
-                Assert.Empty(CType(FenetreMatchDepart.Champ(f, "_pointsErreurDepart"), Dictionary(Of Integer, Integer)))
-                Assert.StartsWith("Position de départ", CType(FenetreMatchDepart.Champ(f, "lblStatusMessage"), Label).Text)
+                Attendre(CType(Appeler(f, "VerifierPositionDepartAsync"), Task))
+                Assert.Empty(CType(Champ(f, "_pointsErreurDepart"), Dictionary(Of Integer, Integer)))
+                Assert.StartsWith("Position de départ", Statut(f))
                 ' Zone N shows point N on these photos: the board is seen turned round.
-                Assert.True(CBool(FenetreMatchDepart.Champ(f, "_orientationRetournee")))
+                Assert.True(CBool(Champ(f, "_orientationRetournee")))
             End Using
         Finally
             camera.Stop()

@@ -14,11 +14,12 @@ Public Class CorrectionsDiffereTests
 
     Public Sub New()
         Directory.CreateDirectory(_dossier)
-        _f = NouveauMatch(_dossier)
+        _f = Demarrer()
+        NouveauMatch(_f, Path.Combine(_dossier, "match.mat"))
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        _f.Dispose()
+        _f.Close()
         Directory.Delete(_dossier, True)
     End Sub
 
@@ -27,7 +28,7 @@ Public Class CorrectionsDiffereTests
     End Function
 
     Private Function Mat() As String
-        Return File.ReadAllText(Path.Combine(_dossier, "match.mat"))
+        Return File.ReadAllText(CStr(Champ(_f, "_saveFileName")))
     End Function
 
     ' On the correction board (Black moves up the internal points): 13/8 is 12 to 17, 13/10 is 12 to 15.
@@ -80,8 +81,9 @@ Public Class CorrectionsDiffereTests
 
     ' « Recaler maintenant » on the deferred cell, answered « Oui ».
     Private Sub RecalerMaintenant()
-        RepondreAuProchainMessage(DialogResult.Yes)
-        Appeler(_f, "LancerRecalageEnCoursDeMatch")
+        Using New Repondeur(Function(fenetre, texte) DialogResult.Yes)
+            Appeler(_f, "LancerRecalageEnCoursDeMatch")
+        End Using
     End Sub
 
     <Fact>
@@ -131,8 +133,9 @@ Public Class CorrectionsDiffereTests
         Assert.False(differe.EnDiffere)
 
         RecalerMaintenant()
-        RepondreAuProchainMessage(DialogResult.Retry)
-        JouerLeBonCoupEtValider()
+        Using New Repondeur(Function(fenetre, texte) DialogResult.Retry)
+            JouerLeBonCoupEtValider()
+        End Using
 
         Assert.Equal(1, differe.NombreARetraiter)
         Assert.True(CBool(Champ(_f, "CorrectionCoupEnCours")))
@@ -150,11 +153,7 @@ Public Class CorrectionsDiffereTests
         Fixer(_f, "_modeAutomatique", True)
         Dim differe = MettreLeCoupNoirEnDiffere()
         ' The recalage waits for the camera, then reads the photo, on the window's message loop.
-        Dim limite = DateTime.Now.AddSeconds(30)
-        While CelluleNoire().Text.Contains("????") AndAlso DateTime.Now < limite
-            Application.DoEvents()
-            Threading.Thread.Sleep(20)
-        End While
+        Attendre(Function() Not CelluleNoire().Text.Contains("????"), 30)
 
         Assert.Equal("53: 13/8 13/10", CelluleNoire().Text)
         Assert.Contains("  1) " & Space(38) & "53: 13/8 13/10", Mat())

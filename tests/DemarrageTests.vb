@@ -5,9 +5,10 @@ Public Class DemarrageTests
 
     <Fact>
     Public Sub LeDemarrageConstruitSesMenusEtPresenteLaLicence()
-        Dim f As frmMatch = Nothing
+        Dim annulees As List(Of String) = Nothing
+        Dim f = Demarrer(annulees)
         ' Without a key the licence window shows at start; once it is closed the main window stays.
-        Assert.Contains("frmLicence", FenetreMatchManuel.FenetresAnnulees(Sub() f = FenetreMatchManuel.Demarrer()))
+        Assert.Contains("frmLicence", annulees)
         Try
             Assert.True(f.Visible)
             Dim elements As New List(Of ToolStripMenuItem)
@@ -20,11 +21,11 @@ Public Class DemarrageTests
                 End Sub
             parcourir(f.MainMenuStrip.Items)
             Dim menu = Function(texte As String) elements.Single(Function(e) e.Text = texte)
-            Assert.Equal({"frmLicence"}, FenetreMatchManuel.FenetresAnnulees(Sub() menu("Licence").PerformClick()))
-            Assert.Equal({"frmConfiguration"}, FenetreMatchManuel.FenetresAnnulees(Sub() menu("Configuration…").PerformClick()))
+            Assert.Equal({"frmLicence"}, Repondeur.Annulees(Sub() menu("Licence").PerformClick()))
+            Assert.Equal({"frmConfiguration"}, Repondeur.Annulees(Sub() menu("Configuration…").PerformClick()))
             Assert.NotNull(menu("Corriger la position…"))
             Assert.NotNull(menu("Contrôle de départ"))
-            Dim menuCoup = CType(FenetreMatchManuel.Lire(f, "_menuCorrectionCoup"), ContextMenuStrip)
+            Dim menuCoup = CType(Champ(f, "_menuCorrectionCoup"), ContextMenuStrip)
             Assert.Contains("Corriger ce coup…", menuCoup.Items.Cast(Of ToolStripItem)().Select(Function(i) i.Text))
         Finally
             f.Close()

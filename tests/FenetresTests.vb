@@ -33,7 +33,7 @@ Public Class FenetresTests
             f.Controls("txtBlanc").Text = ""
             ' The refusal is a message box: note its title and close it.
             AddHandler minuterie.Tick, Sub()
-                                           For Each boite In Application.OpenForms.Cast(Of Form)().Where(Function(x) x IsNot f).ToList()
+                                           For Each boite In Application.OpenForms.Cast(Of Form)().Where(Function(x) x.Modal).ToList()
                                                boites.Add(boite.Text)
                                                boite.Close()
                                            Next

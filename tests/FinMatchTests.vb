@@ -26,7 +26,7 @@ Public Class FinMatchTests
 
     <Fact>
     Public Sub LaFinDuMatchRemplitLesStatistiquesEtEcritLeResultatDansLeMat()
-        Dim f = Ouvrir()
+        Dim f = Demarrer()
         Try
             NouveauMatch(f, Fichier("fin.mat"))
             Using r As New Repondeur(Function(fenetre, texte) DialogResult.OK)
@@ -38,12 +38,12 @@ Public Class FinMatchTests
                 Appeler(f, "BoardPanel_PointClicked", Nothing, New PointClickedEventArgs(3))
                 Appeler(f, "BoardPanel_DiceClicked", Nothing, EventArgs.Empty)
                 Appeler(f, "btnAbandon_Click", Nothing, EventArgs.Empty)
-                Assert.True(Attendre(Function() Lire(f, "_editeurMat") IsNot Nothing), String.Join(" | ", r.Textes))
+                Assert.True(Attendre(Function() Champ(f, "_editeurMat") IsNot Nothing), String.Join(" | ", r.Textes))
             End Using
-            Dim mat = File.ReadAllText(CStr(Lire(f, "_saveFileName")))
+            Dim mat = File.ReadAllText(CStr(Champ(f, "_saveFileName")))
             ' Resigning with checkers in the winner's home board gives a backgammon.
             Assert.Contains("Wins 3 point and the match", mat)
-            Dim grille As DataGridView = Lire(f, "_grilleStatistiques")
+            Dim grille As DataGridView = Champ(f, "_grilleStatistiques")
             Dim ligne = Function(libelle As String) grille.Rows.Cast(Of DataGridViewRow)().Single(Function(l) CStr(l.Cells(0).Value) = libelle)
             Assert.Equal({1, 1}, {CInt(ligne("Coups joués").Cells(1).Value), CInt(ligne("Coups joués").Cells(2).Value)})
             Assert.Equal({1, 0}, {CInt(ligne("Démarrages").Cells(1).Value), CInt(ligne("Démarrages").Cells(2).Value)})
@@ -55,23 +55,23 @@ Public Class FinMatchTests
 
     <Fact>
     Public Sub LEditeurEnregistreSonTexteEtLOuvreDansLeProgrammeDAnalyse()
-        Dim f = Ouvrir()
+        Dim f = Demarrer()
         Try
             NouveauMatch(f, Fichier("editeur.mat"))
-            Dim mat = CStr(Lire(f, "_saveFileName"))
+            Dim mat = CStr(Champ(f, "_saveFileName"))
             Appeler(f, "WriteGameFile")
             ' The analysis program stand-in (stubs/AnalyseMat) is built beside the tests.
             Dim analyse = Path.Combine(Path.GetDirectoryName(GetType(FinMatchTests).Assembly.Location), "AnalyseMat.exe")
             Dim ouvertures = Path.Combine(Path.GetDirectoryName(analyse), "Ouvertures.txt")
             File.Delete(ouvertures)
-            CType(Lire(f, "_warpCalibration"), WarpCalibration).CheminExecutableXG = analyse
+            CType(Champ(f, "_warpCalibration"), WarpCalibration).CheminExecutableXG = analyse
             Appeler(f, "AfficherFenetreEditeurMat", Path.GetFullPath(mat))
-            Dim editeur As TextBox = Lire(f, "_editeurMat")
+            Dim editeur As TextBox = Champ(f, "_editeurMat")
             editeur.Text = editeur.Text.Replace("Essai", "Open d'essai")
-            Bouton(CType(Lire(f, "_fenetreEditeurMat"), Form), "Enregistrer").PerformClick()
+            Bouton(CType(Champ(f, "_fenetreEditeurMat"), Form), "Enregistrer").PerformClick()
             Assert.Equal(editeur.Text, File.ReadAllText(mat))
             Using r As New Repondeur()
-                Bouton(CType(Lire(f, "_fenetreEditeurMat"), Form), "Enregistrer et ouvrir dans XG").PerformClick()
+                Bouton(CType(Champ(f, "_fenetreEditeurMat"), Form), "Enregistrer et ouvrir dans XG").PerformClick()
                 Assert.True(Attendre(Function() File.Exists(ouvertures)), String.Join(" | ", r.Textes))
             End Using
             Assert.Equal(Path.GetFullPath(mat), File.ReadAllText(ouvertures).Trim())
@@ -82,7 +82,7 @@ Public Class FinMatchTests
 
     <Fact>
     Public Sub UneToucheDeZoneAppuieSurLaPendule()
-        Dim f = Ouvrir()
+        Dim f = Demarrer()
         Try
             NouveauMatch(f, Fichier("clavier.mat"), diagnostic:=True)
             ' KBDLLHOOKSTRUCT of the Esc key (left zone, scan code 1): virtual key, scan code, flags.
@@ -106,7 +106,7 @@ Public Class FinMatchTests
         Dim ancienne = Path.Combine(AppContext.BaseDirectory, "Warp", "Matchs", "Ancien")
         Directory.CreateDirectory(ancienne)
         File.WriteAllText(Path.Combine(ancienne, "Ancien.mat"), "1 point match")
-        Dim f = Ouvrir()
+        Dim f = Demarrer()
         Try
             Assert.True(File.Exists(Path.Combine(CStr(Appeler(Nothing, "DossierRacineArchivesMatchs")), "Ancien", "Ancien.mat")))
             NouveauMatch(f, Fichier("archive.mat"))
@@ -115,11 +115,11 @@ Public Class FinMatchTests
             End Using
             Appeler(f, "JournaliserPhotoArchive", "warp_01.png", "Conforme")
             Appeler(f, "WriteGameFile")
-            Dim dossier = Path.Combine(CStr(Appeler(Nothing, "DossierRacineArchivesMatchs")), Path.GetFileNameWithoutExtension(CStr(Lire(f, "_saveFileName"))))
+            Dim dossier = Path.Combine(CStr(Appeler(Nothing, "DossierRacineArchivesMatchs")), Path.GetFileNameWithoutExtension(CStr(Champ(f, "_saveFileName"))))
             Assert.True(Attendre(Function() File.Exists(Path.Combine(dossier, "warp_01.png"))))
             Assert.Contains("(inscrit)", File.ReadAllText(Path.Combine(dossier, "Photos.txt")))
-            Assert.True(File.Exists(Path.Combine(dossier, Path.GetFileName(CStr(Lire(f, "_saveFileName"))))))
-            Assert.True(File.Exists(Path.ChangeExtension(Path.Combine(dossier, Path.GetFileName(CStr(Lire(f, "_saveFileName")))), ".xgid")))
+            Assert.True(File.Exists(Path.Combine(dossier, Path.GetFileName(CStr(Champ(f, "_saveFileName"))))))
+            Assert.True(File.Exists(Path.ChangeExtension(Path.Combine(dossier, Path.GetFileName(CStr(Champ(f, "_saveFileName")))), ".xgid")))
             Assert.True(File.Exists(Path.Combine(dossier, "Profil", "ProfilActuel.json")))
         Finally
             f.Close()
@@ -140,7 +140,7 @@ Public Class FinMatchTests
         Directory.CreateDirectory(bureau)
         Dim zip = Path.Combine(bureau, "Match_zip.zip")
         File.Delete(zip)
-        Dim f = Ouvrir()
+        Dim f = Demarrer()
         Try
             ' The list dialog: every match checked, then « Créer les fichiers zip »; the trash
             ' question is answered No.
@@ -152,7 +152,7 @@ Public Class FinMatchTests
                                          Next
                                          Return DialogResult.OK
                                      End Function)
-                CType(Lire(f, "_menuEnvoiMatchs"), ToolStripMenuItem).PerformClick()
+                CType(Champ(f, "_menuEnvoiMatchs"), ToolStripMenuItem).PerformClick()
                 Assert.True(Attendre(Function() r.Textes.Any(Function(t) t.StartsWith("Mettre à la Corbeille"))), String.Join(" | ", r.Textes))
             End Using
             Using archive = ZipFile.OpenRead(zip)
@@ -166,13 +166,13 @@ Public Class FinMatchTests
 
     <Fact>
     Public Sub LEnvoiDuMatEstRefuseSansAdressePuisSansLicence()
-        Dim f = Ouvrir()
+        Dim f = Demarrer()
         Try
             NouveauMatch(f, Fichier("envoi.mat"))
             Appeler(f, "WriteGameFile")
-            Appeler(f, "AfficherFenetreEditeurMat", Path.GetFullPath(CStr(Lire(f, "_saveFileName"))))
+            Appeler(f, "AfficherFenetreEditeurMat", Path.GetFullPath(CStr(Champ(f, "_saveFileName"))))
             Using r As New Repondeur(Function(fenetre, texte) DialogResult.OK)
-                Dim envoi = Bouton(CType(Lire(f, "_fenetreEditeurMat"), Form), "Enregistrer et envoyer aux joueurs")
+                Dim envoi = Bouton(CType(Champ(f, "_fenetreEditeurMat"), Form), "Enregistrer et envoyer aux joueurs")
                 envoi.PerformClick()
                 Assert.True(Attendre(Function() r.Textes.Count = 1))
                 Assert.StartsWith("Aucune adresse e-mail", r.Textes(0))

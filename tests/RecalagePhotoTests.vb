@@ -16,9 +16,9 @@ Public Class RecalagePhotoTests
         End Using
         Try
             Using f As New frmMatch()
-                FenetreMatchDepart.Appeler(f, "InitializeBoard")
-                Assert.True(FenetreMatchDepart.Attendre(CType(FenetreMatchDepart.Appeler(f, "PrendrePhotoRecalageAsync", fichier), Task(Of Boolean))))
-                Dim plateau = CType(FenetreMatchDepart.Champ(f, "_boardManager"), BoardManager)
+                Appeler(f, "InitializeBoard")
+                Assert.True(Attendre(CType(Appeler(f, "PrendrePhotoRecalageAsync", fichier), Task(Of Boolean))))
+                Dim plateau = CType(Champ(f, "_boardManager"), BoardManager)
                 For point As Integer = 1 To 24
                     Dim c As Char = Position(point)
                     Dim n As Integer = If(c = "-"c, 0, AscW(Char.ToUpper(c)) - AscW("A"c) + 1)
