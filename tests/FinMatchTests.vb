@@ -5,7 +5,7 @@ Imports Femto
 
 ' The main window's end of a match and .mat editor (job 10), keyboard (job 7), match archives
 ' (job 20), matches sent to the author (job 21) and the .mat sent to the players (job 22), each
-' from a match set up right after the licence check (FenetreMatchFin).
+' from a match set up right after the licence check (FenetreMatch.NouveauMatch).
 <Collection("Fenêtre principale")>
 Public Class FinMatchTests
 
