@@ -169,8 +169,26 @@ Partial Public Class frmMatch
 
                 Dim roleTouche = frmMatch.RoleToucheClavier(codeTouche, toucheEtendue)
 
-                ' Only the two clock zones are acted on here. Roles 2 and -1 just fall through to
-                ' the chaining call.
+                ' Other key-downs are posted like the clock press: Ctrl+Z undoes the last move,
+                ' keypad 1 / 0 take / refuse the cube offered, digits (Backspace clears) give the
+                ' dice waited for or the top-bar dice in manual mode, Space retakes the photo.
+                If messageClavier = WM_KEYDOWN AndAlso PenduleClavierAutorisee(codeTouche) Then
+                    Dim valeurDe As Integer = ValeurToucheDe(codeTouche, toucheEtendue)
+                    If _ctrlEnfonce Then
+                        If Marshal.ReadInt32(lParam, 0) = Keys.Z Then BeginInvoke(New Action(AddressOf AnnulerDernierCoupParClavier))
+                    ElseIf _reponseVideauPaveActive AndAlso Not toucheEtendue AndAlso (codeTouche = ScanPave1ReponseVideau OrElse codeTouche = 82) Then
+                        BeginInvoke(New Action(Sub() RepondreVideauAuPave(codeTouche = ScanPave1ReponseVideau)))
+                    ElseIf SaisieDesClavierActive AndAlso (valeurDe > 0 OrElse codeTouche = ScanRetourArriere) Then
+                        BeginInvoke(New Action(Sub() TaperToucheDe(valeurDe)))
+                    ElseIf SaisieDesManuelleClavierActive() AndAlso ModeManuelPur() AndAlso valeurDe > 0 Then
+                        BeginInvoke(New Action(Sub() TaperDeManuel(valeurDe)))
+                    ElseIf codeTouche = 57 Then
+                        BeginInvoke(New Action(Sub() pbRetakePhoto_Click(pbRetakePhoto, EventArgs.Empty)))
+                    End If
+                End If
+
+                ' Of the zone roles, only the two clock zones are acted on here. Roles 2 and -1
+                ' just fall through to the chaining call.
                 If roleTouche = 0 OrElse roleTouche = 1 Then
                     Dim touchePenduleRelachee = messageClavier = WM_KEYUP_LL OrElse
                         messageClavier = WM_SYSKEYUP_LL
@@ -192,7 +210,9 @@ Partial Public Class frmMatch
                             Dim gauche As Boolean = (roleTouche = 0)
                             ' The click is posted to the form's queue rather than run inside the
                             ' hook, so the hook returns promptly.
-                            BeginInvoke(New Action(Sub() AppuyerPenduleClavier(gauche)))
+                            ' While the start check waits to be run again, the key runs it
+                            ' instead of pressing the clock.
+                            BeginInvoke(New Action(Sub() If Not RelancerControleDepartAuClavier() Then AppuyerPenduleClavier(gauche)))
                         End If
                     End If
                 End If
