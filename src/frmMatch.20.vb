@@ -49,6 +49,22 @@ Partial Public Class frmMatch
         ' Nothing is proposed while an analysis with typed dice is running.
         If _analyseDesSaisis.Item1 >= 1 Then Return
         If String.IsNullOrEmpty(warpFileName) Then Return
+        ' Only a move left in deferral because of its dice is offered for typed dice.
+        Dim texteJet As String = ""
+        If Not EstDecrochageLieAuxDes(resultat, couleurJoueur, desAffiches, texteJet) Then Return
+
+        _saisieDesCouleur = couleurJoueur
+        _saisieDesWarp = warpFileName
+        _saisieDesPremier = 0
+        _saisieDesJet = (0, 0)
+        _saisieDesDebut = DateTime.Now
+        _texteAlerteSaisieDes = Traduction.Tr("desClavier.alerte.Proposition", "Coup de {0} laissé en différé ({1}) : tapez les deux dés réels au clavier pour le réanalyser.", NomJoueurCouleur(JoueurDepuisCouleurInterne(couleurJoueur)), texteJet)
+        AfficherAlerteJeu(_texteAlerteSaisieDes, DelaiSaisieDesClavierMs, True)
+        If _minuterieSaisieDes Is Nothing Then
+            _minuterieSaisieDes = New Timer With {.Interval = 500}
+            AddHandler _minuterieSaisieDes.Tick, AddressOf MinuterieSaisieDes_Tick
+        End If
+        _minuterieSaisieDes.Start()
     End Sub
 
     ''' <summary>

@@ -373,6 +373,7 @@ Partial Public Class frmMatch
                 Return True
             End If
             InscrireCoupDiffere(warpFileName, couleurJoueur, desAffiches, xgidAvant, message, enDiffereAuDepart, resultat)
+            ProposerSaisieDesClavier(warpFileName, couleurJoueur, desAffiches, resultat)
             ' Both counters grow only when already deferred at the start and the result qualifies;
             ' otherwise they reset to 0.
             _conformesConsecutifs = If(enDiffereAuDepart AndAlso resultat IsNot Nothing AndAlso resultat.SuiviConforme, _conformesConsecutifs + 1, 0)
