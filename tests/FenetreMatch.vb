@@ -1,6 +1,7 @@
 Imports System.Collections.ObjectModel
 Imports System.Reflection
 Imports System.Runtime.ExceptionServices
+Imports System.Runtime.InteropServices
 Imports Femto
 Imports Microsoft.VisualBasic.ApplicationServices
 
@@ -110,6 +111,25 @@ Public Module FenetreMatch
     Function Statut(f As frmMatch) As String
         Return CType(Champ(f, "lblStatusMessage"), Label).Text
     End Function
+
+    ' A key-down as the keyboard hook receives it (KBDLLHOOKSTRUCT: virtual key, scan code, no
+    ' flags), the window holding the keyboard focus as a window manager gives it: Xvfb runs none,
+    ' and Mono's Form.ActiveForm then reads the X input focus.
+    Sub Touche(f As frmMatch, vk As Integer, scan As Integer)
+        Dim affichage = XOpenDisplay(IntPtr.Zero)
+        XSetInputFocus(affichage, f.Handle, 2, IntPtr.Zero)
+        XCloseDisplay(affichage)
+        Dim donnees = Marshal.AllocHGlobal(24)
+        Marshal.WriteInt32(donnees, 0, vk)
+        Marshal.WriteInt32(donnees, 4, scan)
+        Marshal.WriteInt32(donnees, 8, 0)
+        Appeler(f, "CrochetClavierProc", 0, New IntPtr(&H100), donnees)
+        Marshal.FreeHGlobal(donnees)
+    End Sub
+
+    Private Declare Function XOpenDisplay Lib "libX11.so.6" (nom As IntPtr) As IntPtr
+    Private Declare Function XSetInputFocus Lib "libX11.so.6" (affichage As IntPtr, fenetre As IntPtr, retour As Integer, instant As IntPtr) As Integer
+    Private Declare Function XCloseDisplay Lib "libX11.so.6" (affichage As IntPtr) As Integer
 
     ' A click on the die of the given face in the top bar.
     Sub CliquerDeDuHaut(f As frmMatch, face As Integer)

@@ -1,5 +1,4 @@
 Imports System.IO.Compression
-Imports System.Runtime.InteropServices
 Imports System.Windows.Forms
 Imports Femto
 
@@ -85,15 +84,46 @@ Public Class FinMatchTests
         Dim f = Demarrer()
         Try
             NouveauMatch(f, Fichier("clavier.mat"), diagnostic:=True)
-            ' KBDLLHOOKSTRUCT of the Esc key (left zone, scan code 1): virtual key, scan code, flags.
-            Dim touche = Marshal.AllocHGlobal(24)
-            Marshal.WriteInt32(touche, 0, &H1B)
-            Marshal.WriteInt32(touche, 4, 1)
-            Marshal.WriteInt32(touche, 8, 0)
-            Appeler(f, "CrochetClavierProc", 0, New IntPtr(&H100), touche)
-            Marshal.FreeHGlobal(touche)
+            ' The Esc key (left zone, scan code 1).
+            Touche(f, &H1B, 1)
             ' Before the opening roll is validated, the clock answers with this message.
             Assert.True(Attendre(Function() Statut(f) = "Validez d'abord le premier jet"), Statut(f))
+        Finally
+            f.Close()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub LesChiffresTapesSontLesDesDuHautEnModeManuel()
+        Dim f = Demarrer()
+        Try
+            NouveauMatch(f, Fichier("chiffres.mat"))
+            ' 5 on the top row (scan code 6), 3 on the keypad (scan code 81): the opening roll.
+            Touche(f, &H35, 6)
+            Touche(f, &H63, 81)
+            Assert.True(Attendre(Function() Statut(f) = "Dés : 5 et 3 — recliquez un dé pour corriger"), Statut(f))
+        Finally
+            f.Close()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub LeUnDuPaveRepondPrendAuVideauPropose()
+        Dim f = Demarrer()
+        Try
+            NouveauMatch(f, Fichier("videau.mat"))
+            ' White opens with 53 (8/3 6/3); then, in automatic mode in a match to 3, the photo
+            ' shows Bruno offering the cube, and Alice takes it with keypad 1 (scan code 79).
+            Appeler(f, "TaperDeManuel", 5)
+            Appeler(f, "TaperDeManuel", 3)
+            Appeler(f, "BoardPanel_PointClicked", Nothing, New PointClickedEventArgs(3))
+            Appeler(f, "BoardPanel_PointClicked", Nothing, New PointClickedEventArgs(3))
+            Appeler(f, "BoardPanel_DiceClicked", Nothing, EventArgs.Empty)
+            Fixer(f, "_modeAutomatique", True)
+            Fixer(f, "_matchLength", 3)
+            Appeler(f, "TraiterPresentationVideau", BackgammonTypes.PlayerColor.Black)
+            Touche(f, &H61, 79)
+            Assert.True(Attendre(Function() CType(Champ(f, "_match"), BackgammonTypes.MatchState).CubeValue = 2), Statut(f))
         Finally
             f.Close()
         End Try
