@@ -9,7 +9,18 @@ Public NotInheritable Class FenetreMatchDepart
 
     Private Const Membres As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public
 
+    ' Mono's WinForms context posts to the first WinForms thread of the process, which may be
+    ' another test's, ended: the window's awaits come back here instead, run by AttendreFin.
+    Private NotInheritable Class ContexteDuTest
+        Inherits SynchronizationContext
+        Public Shared ReadOnly Attente As New Concurrent.ConcurrentQueue(Of (SendOrPostCallback, Object))
+        Public Overrides Sub Post(d As SendOrPostCallback, etat As Object)
+            Attente.Enqueue((d, etat))
+        End Sub
+    End Class
+
     Public Shared Function Appeler(f As frmMatch, nom As String, ParamArray args As Object()) As Object
+        SynchronizationContext.SetSynchronizationContext(New ContexteDuTest())
         Return GetType(frmMatch).GetMethod(nom, Membres).Invoke(f, args)
     End Function
 
@@ -24,7 +35,7 @@ Public NotInheritable Class FenetreMatchDepart
         GetType(frmMatch).GetField(nom, Membres).SetValue(f, valeur)
     End Sub
 
-    ' The window's awaits come back on its thread: its messages are pumped until the task ends.
+    ' The window's work is run on this thread, its messages pumped, until the task ends.
     Public Shared Function Attendre(Of T)(tache As Task(Of T)) As T
         AttendreFin(tache)
         Return tache.Result
@@ -32,7 +43,11 @@ Public NotInheritable Class FenetreMatchDepart
 
     Public Shared Sub AttendreFin(tache As Task)
         Dim limite = DateTime.Now.AddMinutes(2)
+        Dim suite As (SendOrPostCallback, Object) = Nothing
         While Not tache.IsCompleted AndAlso DateTime.Now < limite
+            While ContexteDuTest.Attente.TryDequeue(suite)
+                suite.Item1(suite.Item2)
+            End While
             Application.DoEvents()
             Thread.Sleep(10)
         End While
