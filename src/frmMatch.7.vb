@@ -205,17 +205,17 @@ Partial Public Class frmMatch
     End Function
 
     ''' <summary>
-    ''' Counts two-point die thumbnails whose centre lies near a coordinate re-read as "replaced by
-    ''' 2". No trace or no such re-read gives 0. A thumbnail counts once, however many re-reads it
-    ''' matches.
-    ''' </summary>
-    ''' <summary>
     ''' A re-read point is near a thumbnail centre within DistanceDesImmobilesMaxPx (10 px).
     ''' </summary>
     Private Shared Function ReluProcheCentreBanc(r As (Double, Double), x As Double, y As Double) As Boolean
         Return Math.Sqrt((r.Item1 - x) * (r.Item1 - x) + (r.Item2 - y) * (r.Item2 - y)) <= DistanceDesImmobilesMaxPx
     End Function
 
+    ''' <summary>
+    ''' Counts two-point die thumbnails whose centre lies near a coordinate re-read as "replaced by
+    ''' 2". No trace or no such re-read gives 0. A thumbnail counts once, however many re-reads it
+    ''' matches.
+    ''' </summary>
     Private Shared Function NombreDeuxRelusRetenusBanc(lignesTrace As List(Of String)) As Integer
         If lignesTrace Is Nothing Then
             Return 0

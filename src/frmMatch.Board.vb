@@ -273,10 +273,6 @@ Partial Public Class frmMatch
                                       Not PositionDepartAttendue.ContainsKey(z),
                                       DamesXgid(depart.Position, z).Item1 + DamesXgid(depart.Position, z).Item2 + DamesXgid(depart.Position, 25 - z).Item1 + DamesXgid(depart.Position, 25 - z).Item2 = 0)
         Using warp As Mat = LireWarp(_photoControleDepart), analyse As Mat = warp.Clone()
-            If warp.Empty() Then
-                message = "Photo de contrôle illisible."
-                Return False
-            End If
             Dim zones = DetecterZonesDepartSansCompletion(warp, analyse, If(MemeAspectPoints, zoneVide, Nothing))
             Dim conforme As Boolean = If(depart Is Nothing, VerifierPositionDepart(zones, message), VerifierPositionXgid(zones, depart, message))
             conforme = ControlerBarreEtManquantesDepart(zones, analyse, depart, conforme, message)
@@ -311,7 +307,7 @@ Partial Public Class frmMatch
             Return True
         End If
         message = If(videau.Trouve,
-                     Traduction.Tr("frmMatch.depart.VideauMalPlace", "Le videau est vu en {0}, il est attendu en {1} de la bande.", videau.Place, placeVideau),
+                     Traduction.Tr("frmMatch.depart.VideauMalPlace", "Le videau est vu en « {0} » sur la bande, il est attendu en « {1} ».", videau.Place, placeVideau),
                      Traduction.Tr("frmMatch.depart.VideauAbsent", "Le videau n'est pas vu sur la bande : posez-le en {0}.", placeVideau))
         Return False
     End Function
