@@ -29,19 +29,37 @@ Public Module FenetreMatchAuto
         Return Activator.CreateInstance(GetType(frmMatch).GetNestedType(nom, BindingFlags.NonPublic), True)
     End Function
 
+    Private ReadOnly _travaux As New Concurrent.BlockingCollection(Of Action)()
+    Private _fil As Thread
+
+    ' Mono's WindowsFormsSynchronizationContext posts to the thread that first made one, so every
+    ' test's window work runs on one long-lived thread.
     Public Sub SurFilFenetre(action As Action)
         Dim erreur As Exception = Nothing
-        Dim fil As New Thread(Sub()
-                                  Try
+        SyncLock _travaux
+            If _fil Is Nothing Then
+                _fil = New Thread(Sub()
                                       SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
-                                      action()
-                                  Catch ex As Exception
-                                      erreur = ex
-                                  End Try
-                              End Sub)
-        fil.SetApartmentState(ApartmentState.STA)
-        fil.Start()
-        fil.Join()
+                                      For Each travail In _travaux.GetConsumingEnumerable()
+                                          travail()
+                                      Next
+                                  End Sub) With {.IsBackground = True}
+                _fil.SetApartmentState(ApartmentState.STA)
+                _fil.Start()
+            End If
+        End SyncLock
+        Using fini As New ManualResetEventSlim()
+            _travaux.Add(Sub()
+                             Try
+                                 action()
+                             Catch ex As Exception
+                                 erreur = ex
+                             Finally
+                                 fini.Set()
+                             End Try
+                         End Sub)
+            fini.Wait()
+        End Using
         If erreur IsNot Nothing Then ExceptionDispatchInfo.Capture(If(TryCast(erreur, TargetInvocationException)?.InnerException, erreur)).Throw()
     End Sub
 

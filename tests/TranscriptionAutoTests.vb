@@ -6,18 +6,46 @@ Imports Femto
 Public Class TranscriptionAutoTests
 
     Private Const Depart As String = "-b----E-C---eE---c-e----B-"
-    ' White's 31 from the starting position: 8/5 6/5.
-    Private Const Apres As String = "-b---BD-B---eE---c-e----B-"
+    ' Each match has its own camera port: a port stays taken for a while after its listener stops.
+    Private Shared _portCamera As Integer = 8181
 
     <Fact>
     Public Sub LaPhotoApresLeCoupEstLueCommeLeCoupJoue()
+        ' White's 31 from the starting position: 8/5 6/5.
+        Const apres As String = "-b---BD-B---eE---c-e----B-"
+        AppuiBlancApresDepart(apres, 3, 1,
+            Sub(f)
+                Dim plateau As BoardManager = Champ(f, "_boardManager")
+                Assert.Equal(apres, plateau.ExportXGID(BackgammonTypes.PlayerColor.Black, 0, 0, 1, "center", 0, 0, False, 7).Substring(5, 26))
+                Assert.Equal("31: 8/5 6/5", DerniereLigne(f).SubItems(2).Text)
+                ' The dice were read on the photo, not only deduced from the move.
+                Dim desLus As (Integer, Integer) = Champ(f, "_desLusDernierAppui")
+                Assert.Equal((3, 1), (Math.Max(desLus.Item1, desLus.Item2), Math.Min(desLus.Item1, desLus.Item2)))
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub UnAppuiSansCoupAvecDesJouablesGardeLesDesLus()
+        ' White rolls 52, which can be played, and presses without moving: no roll read otherwise
+        ' would block White, so the Cannot Move is written with the dice read.
+        AppuiBlancApresDepart(Depart, 5, 2, Sub(f) Assert.Equal("52: Cannot Move", DerniereLigne(f).SubItems(2).Text))
+    End Sub
+
+    Private Shared Function DerniereLigne(f As frmMatch) As ListViewItem
+        Return CType(Champ(f, "lvMoves"), ListView).Items.Cast(Of ListViewItem)().Last()
+    End Function
+
+    ' A match from the starting position, then White's clock pressed with the camera showing
+    ' apres and the dice de1, de2.
+    Private Shared Sub AppuiBlancApresDepart(apres As String, de1 As Integer, de2 As Integer, verifier As Action(Of frmMatch))
         Dim dossier As String = Path.Combine(Path.GetTempPath(), "femto-auto-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(dossier)
         Dim profil As WarpCalibration = PhotosPlateau.ProfilPourPhoto()
-        profil.CameraIpWebcamUrl = "http://127.0.0.1:8182"
+        Dim port As String = Threading.Interlocked.Increment(_portCamera).ToString()
+        profil.CameraIpWebcamUrl = "http://127.0.0.1:" & port
         profil.SaveModel(CalibrationProfileStore.GetCurrentProfilePath())
         PhotosPlateau.EcrirePhoto(Path.Combine(dossier, "01.jpg"), Depart, videau:=1)
-        Dim camera = Serveurs.Demarrer({"--camera", "8182", dossier})
+        Dim camera = Serveurs.Demarrer({"--camera", port, dossier})
         Dim warps As String = Path.Combine(AppContext.BaseDirectory, "Warp")
         Dim warpsAvant As String() = If(Directory.Exists(warps), Directory.GetFiles(warps), {})
         Try
@@ -56,20 +84,12 @@ Public Class TranscriptionAutoTests
                         CType(Champ(f, "_boardManager"), BoardManager).RestoreSnapshot(xgid.Position)
                         Appeler(f, "DemarrerDepuisXgid", xgid)
 
-                        ' White plays 31 (8/5 6/5), leaves the dice, and presses the clock.
-                        PhotosPlateau.EcrirePhoto(Path.Combine(dossier, "02.jpg"), Apres, 3, 1, videau:=1)
+                        ' White plays, leaves the dice, and presses the clock.
+                        PhotosPlateau.EcrirePhoto(Path.Combine(dossier, "02.jpg"), apres, de1, de2, videau:=1)
                         File.SetLastWriteTimeUtc(Path.Combine(dossier, "02.jpg"), DateTime.UtcNow.AddSeconds(5))
-                        Dim pendule As Control = Champ(f, "pnlClockWhite")
-                        Appeler(f, "ClockControl_Click", pendule, EventArgs.Empty)
+                        Appeler(f, "ClockControl_Click", Champ(f, "pnlClockWhite"), EventArgs.Empty)
                         Attendre(Function() Not CBool(Champ(f, "_appuiAnalyseEnCours")))
-
-                        Dim plateau As BoardManager = Champ(f, "_boardManager")
-                        Assert.Equal(Apres, plateau.ExportXGID(BackgammonTypes.PlayerColor.Black, 0, 0, 1, "center", 0, 0, False, 7).Substring(5, 26))
-                        Dim ligne As ListViewItem = CType(Champ(f, "lvMoves"), ListView).Items.Cast(Of ListViewItem)().Last()
-                        Assert.Equal("31: 8/5 6/5", ligne.SubItems(2).Text)
-                        ' The dice were read on the photo, not only deduced from the move.
-                        Dim desLus As (Integer, Integer) = Champ(f, "_desLusDernierAppui")
-                        Assert.Equal((3, 1), (Math.Max(desLus.Item1, desLus.Item2), Math.Min(desLus.Item1, desLus.Item2)))
+                        verifier(f)
                     End Using
                 End Sub)
         Finally
