@@ -29,46 +29,48 @@ Public Module FenetreMatchAuto
         Return Activator.CreateInstance(GetType(frmMatch).GetNestedType(nom, BindingFlags.NonPublic), True)
     End Function
 
-    Private ReadOnly _travaux As New Concurrent.BlockingCollection(Of Action)()
-    Private _fil As Thread
+    ' Awaited work comes back to the window's thread through this context, run by Attendre; the
+    ' windows do not install their own: Mono's WindowsFormsSynchronizationContext posts to the
+    ' thread that first made one, which may be another test's, gone.
+    Private NotInheritable Class ContexteFenetre
+        Inherits SynchronizationContext
+        Public ReadOnly Suites As New Concurrent.ConcurrentQueue(Of (SendOrPostCallback, Object))()
+        Public Overrides Sub Post(d As SendOrPostCallback, state As Object)
+            Suites.Enqueue((d, state))
+        End Sub
+    End Class
 
-    ' Mono's WindowsFormsSynchronizationContext posts to the thread that first made one, so every
-    ' test's window work runs on one long-lived thread.
     Public Sub SurFilFenetre(action As Action)
         Dim erreur As Exception = Nothing
-        SyncLock _travaux
-            If _fil Is Nothing Then
-                _fil = New Thread(Sub()
-                                      SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
-                                      For Each travail In _travaux.GetConsumingEnumerable()
-                                          travail()
-                                      Next
-                                  End Sub) With {.IsBackground = True}
-                _fil.SetApartmentState(ApartmentState.STA)
-                _fil.Start()
-            End If
-        End SyncLock
-        Using fini As New ManualResetEventSlim()
-            _travaux.Add(Sub()
-                             Try
-                                 action()
-                             Catch ex As Exception
-                                 erreur = ex
-                             Finally
-                                 fini.Set()
-                             End Try
-                         End Sub)
-            fini.Wait()
-        End Using
+        Dim fil As New Thread(Sub()
+                                  WindowsFormsSynchronizationContext.AutoInstall = False
+                                  Try
+                                      SynchronizationContext.SetSynchronizationContext(New ContexteFenetre())
+                                      action()
+                                  Catch ex As Exception
+                                      erreur = ex
+                                  Finally
+                                      WindowsFormsSynchronizationContext.AutoInstall = True
+                                  End Try
+                              End Sub)
+        fil.SetApartmentState(ApartmentState.STA)
+        fil.Start()
+        fil.Join()
         If erreur IsNot Nothing Then ExceptionDispatchInfo.Capture(If(TryCast(erreur, TargetInvocationException)?.InnerException, erreur)).Throw()
     End Sub
 
     ' Pumps the window's messages until the condition holds (at most delaiMs).
     Public Sub Attendre(condition As Func(Of Boolean), Optional delaiMs As Integer = 120000)
         Dim chrono As Stopwatch = Stopwatch.StartNew()
+        Dim contexte = TryCast(SynchronizationContext.Current, ContexteFenetre)
         While Not condition() AndAlso chrono.ElapsedMilliseconds < delaiMs
             Application.DoEvents()
-            Thread.Sleep(5)
+            Dim suite As (SendOrPostCallback, Object) = Nothing
+            If contexte IsNot Nothing AndAlso contexte.Suites.TryDequeue(suite) Then
+                suite.Item1(suite.Item2)
+            Else
+                Thread.Sleep(5)
+            End If
         End While
     End Sub
 
