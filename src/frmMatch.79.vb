@@ -243,6 +243,7 @@ Partial Public Class frmMatch
             If String.IsNullOrEmpty(warpExistant) Then
                 ' An existing warp is read as is and never rewritten.
                 Await Task.Run(Sub() ModuleCapture.SauvegarderWarpClair(_reussi, _warpCalibration, clairImageFileName))
+                If _reussi Then ArchiverWarpFichier(clairImageFileName)
             End If
             ' Without dice reading, the result carries only the file name and PipValues stays
             ' unset.

@@ -140,14 +140,8 @@ Public Class FinMatchTests
         Try
             Assert.True(File.Exists(Path.Combine(CStr(Appeler(Nothing, "DossierRacineArchivesMatchs")), "Ancien", "Ancien.mat")))
             NouveauMatch(f, Fichier("archive.mat"))
-            Using photo As New Bitmap(40, 30)
-                Appeler(f, "EnregistrerWarp", photo, "warp_01.png")
-            End Using
-            Appeler(f, "JournaliserPhotoArchive", "warp_01.png", "Conforme")
             Appeler(f, "WriteGameFile")
             Dim dossier = Path.Combine(CStr(Appeler(Nothing, "DossierRacineArchivesMatchs")), Path.GetFileNameWithoutExtension(CStr(Champ(f, "_saveFileName"))))
-            Assert.True(Attendre(Function() File.Exists(Path.Combine(dossier, "warp_01.png"))))
-            Assert.Contains("(inscrit)", File.ReadAllText(Path.Combine(dossier, "Photos.txt")))
             Assert.True(File.Exists(Path.Combine(dossier, Path.GetFileName(CStr(Champ(f, "_saveFileName"))))))
             Assert.True(File.Exists(Path.ChangeExtension(Path.Combine(dossier, Path.GetFileName(CStr(Champ(f, "_saveFileName")))), ".xgid")))
             Assert.True(File.Exists(Path.Combine(dossier, "Profil", "ProfilActuel.json")))
@@ -195,7 +189,7 @@ Public Class FinMatchTests
     End Sub
 
     <Fact>
-    Public Sub LEnvoiDuMatEstRefuseSansAdressePuisSansLicence()
+    Public Sub LEnvoiDuMatEstRefuseSansAdresseSansLicencePuisParLeSite()
         Dim f = Demarrer()
         Try
             NouveauMatch(f, Fichier("envoi.mat"))
@@ -211,6 +205,21 @@ Public Class FinMatchTests
                 envoi.PerformClick()
                 Assert.True(Attendre(Function() r.Textes.Count = 2))
                 Assert.StartsWith("L'envoi passe par le site de licence", r.Textes(1))
+                ' A well-formed key (still refused by the licence check) and the profile's script
+                ' address on the stand-in: the post is made and its licence refusal shown.
+                Dim messages = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "femto-envoi-" & Guid.NewGuid().ToString("N"))).FullName
+                Dim script = Serveurs.Demarrer({"--envoi-mat", "8191", messages})
+                Licence.EnregistrerCle("ABCDE-FGHJK-LMNPQ-RSTUV-WXYZ2")
+                CType(Champ(f, "_warpCalibration"), WarpCalibration).AdresseScriptEnvoiMat = "http://127.0.0.1:8191/"
+                Try
+                    envoi.PerformClick()
+                    Assert.True(Attendre(Function() r.Textes.Count = 3))
+                    Assert.Contains("la licence de ce PC n'est pas reconnue", r.Textes(2))
+                    Assert.Contains("alice@exemple.fr", File.ReadAllText(Directory.GetFiles(messages, "*.txt").Single()))
+                Finally
+                    script.Stop()
+                    Licence.EnregistrerCle("")
+                End Try
             End Using
         Finally
             f.Close()

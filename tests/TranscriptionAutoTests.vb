@@ -21,6 +21,10 @@ Public Class TranscriptionAutoTests
                 ' The dice were read on the photo, not only deduced from the move.
                 Dim desLus As (Integer, Integer) = Champ(f, "_desLusDernierAppui")
                 Assert.Equal((3, 1), (Math.Max(desLus.Item1, desLus.Item2), Math.Min(desLus.Item1, desLus.Item2)))
+                ' The match's archive holds the straightened photos and their log.
+                Dim archive As String = Appeler(f, "DossierArchiveMatch")
+                Assert.Equal(2, Directory.GetFiles(archive, "warp_*.png").Length)
+                Assert.Contains("(inscrit)", File.ReadAllText(Path.Combine(archive, "Photos.txt")))
             End Sub)
     End Sub
 
