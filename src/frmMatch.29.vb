@@ -169,20 +169,9 @@ Partial Public Class frmMatch
             lvMoves.Items.Add(nouvelleLigne)
             ' White's column is 38 characters wide; Black's move completes the line.
             _pendingWhiteLine = PrefixeCoupMat(_turnNumber) & texteFichier.PadRight(38)
-        ElseIf Not String.IsNullOrEmpty(_pendingWhiteLine) Then
-            Dim ligne As ListViewItem = lvMoves.Items(lvMoves.Items.Count - 1)
-            ligne.SubItems(3).Text = texte
-            ligne.Tag = "complete"
-            ligne.SubItems.Add(CaptureCurrentXGID(BackgammonTypes.PlayerColor.White))
-            _gameLines.Add(_pendingWhiteLine & texteFichier)
-            _pendingWhiteLine = ""
         Else
-            _turnNumber += 1
-            Dim nouvelleLigne As New ListViewItem(_turnNumber.ToString())
-            nouvelleLigne.SubItems.AddRange({_match.CurrentGame.ToString(), "", texte, "", "", "", CaptureCurrentXGID(BackgammonTypes.PlayerColor.White)})
-            nouvelleLigne.Tag = "complete"
-            lvMoves.Items.Add(nouvelleLigne)
-            _gameLines.Add(PrefixeCoupMat(_turnNumber) & "".PadRight(38) & texteFichier)
+            ' Black completes White's row, or opens one of its own, as a terminal line does.
+            WriteTerminalLine(joueur, texte)
         End If
 
         ' Bloc du .xgid : FileAnnounceText ne décale que les annonces du videau.
