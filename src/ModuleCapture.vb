@@ -286,11 +286,9 @@ Public Module ModuleCapture
             If _photosEnMemoire.Count > 0 Then photo = _photosEnMemoire.Last().Key
         End SyncLock
         If photo Is Nothing OrElse profil Is Nothing OrElse String.IsNullOrEmpty(fichier) Then Return
-        ' PhotoSourceTournee may return the same bitmap; disposing a bitmap twice is harmless.
-        Using image As Bitmap = OuvrirPhoto(photo), tournee As Bitmap = profil.PhotoSourceTournee(image),
-              warp As Bitmap = New WarpEngine().CorrectPerspective(tournee, profil)
+        Using warp As Mat = profil.WarpImageFromFile(photo)
             Directory.CreateDirectory(Path.GetDirectoryName(fichier))
-            warp.Save(fichier, Imaging.ImageFormat.Png)
+            Cv2.ImWrite(fichier, warp)
         End Using
         reussi = True
     End Sub

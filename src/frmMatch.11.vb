@@ -365,7 +365,7 @@ Partial Public Class frmMatch
     Private Sub ExporterLogoMemePerspective(image As String, fichierJson As String)
         If _warpCalibration Is Nothing OrElse Not _warpCalibration.PlateauAvecLogo Then Return
         Try
-            Dim zones = {0, 1}.Select(Function(k) _warpCalibration.ZoneLogo(k)).Select(Function(r) New Single() {r.X, r.Y, r.Width, r.Height}).ToArray()
+            Dim zones = Enumerable.Range(0, WarpCalibration.NombreZonesLogo).Select(Function(k) _warpCalibration.ZoneLogo(k)).Select(Function(r) New Single() {r.X, r.Y, r.Width, r.Height}).ToArray()
             Dim export = New With {.Image = image, .Horodatage = DateTime.Now, .WarpWidth = _warpCalibration.WarpWidth,
                                    .WarpHeight = _warpCalibration.WarpHeight, .Geometrie = _warpCalibration.SignatureGeometrie(), .ZonesLogo = zones}
             File.WriteAllText(fichierJson, JsonSerializer.Serialize(export, New JsonSerializerOptions With {.WriteIndented = True}))

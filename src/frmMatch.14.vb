@@ -51,12 +51,12 @@ Partial Public Class frmMatch
                                                Dim de2 = CType(cmbDe2.SelectedItem, Integer)
                                                If de1 = de2 Then
                                                    For Each j In EnumererJeuxDoubles(analyse.EtatAvant, coup.Blanc, de1)
-                                                       lstJeux.Items.Add(New ChoixJeuCorrection With {.Jeu = j.Jeu, .Texte = j.Texte})
+                                                       lstJeux.Items.Add(New ChoixJeuCorrection(j))
                                                    Next
                                                Else
                                                    ' Seul compte le vrai jeu : l'ordre des dés est libre.
                                                    For Each j In EnumererJeusDistincts(analyse.EtatAvant, coup.Blanc, de1, de2)
-                                                       lstJeux.Items.Add(New ChoixJeuCorrection With {.Jeu = j.Jeu, .Texte = j.Texte})
+                                                       lstJeux.Items.Add(New ChoixJeuCorrection(j))
                                                    Next
                                                End If
                                                If lstJeux.Items.Count > 0 Then lstJeux.SelectedIndex = 0
@@ -86,7 +86,7 @@ Partial Public Class frmMatch
     End Function
 
     ''' <summary>Jeux légaux d'un double pour le joueur (Blanc ou Noir) depuis l'état donné.</summary>
-    Private Function EnumererJeuxDoubles(etat As EtatJeu, blanc As Boolean, de As Integer) As List(Of ChoixJeuCorrection)
+    Private Function EnumererJeuxDoubles(etat As EtatJeu, blanc As Boolean, de As Integer) As List(Of (Jeu As JeuCandidat, Texte As String))
         Return EnumererJeusDistincts(etat, blanc, de, de)
     End Function
 
@@ -95,16 +95,14 @@ Partial Public Class frmMatch
     ''' la photo ne distingue pas (même vue) forment un seul choix, montré par l'exemple de son
     ''' premier jeu.
     ''' </summary>
-    Private Function EnumererJeusDistincts(etat As EtatJeu, blanc As Boolean, de1 As Integer, de2 As Integer) As List(Of ChoixJeuCorrection)
+    Private Function EnumererJeusDistincts(etat As EtatJeu, blanc As Boolean, de1 As Integer, de2 As Integer) As List(Of (Jeu As JeuCandidat, Texte As String))
         Dim couleur As Integer = CouleurInterne(If(blanc, PlayerColor.White, PlayerColor.Black))
         Dim groupes As New List(Of List(Of JeuCandidat))
         For Each jeu In JeuxLegaux(etat, couleur, Math.Max(de1, de2), Math.Min(de1, de2))
             Dim groupe = groupes.FirstOrDefault(Function(g) MemeVue(g(0).Etat, jeu.Etat))
             If groupe Is Nothing Then groupes.Add(New List(Of JeuCandidat) From {jeu}) Else groupe.Add(jeu)
         Next
-        Return groupes.Select(Function(g) New ChoixJeuCorrection With {
-            .Jeu = g(0),
-            .Texte = TexteJeuDirect(g(0), couleur) & If(g.Count > 1, Traduction.Tr("correctionCoup.memeVue", " (même vue : {0} jeux)", g.Count), "")}).ToList()
+        Return groupes.Select(Function(g) (g(0), TexteJeuDirect(g(0), couleur) & If(g.Count > 1, Traduction.Tr("correctionCoup.memeVue", " (même vue : {0} jeux)", g.Count), ""))).ToList()
     End Function
 
     ''' <summary>

@@ -341,24 +341,13 @@ Partial Public Class frmMatch
         _iconeDiffere = New IconeDiffereLstMoves(lvMoves, Function() _differe, 2, 3)
     End Sub
 
-    ' Info-bulle de la liste des coups : libellé discret du différé.
-    Private _infobulleDiffere As ToolTip
-
     ''' <summary>
-    ''' Met à jour l'affichage du différé : icônes des coups dans lvMoves, photo d'un coup
-    ''' différé retirée du plateau hors consultation, et libellé discret du différé (§5.14) en
-    ''' info-bulle de la liste des coups.
+    ''' Met à jour l'affichage du différé : icônes des coups dans lvMoves, et photo d'un coup
+    ''' différé retirée du plateau hors consultation.
     ''' </summary>
     Private Sub RafraichirAffichageDiffere()
         If _iconeDiffere IsNot Nothing Then _iconeDiffere.Rafraichir()
         If Not _inspecting Then MasquerPhotoSurPlateau()
-        Dim texte = ""
-        If _differe IsNot Nothing AndAlso _differe.NombreCoupsDifferes > 0 Then
-            texte = _differe.LigneStatistiques() & If(_recalageAuDecrochageImminent, " ; recalage du plateau imminent", "") &
-                If(_erreursMemorisationDiffere > 0, $" ; {_erreursMemorisationDiffere} coup(s) non mémorisé(s), dernière erreur : {_derniereErreurMemorisationDiffere}", "")
-        End If
-        If _infobulleDiffere Is Nothing Then _infobulleDiffere = New ToolTip()
-        _infobulleDiffere.SetToolTip(lvMoves, texte)
     End Sub
 
     ''' <summary>

@@ -525,7 +525,6 @@ Partial Public Class frmMatch
             _erreursMemorisationDiffere += 1
             _derniereErreurMemorisationDiffere = ex.Message
         End Try
-        _dernierWarpDiffere = warpFileName
         JournaliserEvenement($"Coup de {NomJoueurCouleur(joueur)} inscrit en différé « {desLus}: ???? » ({raison}{If(decrochage, ", décrochage", "")}) : {texte}")
         RafraichirAffichageDiffere()
         ' Au décrochage, le plateau est recalé sur la photo dès que la caméra est libre.

@@ -874,15 +874,7 @@ Partial Public Class frmMatch
             src = LireWarp(warpExistant)
         ElseIf Not String.IsNullOrEmpty(photo) AndAlso ModuleCapture.PhotoDisponible(photo) Then
             ' Repli : la photo est redressée ici comme pour le warp enregistré.
-            Using image As Bitmap = ModuleCapture.OuvrirPhoto(photo), tournee As Bitmap = profil.PhotoSourceTournee(image),
-                  warp As Bitmap = _warpEngine.CorrectPerspective(tournee, profil), brute As Mat = BitmapConverter.ToMat(warp)
-                src = New Mat()
-                If brute.Channels() = 4 Then
-                    Cv2.CvtColor(brute, src, ColorConversionCodes.BGRA2BGR)
-                Else
-                    brute.CopyTo(src)
-                End If
-            End Using
+            src = profil.WarpImageFromFile(photo)
         Else
             Return ""
         End If
@@ -923,8 +915,6 @@ Partial Public Class frmMatch
             AjouterAlternativesDeLaPaire(selections, paire)
 
             Dim nomBase As String = IO.Path.GetFileNameWithoutExtension(If(String.IsNullOrEmpty(warpExistant), photo, warpExistant))
-            _dernierDiceOutputDirectoryDes = dossierModeles
-            _dernierBaseFileNameDes = nomBase
             LireDesEtVignettes(src, selections, dossierModeles, nomBase, valeurs)
             JournaliserReconnaissanceDes(dossierModeles, nomBase, selections, paire)
 

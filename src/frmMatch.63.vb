@@ -15,6 +15,11 @@ Partial Public Class frmMatch
 
         Public Property Texte As String
 
+        Public Sub New(choix As (Jeu As JeuCandidat, Texte As String))
+            Jeu = choix.Jeu
+            Texte = choix.Texte
+        End Sub
+
         ''' <summary>
         ''' The correction list displays each choice by its ToString, so Texte is the shown
         ''' text.
