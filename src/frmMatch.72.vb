@@ -294,7 +294,7 @@ Partial Public Class frmMatch
             If image Is Nothing OrElse image.Empty() Then Return Nothing
             Dim slotsDes As HashSet(Of String) = ConstruireSlotsOccupesParDes(DetecterDesPourMasqueRepli(image, Nothing))
             Using annote As Mat = image.Clone()
-                Return CheckerDetector.AnalyserPlateau(_warpCalibration, annote, image, slotsDes)
+                Return CheckerDetector.AnalyserPlateau(_warpCalibration, image, annote, slotsDes)
             End Using
         End Using
     End Function
