@@ -272,10 +272,6 @@ Public NotInheritable Class Langue
         TraduireControles(fenetre, prefixe)
     End Sub
 
-    ''' <summary>
-    ''' Traduit les entrées d'un ToolStrip d'après leur nom préfixé par
-    ''' <paramref name="prefixe"/>.
-    ''' </summary>
     <Runtime.InteropServices.DllImport("user32.dll", CharSet:=Runtime.InteropServices.CharSet.Unicode)>
     Private Shared Function SendMessage(hWnd As IntPtr, msg As Integer, wParam As IntPtr, lParam As String) As IntPtr
     End Function
@@ -283,11 +279,15 @@ Public NotInheritable Class Langue
     ''' <summary>Texte indicatif d'une zone de saisie vide (EM_SETCUEBANNER) ; sans user32 (Mono), la zone n'en montre pas.</summary>
     Public Shared Sub DefinirTexteIndicatif(tb As TextBox, texte As String)
         Try
-            SendMessage(tb.Handle, &H1501, New IntPtr(1), texte)
+            SendMessage(tb.Handle, &H1501, IntPtr.Zero, texte)
         Catch ex As Exception When TypeOf ex Is DllNotFoundException OrElse TypeOf ex Is EntryPointNotFoundException
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Traduit les entrées d'un ToolStrip d'après leur nom préfixé par
+    ''' <paramref name="prefixe"/>.
+    ''' </summary>
     Public Shared Sub TraduireMenu(menu As ToolStrip, prefixe As String)
         If menu Is Nothing Then Return
         TraduireElements(menu.Items, prefixe)

@@ -45,9 +45,9 @@ Partial Public Class frmWarpCalibrationV2
     ' -- Workflow guide ---------------------------------------------------------
 #Region "Workflow guide"
 
-    ''' <summary>Correspondance mot du sujet → étape(s) à reprendre. Sert à
-    ''' convertir le sujet d'un réglage (libellé du bilan) en numéro(s)
-    ''' d'étape : la liste du bilan est ainsi directement actionnable.</summary>
+    '''' <summary>Correspondance mot du sujet → étape(s) à reprendre. Sert à
+    '''' convertir le sujet d'un réglage (libellé du bilan) en numéro(s)
+    '''' d'étape : la liste du bilan est ainsi directement actionnable.</summary>
     'Private Shared ReadOnly EtapesParMotDuSujet As (Motif As String, Etapes As Integer())()
 
 #End Region
