@@ -4,16 +4,18 @@ Imports Femto
 Public Class ControleDepartTests
 
     Private Const Depart As String = "-b----E-C---eE---c-e----B-"
+    ' The camera stand-in's port: each class has its own (a port stays taken a while after use).
+    Private Const PortCamera As String = "8210"
 
     <Fact>
     Public Sub LeControleRefuseUneDameDeplaceeEtAccepteLeDepart()
         Dim dossier = Path.Combine(Path.GetTempPath(), "femto-controle-depart")
         Directory.CreateDirectory(dossier)
         Dim profil = PhotosPlateau.ProfilPourPhoto()
-        profil.CameraIpWebcamUrl = "http://127.0.0.1:8182"
+        profil.CameraIpWebcamUrl = "http://127.0.0.1:" & PortCamera
         profil.SaveModel(CalibrationProfileStore.GetCurrentProfilePath())
         ModuleCapture.ConfigurerDepuisProfil(profil)
-        Dim camera = Serveurs.Demarrer({"--camera", "8182", dossier})
+        Dim camera = Serveurs.Demarrer({"--camera", PortCamera, dossier})
         Try
             Using f As New frmMatch()
                 ' The board and its profile, as the window's Load sets them; then a new match in

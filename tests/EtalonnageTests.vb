@@ -11,6 +11,8 @@ Imports OpenCvSharp.Extensions
 Public Class EtalonnageTests
 
     Private Const Depart As String = "-b----E-C---eE---c-e----B-"
+    ' The camera stand-in's port: each class has its own (a port stays taken a while after use).
+    Private Const PortCamera As String = "8220"
 
     Private Shared Function Trouver(Of T As Control)(parent As Control, condition As Func(Of T, Boolean)) As T
         For Each c As Control In parent.Controls
@@ -28,9 +30,9 @@ Public Class EtalonnageTests
         Dim dossier = Path.Combine(Path.GetTempPath(), "femto-etalonnage")
         Directory.CreateDirectory(dossier)
         PhotosPlateau.EcrirePhoto(Path.Combine(dossier, "01.jpg"), Depart, 3, 1, 1)
-        Dim camera = Serveurs.Demarrer({"--camera", "8182", dossier})
+        Dim camera = Serveurs.Demarrer({"--camera", PortCamera, dossier})
         Dim profil = PhotosPlateau.ProfilPourPhoto()
-        profil.CameraIpWebcamUrl = "http://127.0.0.1:8182"
+        profil.CameraIpWebcamUrl = "http://127.0.0.1:" & PortCamera
         profil.SaveModel(CalibrationProfileStore.GetCurrentProfilePath())
         Dim rapport = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), "Femto", "Bilan_installation.txt")
         If File.Exists(rapport) Then File.Delete(rapport)

@@ -1,4 +1,3 @@
-Imports System.Windows.Forms
 Imports Femto
 
 ' Automatic transcription (job 5): a press on the clock of the player who has moved takes the
@@ -6,8 +5,8 @@ Imports Femto
 Public Class TranscriptionAutoTests
 
     Private Const Depart As String = "-b----E-C---eE---c-e----B-"
-    ' Each match has its own camera port: a port stays taken for a while after its listener stops.
-    Private Shared _portCamera As Integer = 8181
+    ' Each match has its own camera port, from 8201 (a port stays taken a while after use).
+    Private Shared _portCamera As Integer = 8200
 
     <Fact>
     Public Sub LaPhotoApresLeCoupEstLueCommeLeCoupJoue()
