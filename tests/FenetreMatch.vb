@@ -108,6 +108,15 @@ Public Module FenetreMatch
         Appeler(f, "RefreshBoardUI")
     End Sub
 
+    ' White's opening 53 as typed and clicked: the dice 5 (White) and 3 (Black), then point 3
+    ' clicked twice for 8/3 6/3. The caller validates the turn (board's dice or clock).
+    Sub JouerOuverture53(f As frmMatch)
+        Appeler(f, "TaperDeManuel", 5)
+        Appeler(f, "TaperDeManuel", 3)
+        Appeler(f, "BoardPanel_PointClicked", Nothing, New PointClickedEventArgs(3))
+        Appeler(f, "BoardPanel_PointClicked", Nothing, New PointClickedEventArgs(3))
+    End Sub
+
     Function Statut(f As frmMatch) As String
         Return CType(Champ(f, "lblStatusMessage"), Label).Text
     End Function

@@ -1,18 +1,24 @@
 Imports System.IO.Compression
-Imports System.Windows.Forms
 Imports Femto
 
 ' The main window's end of a match and .mat editor (job 10), keyboard (job 7), match archives
 ' (job 20), matches sent to the author (job 21) and the .mat sent to the players (job 22), each
 ' from a match set up right after the licence check (FenetreMatch.NouveauMatch).
-<Collection("Fenêtre principale")>
 Public Class FinMatchTests
+    Implements IDisposable
+
+    ' The sending-script stand-in's port, this class's own.
+    Private Const PortEnvoi As String = "8230"
+    Private Shared ReadOnly Dossier As String = Path.Combine(Path.GetTempPath(), "femto-fin")
 
     Private Shared Function Fichier(nom As String) As String
-        Dim dossier = Path.Combine(Path.GetTempPath(), "femto-fin")
-        Directory.CreateDirectory(dossier)
-        Return Path.Combine(dossier, nom)
+        Directory.CreateDirectory(Dossier)
+        Return Path.Combine(Dossier, nom)
     End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If Directory.Exists(Dossier) Then Directory.Delete(Dossier, True)
+    End Sub
 
     Private Shared Function Bouton(fenetre As Control, texte As String) As Button
         For Each enfant As Control In fenetre.Controls
@@ -29,12 +35,8 @@ Public Class FinMatchTests
         Try
             NouveauMatch(f, Fichier("fin.mat"))
             Using r As New Repondeur(Function(fenetre, texte) DialogResult.OK)
-                ' Opening roll 5 (White) and 3 (Black): White plays 8/3 6/3 on the board and
-                ' validates; Black resigns.
-                Appeler(f, "TaperDeManuel", 5)
-                Appeler(f, "TaperDeManuel", 3)
-                Appeler(f, "BoardPanel_PointClicked", Nothing, New PointClickedEventArgs(3))
-                Appeler(f, "BoardPanel_PointClicked", Nothing, New PointClickedEventArgs(3))
+                ' White opens with 53 (8/3 6/3) and validates; Black resigns.
+                JouerOuverture53(f)
                 Appeler(f, "BoardPanel_DiceClicked", Nothing, EventArgs.Empty)
                 Appeler(f, "btnAbandon_Click", Nothing, EventArgs.Empty)
                 Assert.True(Attendre(Function() Champ(f, "_editeurMat") IsNot Nothing), String.Join(" | ", r.Textes))
@@ -114,10 +116,7 @@ Public Class FinMatchTests
             NouveauMatch(f, Fichier("videau.mat"))
             ' White opens with 53 (8/3 6/3); then, in automatic mode in a match to 3, the photo
             ' shows Bruno offering the cube, and Alice takes it with keypad 1 (scan code 79).
-            Appeler(f, "TaperDeManuel", 5)
-            Appeler(f, "TaperDeManuel", 3)
-            Appeler(f, "BoardPanel_PointClicked", Nothing, New PointClickedEventArgs(3))
-            Appeler(f, "BoardPanel_PointClicked", Nothing, New PointClickedEventArgs(3))
+            JouerOuverture53(f)
             Appeler(f, "BoardPanel_DiceClicked", Nothing, EventArgs.Empty)
             Fixer(f, "_modeAutomatique", True)
             Fixer(f, "_matchLength", 3)
@@ -185,6 +184,8 @@ Public Class FinMatchTests
             Assert.True(Directory.Exists(dossier))
         Finally
             f.Close()
+            Directory.Delete(dossier, True)
+            File.Delete(zip)
         End Try
     End Sub
 
@@ -207,10 +208,10 @@ Public Class FinMatchTests
                 Assert.StartsWith("L'envoi passe par le site de licence", r.Textes(1))
                 ' A well-formed key (still refused by the licence check) and the profile's script
                 ' address on the stand-in: the post is made and its licence refusal shown.
-                Dim messages = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "femto-envoi-" & Guid.NewGuid().ToString("N"))).FullName
-                Dim script = Serveurs.Demarrer({"--envoi-mat", "8191", messages})
+                Dim messages = Directory.CreateDirectory(Fichier("messages")).FullName
+                Dim script = Serveurs.Demarrer({"--envoi-mat", PortEnvoi, messages})
                 Licence.EnregistrerCle("ABCDE-FGHJK-LMNPQ-RSTUV-WXYZ2")
-                CType(Champ(f, "_warpCalibration"), WarpCalibration).AdresseScriptEnvoiMat = "http://127.0.0.1:8191/"
+                CType(Champ(f, "_warpCalibration"), WarpCalibration).AdresseScriptEnvoiMat = "http://127.0.0.1:" & PortEnvoi & "/"
                 Try
                     envoi.PerformClick()
                     Assert.True(Attendre(Function() r.Textes.Count = 3))
