@@ -27,23 +27,44 @@ Public Class FenetresTests
 
     <Fact>
     Public Sub UnNomDeJoueurVideEstRefuse()
-        Dim boites As New List(Of String)
-        Using f As New frmNewMatch, minuterie As New Timer With {.Interval = 200}
+        Using f As New frmNewMatch, r As New Repondeur()
             f.Show()
             f.Controls("txtBlanc").Text = ""
-            ' The refusal is a message box: note its title and close it.
-            AddHandler minuterie.Tick, Sub()
-                                           For Each boite In Application.OpenForms.Cast(Of Form)().Where(Function(x) x.Modal).ToList()
-                                               boites.Add(boite.Text)
-                                               boite.Close()
-                                           Next
-                                       End Sub
-            minuterie.Start()
             f.btnOK_Click(Nothing, EventArgs.Empty)
-            Assert.Equal({"Champ obligatoire"}, boites)
+            Assert.Equal({"Veuillez saisir le nom du joueur Blanc."}, r.Textes)
             Assert.Same(f.Controls("txtBlanc"), f.ActiveControl)
             Assert.Equal(DialogResult.None, f.DialogResult)
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub LeNouveauMatchValideDonneSonFichierEtGardeLesChoixDansLeProfil()
+        ' The choices are kept in the calibration profile, which OK updates but never creates.
+        PhotosPlateau.ProfilPourPhoto().SaveModel(CalibrationProfileStore.GetCurrentProfilePath())
+        Dim dossier = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "femto-nouveau-match")).FullName
+        Try
+            Using f As New frmNewMatch
+                f.Show()
+                f.Controls("txtBlanc").Text = "Alice"
+                f.Controls("txtNoir").Text = "Bruno"
+                f.Controls("cmbCouleurBlanc").Text = "Ivoire"
+                f.Controls("cmbCouleurNoir").Text = "Rouge"
+                f.Controls("txtDir").Text = dossier
+                CType(f.Controls("cmbMode"), ComboBox).SelectedIndex = frmNewMatch.ModeTranscription.Manuel
+                CType(f.Controls("cmbTypeMatch"), ComboBox).SelectedIndex = 0
+                Dim jour = f.Controls("txtDate").Text.Replace("/", "-")
+                CType(f.Controls("btnOK"), Button).PerformClick()
+                Assert.Equal(DialogResult.OK, f.DialogResult)
+                Assert.Equal(Path.Combine(dossier, "Alice vs Bruno - " & jour & ".mat"), f.SaveFileName)
+            End Using
+            Using f As New frmNewMatch
+                f.Show()
+                Assert.Equal({"Alice", "Bruno", "Ivoire", "Rouge", dossier}, {"txtBlanc", "txtNoir", "cmbCouleurBlanc", "cmbCouleurNoir", "txtDir"}.Select(Function(nom) f.Controls(nom).Text))
+                Assert.Equal(frmNewMatch.ModeTranscription.Manuel, CType(CType(f.Controls("cmbMode"), ComboBox).SelectedIndex, frmNewMatch.ModeTranscription))
+            End Using
+        Finally
+            Directory.Delete(dossier)
+        End Try
     End Sub
 
     <Fact>
