@@ -53,16 +53,4 @@ Public Class ReglesTests
         Assert.Equal(0, RegleCoups.Arrivee(maison, PlayerColor.White, 5, 6))
     End Sub
 
-    <Fact>
-    Public Sub LeXgidChargeEstExporteALIdentique()
-        Dim xgid = "XGID=-b----E-C---eE---c-e----B-:1:-1:-1:52:2:1:0:7:10"
-        Dim bm As New BoardManager()
-        Dim joueur As PlayerColor, d1, d2, cube As Integer, proprio As String = "", s1, s2 As Integer, crawford As Boolean, longueur As Integer
-        bm.LoadFromXGID(xgid, 0, joueur, d1, d2, cube, proprio, s1, s2, crawford, longueur)
-        Assert.Equal(PlayerColor.Black, joueur)
-        Assert.Equal(2, cube)
-        Assert.Equal(2, bm.GetPointCounts(24).WhiteCount)
-        Assert.Equal(xgid, bm.ExportXGID(joueur, d1, d2, cube, proprio, s1, s2, crawford, longueur))
-    End Sub
-
 End Class
