@@ -33,4 +33,17 @@ Public Class LicenceTests
         Assert.Contains("faux", LicenceAlgo.ErreurSaisieCle("ABCDE-FGHJK-LMNPQ-RSTUV-WXYZ3"))
     End Sub
 
+    <Fact>
+    Public Sub LaFenetreDeLicenceExpliqueUneCleMalSaisie()
+        ' Opened as Aide > Licence… opens it; a key with one wrong character, then « Activer / Vérifier ».
+        Dim avant = Licence.CleEnregistree()
+        Using fenetre As New frmLicence(Licence.Controler())
+            fenetre.Show()
+            CType(Champ(fenetre, "txtCle"), TextBox).Text = "ABCDE-FGHJK-LMNPQ-RSTUV-WXYZ3"
+            CType(Champ(fenetre, "btnVerifier"), Button).PerformClick()
+            Assert.Equal(LicenceAlgo.ErreurSaisieCle("ABCDE-FGHJK-LMNPQ-RSTUV-WXYZ3"), CType(Champ(fenetre, "lblEtat"), Label).Text)
+        End Using
+        Assert.Equal(avant, Licence.CleEnregistree())
+    End Sub
+
 End Class
