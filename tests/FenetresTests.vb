@@ -1,6 +1,6 @@
 Imports Femto
 
-' The Configuration and New match windows that frmMatch opens, and the update check at start.
+' The Configuration, New match and About windows that frmMatch opens, and the update check at start.
 Public Class FenetresTests
 
     <Fact>
@@ -65,6 +65,17 @@ Public Class FenetresTests
         Finally
             Directory.Delete(dossier)
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub LAProposCopieSesVersions()
+        Using f As New frmAPropos
+            f.Show()
+            CType(Champ(f, "btnCopierVersions"), Button).PerformClick()
+            Dim lignes = {"Femto"}.Concat({"lblVersion", "lblInstallation", "lblComposants"}.Select(Function(nom) CType(Champ(f, nom), Label).Text))
+            Assert.StartsWith(String.Join(Environment.NewLine, lignes) & Environment.NewLine, Clipboard.GetText())
+            Assert.StartsWith("OpenCvSharp 4.", CType(Champ(f, "lblComposants"), Label).Text)
+        End Using
     End Sub
 
     <Fact>
