@@ -16,6 +16,9 @@ Public Class ControleDepartTests
         profil.SaveModel(CalibrationProfileStore.GetCurrentProfilePath())
         ModuleCapture.ConfigurerDepuisProfil(profil)
         Dim camera = Serveurs.Demarrer({"--camera", PortCamera, dossier})
+        ' Each check keeps its photo beside the program.
+        Dim verifications = Directory.CreateDirectory(Path.Combine(AppContext.BaseDirectory, "Warp", "Verification")).FullName
+        Dim verificationsAvant = Directory.GetFiles(verifications)
         Try
             Using f As New frmMatch()
                 ' The board and its profile, as the window's Load sets them; then a new match in
@@ -42,6 +45,9 @@ Public Class ControleDepartTests
         Finally
             camera.Stop()
             Directory.Delete(dossier, True)
+            For Each verification In Directory.GetFiles(verifications).Except(verificationsAvant)
+                File.Delete(verification)
+            Next
         End Try
     End Sub
 

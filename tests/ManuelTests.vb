@@ -32,6 +32,7 @@ Public Class ManuelTests
             Assert.Equal(2, xgid.Count(Function(l) l.StartsWith("    avant le coup : XGID=")))
         Finally
             f.Close()
+            Directory.Delete(dossier, True)
         End Try
     End Sub
 
