@@ -98,6 +98,8 @@ Partial Public Class frmMatch
         ' Larger die first, so 2,5 shows as 5-2, matching the written dice.
         Dim desLusTexte As String = $"{Math.Max(desLusValides(0), desLusValides(1))}-{Math.Min(desLusValides(0), desLusValides(1))}"
         Dim desInscritsTexte As String = $"{plusGrand}-{plusPetit}"
+        JournaliserEvenement($"Dés de {nomProchainJoueur} : {desLusTexte} lus sur la photo, {desInscritsTexte} inscrits.")
+        AfficherAlerteJeu(Traduction.Tr("desClavier.alerte.DesChanges", "Dés de {0} : {1} lus sur la photo, {2} inscrits — vérifiez le coup.", nomProchainJoueur, desLusTexte, desInscritsTexte), 10000, True)
     End Sub
 
     ''' <summary>Termine (s'il y a lieu) la saisie des dés au clavier et remet à zéro l'attente de saisie.</summary>
