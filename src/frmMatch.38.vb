@@ -117,9 +117,9 @@ Partial Public Class frmMatch
         End If
     End Sub
 
-    ''' <summary>La manche est engagée : premier lancer fait ou tour déjà joué.</summary>
+    ''' <summary>La manche est engagée : premier lancer fait (un départ XGID n'en a pas) ou tour déjà joué.</summary>
     Private Function MancheDejaCommencee() As Boolean
-        Return Not _firstRollPending OrElse _turnNumber > 0
+        Return Not (_firstRollPending OrElse _departXgid IsNot Nothing) OrElse _turnNumber > 0
     End Function
 
     ''' <summary>

@@ -42,4 +42,36 @@ Public Class XgidTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub UnDepartXgidEnModeAutomatiqueDemarreApresLeControle()
+        ' The camera shows the XGID's position (White's 31 played), Black to roll.
+        Const position As String = "-b---BD-B---eE---c-e----B-"
+        Dim dossier = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "femto-xgid-auto")).FullName
+        PhotosPlateau.EcrirePhoto(Path.Combine(dossier, "01.jpg"), position, videau:=1)
+        Dim profil = PhotosPlateau.ProfilPourPhoto()
+        profil.CameraIpWebcamUrl = "http://127.0.0.1:8250"
+        profil.SaveModel(CalibrationProfileStore.GetCurrentProfilePath())
+        Dim camera = Serveurs.Demarrer({"--camera", "8250", dossier})
+        Dim verifications = Directory.CreateDirectory(Path.Combine(AppContext.BaseDirectory, "Warp", "Verification")).FullName
+        Dim verificationsAvant = Directory.GetFiles(verifications)
+        Dim f = Demarrer()
+        Try
+            ' StartNewMatch's XGID start in automatic mode: no opening roll, the start check to come.
+            NouveauMatch(f, Path.Combine(dossier, "xgid.mat"))
+            Dim xgid = "XGID=" & position & ":0:0:-1:00:0:0:0:1:10"
+            Fixer(f, "_departXgid", Nouveau("DepartXgid", ("Texte", xgid), ("Position", Appeler(Nothing, "SnapshotDepuisXgidBanc", xgid)), ("Joueur", BackgammonTypes.PlayerColor.Black)))
+            Fixer(f, "_modeAutomatique", True)
+            Fixer(f, "_firstRollPending", False)
+            Attendre(CType(Appeler(f, "VerifierPositionDepartAsync"), Task))
+            Assert.StartsWith("Match démarré depuis l'XGID", Statut(f))
+        Finally
+            f.Close()
+            camera.Stop()
+            Directory.Delete(dossier, True)
+            For Each verification In Directory.GetFiles(verifications).Except(verificationsAvant)
+                File.Delete(verification)
+            Next
+        End Try
+    End Sub
+
 End Class
