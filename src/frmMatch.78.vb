@@ -113,8 +113,8 @@ Partial Public Class frmMatch
             Dim referenceLogo As Object = Nothing
             Dim desVus As String = ""
 
-            ' The lambda writes coupleOK, inverseOK and inverseCeKo. They are read only after the
-            ' Await, back on the UI thread.
+            ' The lambda writes coupleOK, desVus, inverseOK and inverseCeKo. They are read only after
+            ' the Await, back on the UI thread.
             Await Task.Run(Sub()
 
                                '******** les dames *******
@@ -139,6 +139,11 @@ Partial Public Class frmMatch
                                _pointsErreurDepart = dicErrorDepart
                                _pointsCouleursInverseesDepart = couleursInverseesDepart
                                _orientationNormaleErreursDepart = orientationNormaleDepart
+                               ' Des dés laissés sur le plateau refusent le départ : ils sont marqués et à retirer.
+                               Using warp As Mat = LireWarp(verifPath)
+                                   desVus = DesPosesAuDepart(warp, Nothing, departConforme)
+                               End Using
+                               If desVus <> "" Then coupleOK = False
 
                                '****************************** le videau *******************
 

@@ -51,4 +51,35 @@ Public Class ControleDepartTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub LeControleSignaleLesDesLaissesSurLePlateau()
+        Dim dossier = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "femto-controle-des")).FullName
+        Dim profil = PhotosPlateau.ProfilPourPhoto()
+        profil.CameraIpWebcamUrl = "http://127.0.0.1:8211"
+        profil.SaveModel(CalibrationProfileStore.GetCurrentProfilePath())
+        ModuleCapture.ConfigurerDepuisProfil(profil)
+        ' The starting position with the dice 5-2 left on it.
+        PhotosPlateau.EcrirePhoto(Path.Combine(dossier, "01.jpg"), Depart, 5, 2, videau:=1)
+        Dim camera = Serveurs.Demarrer({"--camera", "8211", dossier})
+        Dim verifications = Directory.CreateDirectory(Path.Combine(AppContext.BaseDirectory, "Warp", "Verification")).FullName
+        Dim verificationsAvant = Directory.GetFiles(verifications)
+        Try
+            Using f As New frmMatch()
+                Appeler(f, "InitializeBoard")
+                Fixer(f, "_modeAutomatique", True)
+                Fixer(f, "_firstRollPending", True)
+                Attendre(CType(Appeler(f, "VerifierPositionDepartAsync"), Task))
+                ' The dice are marked on the board and the player asked to remove them.
+                Assert.NotNull(CType(Champ(f, "boardPanel"), BoardPanel).DesDepart)
+                Assert.Contains("Retirez les dés", CType(Champ(f, "_lblAlerteJeu"), Label).Text)
+            End Using
+        Finally
+            camera.Stop()
+            Directory.Delete(dossier, True)
+            For Each verification In Directory.GetFiles(verifications).Except(verificationsAvant)
+                File.Delete(verification)
+            Next
+        End Try
+    End Sub
+
 End Class
