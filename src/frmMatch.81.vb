@@ -68,7 +68,6 @@ Partial Public Class frmMatch
             Dim cannotMoveIllegal As Boolean = False
             Dim detailCoup As String = ""
             Dim blocageIllegal As Boolean = False
-            Dim cheminWarpMoyenne As String = ""
             Dim signalementPendule As String = ""
             Dim ouvertureCorrigeableAvant = _ouvertureCorrigeable
             Dim ouvCouleurInscriteAvant = _ouvCouleurInscrite
@@ -265,7 +264,7 @@ Partial Public Class frmMatch
                         ' moves is off.
                         MemoriserCannotMoveIllegal(couleurJoueur, desEffectifsTour)
                         If _signalerCoupsIllegaux Then
-                            SignalerCannotMoveIllegal(couleurJoueur, desEffectifsTour, cheminWarpMoyenne)
+                            SignalerCannotMoveIllegal(couleurJoueur, desEffectifsTour, detailCoup)
                         End If
                     End If
                 End If

@@ -61,13 +61,15 @@ Public Class TranscriptionAutoTests
                             Appeler(f, etape)
                         Next
                         ' Behind Licence.AutoriserNouveauMatch, StartNewMatch with the dialog answered:
-                        ' automatic mode, a match from the starting position given as an XGID, White on roll.
+                        ' automatic mode, illegal moves signalled, a match from the starting position given
+                        ' as an XGID, White on roll.
                         Dim bm As New BoardManager()
                         bm.ResetStartingPosition()
                         Dim xgid = Nouveau("DepartXgid")
                         xgid.Texte = "XGID=" & Depart & ":0:0:1:00:0:0:0:7:10"
                         xgid.Position = bm.CloneSnapshot()
                         Fixer(f, "_modeAutomatique", True)
+                        Fixer(f, "_signalerCoupsIllegaux", True)
                         Fixer(f, "_blancEstClair", True)
                         Fixer(f, "_match", New BackgammonTypes.MatchState With {.Player1 = "Blanc", .Player2 = "Noir", .CurrentGame = 1, .MatchLength = 7, .Pendule = 30, .Delai = 12, .CubeOwner = "Center"})
                         Fixer(f, "_matchLength", 7)
@@ -102,6 +104,12 @@ Public Class TranscriptionAutoTests
                 File.Delete(warp)
             Next
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub LeCannotMoveIllegalDonneUnExempleDeCoup()
+        ' White rolls 42 and presses without moving: the alert shows a move 42 allowed.
+        AppuiBlancApresDepart(Depart, 4, 2, Sub(f) Assert.Matches("permettait de jouer \(ex\. [^)]", CType(Champ(f, "_lblAlerteJeu"), Label).Text))
     End Sub
 
 End Class
