@@ -84,9 +84,12 @@ Partial Public Class frmMatch
         Next
         For Each t In tours
             Dim j = If(t.Blanc, 0, 1)
-            s.Tours(j) += 1
-            If t.De1 = t.De2 Then s.Doubles(j) += 1
-            s.Pips(j) += If(t.De1 = t.De2, 4 * t.De1, t.De1 + t.De2)
+            ' A roll drawn by the program (resignation, time out, blocked player) is no turn played.
+            If Not t.JetAuHasard Then
+                s.Tours(j) += 1
+                If t.De1 = t.De2 Then s.Doubles(j) += 1
+                s.Pips(j) += If(t.De1 = t.De2, 4 * t.De1, t.De1 + t.De2)
+            End If
             If t.CannotMove Then s.CannotMove(j) += 1
             If t.CoupIllegal Then s.CoupsIllegaux(j) += 1
             ' The photo reading noted for the turn is compared with the roll of the list; a roll

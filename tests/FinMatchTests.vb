@@ -46,7 +46,7 @@ Public Class FinMatchTests
             Assert.Contains("Wins 3 point and the match", mat)
             Dim grille As DataGridView = Champ(f, "_grilleStatistiques")
             Dim ligne = Function(libelle As String) grille.Rows.Cast(Of DataGridViewRow)().Single(Function(l) CStr(l.Cells(0).Value) = libelle)
-            Assert.Equal({1, 1}, {CInt(ligne("Coups joués").Cells(1).Value), CInt(ligne("Coups joués").Cells(2).Value)})
+            Assert.Equal({1, 0}, {CInt(ligne("Coups joués").Cells(1).Value), CInt(ligne("Coups joués").Cells(2).Value)})
             Assert.Equal({1, 0}, {CInt(ligne("Démarrages").Cells(1).Value), CInt(ligne("Démarrages").Cells(2).Value)})
             Assert.Equal(8, CInt(ligne("Pips tirés").Cells(1).Value))
         Finally
@@ -222,6 +222,31 @@ Public Class FinMatchTests
                     Licence.EnregistrerCle("")
                 End Try
             End Using
+        Finally
+            f.Close()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub LeJetTireALAbandonNEstPasUnCoupJoue()
+        Dim f = Demarrer()
+        Try
+            NouveauMatch(f, Fichier("abandon.mat"))
+            Using r As New Repondeur(Function(fenetre, texte) DialogResult.OK)
+                ' White opens with 53, Black plays 64; White resigns: the program draws White's roll.
+                JouerOuverture53(f)
+                Appeler(f, "BoardPanel_DiceClicked", Nothing, EventArgs.Empty)
+                CliquerDeDuHaut(f, 6)
+                CliquerDeDuHaut(f, 4)
+                Glisser(f, 1, 7)
+                Glisser(f, 12, 16)
+                CliquerDesDuPlateau(f)
+                Appeler(f, "btnAbandon_Click", Nothing, EventArgs.Empty)
+                Assert.True(Attendre(Function() Champ(f, "_editeurMat") IsNot Nothing), String.Join(" | ", r.Textes))
+            End Using
+            Dim lignes = CType(Champ(f, "_grilleStatistiques"), DataGridView).Rows.Cast(Of DataGridViewRow)()
+            Assert.Equal(1, CInt(lignes.Single(Function(l) CStr(l.Cells(0).Value) = "Coups joués").Cells(1).Value))
+            Assert.Equal(8, CInt(lignes.Single(Function(l) CStr(l.Cells(0).Value) = "Pips tirés").Cells(1).Value))
         Finally
             f.Close()
         End Try
