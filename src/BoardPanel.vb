@@ -1702,7 +1702,7 @@ Public Class BoardPanel
         _currentPlayerCanDouble = False
         RaiseEvent DoublingRejected(Me)
         If afficherMessage Then
-            MessageBox.Show("Le joueur " & If(ActivePlayer = PlayerColor.White, "Blanc", "Noir") & " a refusé le videau et perd la partie !")
+            MessageBox.Show("Le joueur " & If(_doublingOfferedBy = PlayerColor.White, "Noir", "Blanc") & " a refusé le videau et perd la partie !")
         End If
         Invalidate()
     End Sub

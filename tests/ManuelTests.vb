@@ -36,4 +36,28 @@ Public Class ManuelTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub LeRefusDuVideauNommeCeluiQuiRefuse()
+        Dim dossier = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())).FullName
+        Dim f = Demarrer()
+        Try
+            NouveauMatch(f, Path.Combine(dossier, "Essai.mat"))
+            JouerOuverture53(f)
+            CliquerDesDuPlateau(f)
+            ' Black clicks the cube, White « Passe », both on the board.
+            Dim plateau = Champ(f, "boardPanel")
+            Using r As New Repondeur()
+                For Each zone In {"_doublingCubeRect", "_rejectButtonRect"}
+                    plateau.Refresh()
+                    Dim cadre As Rectangle = Champ(plateau, zone)
+                    Appeler(plateau, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, cadre.X + cadre.Width \ 2, cadre.Y + cadre.Height \ 2, 0))
+                Next
+                Assert.Contains("Le joueur Blanc a refusé le videau et perd la partie !", r.Textes)
+            End Using
+        Finally
+            f.Close()
+            Directory.Delete(dossier, True)
+        End Try
+    End Sub
+
 End Class
