@@ -284,7 +284,8 @@ Partial Public Class frmMatch
     End Function
 
     ''' <summary>
-    ''' Lecture d'une photo redressée du recalage en deux temps : les dés d'abord, dont les slots
+    ''' Lecture d'une photo redressée du recalage en deux temps : les dés d'abord (ceux que la
+    ''' dernière capture a localisés, sans comparaison à la photo d'avant le coup), dont les slots
     ''' sont écartés, puis les dames, sans attendu puisque la position est à retrouver. Zones au
     ''' repère caméra (PositionProposeeRecalage les ramène au jeu) ; Nothing si la photo est
     ''' illisible.
@@ -292,7 +293,7 @@ Partial Public Class frmMatch
     Private Function TwoStepFromWarp(warp As String) As List(Of CheckerDetector.ZoneDetectionResult)
         Using image As Mat = LireWarp(warp)
             If image Is Nothing OrElse image.Empty() Then Return Nothing
-            Dim slotsDes As HashSet(Of String) = ConstruireSlotsOccupesParDes(DetecterDesPourMasqueRepli(image, Nothing))
+            Dim slotsDes As HashSet(Of String) = ConstruireSlotsOccupesParDes(_desLocalisesDerniereCapture)
             Using annote As Mat = image.Clone()
                 Return CheckerDetector.AnalyserPlateau(_warpCalibration, image, annote, slotsDes)
             End Using

@@ -30,4 +30,27 @@ Public Class RecalagePhotoTests
         End Try
     End Sub
 
+    ' During a match the photo before the move is kept (here the start's): the recalage still reads
+    ' White's 41 (24/23 13/9) on its photo for itself.
+    <Fact>
+    Public Sub EnCoursDeMatchLaPhotoDuRecalageEstLuePourElleMeme()
+        Dim profil = PhotosPlateau.ProfilPourPhoto()
+        profil.SaveModel(CalibrationProfileStore.GetCurrentProfilePath())
+        Dim fichiers = {("-b----E-C---eE---c-e----B-", 0, 0), ("-b----E-CA--eD---c-e---AA-", 4, 1)}.Select(
+            Function(p, i)
+                Dim fichier = Path.Combine(Path.GetTempPath(), $"femto-recalage-{i}.png")
+                Using photo = PhotosPlateau.DessinerPhoto(p.Item1, p.Item2, p.Item3, videau:=1), warp = New WarpEngine().CorrectPerspective(photo, profil)
+                    warp.Save(fichier, Imaging.ImageFormat.Png)
+                End Using
+                Return fichier
+            End Function).ToArray()
+        Using f As New frmMatch()
+            Appeler(f, "InitializeBoard")
+            Appeler(f, "MemoriserPhotoAvantCoup", fichiers(0), "départ conforme", True)
+            Assert.True(Attendre(CType(Appeler(f, "PrendrePhotoRecalageAsync", fichiers(1)), Task(Of Boolean))))
+            Assert.Equal("-b----E-CA--eD---c-e---AA-", CType(Champ(f, "_boardManager"), BoardManager).ExportXGID(BackgammonTypes.PlayerColor.Black, 0, 0, 1, "center", 0, 0, False, 7).Substring(5, 26))
+        End Using
+        Array.ForEach(fichiers, AddressOf File.Delete)
+    End Sub
+
 End Class
