@@ -381,7 +381,7 @@ Partial Public Class frmMatch
     ''' <summary>« Recaler maintenant » : les coups « ???? » du différé sont retraités tout de suite,
     ''' pendule arrêtée ; TerminerRetraitement passe la main à TerminerRecalageEnCoursDeMatch.</summary>
     Private Sub LancerRecalageEnCoursDeMatch()
-        If RetraitementEnCours Then Return
+        If RetraitementEnCours OrElse RecalagePlateauEnCours Then Return
         _penduleAvantRecalage = tmrClock.Enabled
         tmrClock.Stop()
         _recalageEnCoursDeMatch = True

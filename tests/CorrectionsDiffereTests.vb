@@ -160,4 +160,19 @@ Public Class CorrectionsDiffereTests
         Assert.False(differe.EnDiffere)
     End Sub
 
+    ' The recalage sheet is open on the move's photo: « Recaler maintenant » starts no reprocessing.
+    <Fact>
+    Public Sub RecalerMaintenantEstRefusePendantLeRecalage()
+        Dim profil = Path.Combine(_dossier, "profil.json")
+        PhotosPlateau.ProfilPourPhoto().SaveModel(profil)
+        DirectCast(Champ(_f, "_warpCalibration"), WarpCalibration).LoadModel(profil)
+        MettreLeCoupNoirEnDiffere()
+        Attendre(CType(Appeler(_f, "LancerRecalagePlateauAsync", Path.Combine(_dossier, "warp.png"), PlayerColor.White, 0), Task))
+        Assert.True(CBool(Champ(_f, "CorrectionPositionEnCours")))
+
+        RecalerMaintenant()
+
+        Assert.False(CBool(Champ(_f, "RetraitementEnCours")))
+    End Sub
+
 End Class
