@@ -429,7 +429,7 @@ Partial Public Class frmMatch
         If etape Is Nothing OrElse etape.Coups Is Nothing Then
             Return ""
         End If
-        Dim texteCoups As String = If(etape.Coups.Count = 0, "Cannot Move", String.Join(" ", etape.Coups.Select(Function(c) c.ToString())))
+        Dim texteCoups As String = If(etape.Coups.Count = 0, "Cannot Move", String.Join(" ", etape.Coups.Select(Function(c) FormaterCoupApplicatif(c, etape.Couleur).Split(" "c)(0))))
         ' Dice are shown higher first, whatever order they were stored in.
         Return String.Format("{0} {1}-{2} : {3}", If(etape.Couleur = 1, "claires", "foncées"), Math.Max(etape.De1, etape.De2), Math.Min(etape.De1, etape.De2), texteCoups)
     End Function

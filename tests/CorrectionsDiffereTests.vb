@@ -175,4 +175,26 @@ Public Class CorrectionsDiffereTests
         Assert.False(CBool(Champ(_f, "RetraitementEnCours")))
     End Sub
 
+    ' An unsure proposal of the follow-up is named in the status as the move list writes it.
+    <Fact>
+    Public Sub LaSuggestionDuSuiviSEcritCommeDansLaListe()
+        MettreLeCoupNoirEnDiffere()
+        Dim deplacements = DirectCast(Activator.CreateInstance(GetType(List(Of )).MakeGenericType(GetType(frmMatch).GetNestedType("CoupApplicatif", Reflection.BindingFlags.NonPublic))), IList)
+        deplacements.Add(Nouveau("CoupApplicatif", ("Source", 12), ("Destination", 17), ("De", 5)))
+        deplacements.Add(Nouveau("CoupApplicatif", ("Source", 12), ("Destination", 15), ("De", 3)))
+        ' The beam's best path: from its root, Black's 53, one checker off the photo (not sure).
+        Dim noeud = Nouveau("NoeudFaisceau")
+        Fixer(noeud, "Parent", Nouveau("NoeudFaisceau"))
+        Fixer(noeud, "EcartPhoto", 2)
+        Fixer(noeud, "Etape", Nouveau("EtapeRattrapage", ("Couleur", 2), ("De1", 5), ("De2", 3), ("Coups", deplacements),
+            ("EtatAvant", Appeler(_f, "EtatDepuisXgidRetraitement", Depart)), ("Etat", Appeler(_f, "EtatDepuisXgidRetraitement", ApresCoupNoir))))
+        Dim faisceau = DirectCast(Activator.CreateInstance(GetType(List(Of )).MakeGenericType(noeud.GetType())), IList)
+        faisceau.Add(noeud)
+        Appeler(_f, "ProposerCoupsDuFaisceau", faisceau, True)
+
+        RecalerMaintenant()
+
+        Assert.Contains("le suivi suggère foncées 5-3 : 13/8 13/10 (", Statut(_f))
+    End Sub
+
 End Class
