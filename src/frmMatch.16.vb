@@ -282,6 +282,8 @@ Partial Public Class frmMatch
             RefreshStatus(Femto.Traduction.Tr("correctionPosition.etat.PositionInchangee", "Position inchangée."))
             Return
         End If
+        ' La position corrigée est celle d'avant le prochain coup (bloc .xgid de SaveTurn).
+        _snapshotAvantCoup = _boardManager.CloneSnapshot()
 
         ' Regénère le XGID depuis le plateau corrigé, et le recopie dans la zone de saisie du XGID.
         Dim xgid = ""

@@ -197,4 +197,26 @@ Public Class CorrectionsDiffereTests
         Assert.Contains("le suivi suggère foncées 5-3 : 13/8 13/10 (", Statut(_f))
     End Sub
 
+    ' After « Corriger la position… » (a Black checker 13 to 9), Black's next move in the .xgid
+    ' starts from the corrected position.
+    <Fact>
+    Public Sub LeCoupApresUneCorrectionDePositionPartDeLaPositionCorrigee()
+        CliquerDeDuHaut(_f, 4)
+        CliquerDeDuHaut(_f, 2)
+        Glisser(_f, 8, 4)
+        Glisser(_f, 6, 4)
+        CliquerDesDuPlateau(_f)
+        Appeler(_f, "CorrigerPosition_Click", Nothing, EventArgs.Empty)
+        Glisser(_f, 12, 16)
+        Appeler(_f, "Correction_Valider")
+        CliquerDeDuHaut(_f, 6)
+        CliquerDeDuHaut(_f, 4)
+        Glisser(_f, 1, 7)
+        Glisser(_f, 12, 16)
+        CliquerDesDuPlateau(_f)
+
+        Dim xgid = File.ReadAllLines(Path.ChangeExtension(CStr(Champ(_f, "_saveFileName")), ".xgid"))
+        Assert.StartsWith("    avant le coup : XGID=-b--B-D-B---dE--ac-e----B-:", xgid.Last(Function(l) l.StartsWith("    avant le coup")))
+    End Sub
+
 End Class
