@@ -160,4 +160,63 @@ Public Class CorrectionsDiffereTests
         Assert.False(differe.EnDiffere)
     End Sub
 
+    ' The recalage sheet is open on the move's photo: « Recaler maintenant » starts no reprocessing.
+    <Fact>
+    Public Sub RecalerMaintenantEstRefusePendantLeRecalage()
+        Dim profil = Path.Combine(_dossier, "profil.json")
+        PhotosPlateau.ProfilPourPhoto().SaveModel(profil)
+        DirectCast(Champ(_f, "_warpCalibration"), WarpCalibration).LoadModel(profil)
+        MettreLeCoupNoirEnDiffere()
+        Attendre(CType(Appeler(_f, "LancerRecalagePlateauAsync", Path.Combine(_dossier, "warp.png"), PlayerColor.White, 0), Task))
+        Assert.True(CBool(Champ(_f, "CorrectionPositionEnCours")))
+
+        RecalerMaintenant()
+
+        Assert.False(CBool(Champ(_f, "RetraitementEnCours")))
+    End Sub
+
+    ' An unsure proposal of the follow-up is named in the status as the move list writes it.
+    <Fact>
+    Public Sub LaSuggestionDuSuiviSEcritCommeDansLaListe()
+        MettreLeCoupNoirEnDiffere()
+        Dim deplacements = DirectCast(Activator.CreateInstance(GetType(List(Of )).MakeGenericType(GetType(frmMatch).GetNestedType("CoupApplicatif", Reflection.BindingFlags.NonPublic))), IList)
+        deplacements.Add(Nouveau("CoupApplicatif", ("Source", 12), ("Destination", 17), ("De", 5)))
+        deplacements.Add(Nouveau("CoupApplicatif", ("Source", 12), ("Destination", 15), ("De", 3)))
+        ' The beam's best path: from its root, Black's 53, one checker off the photo (not sure).
+        Dim noeud = Nouveau("NoeudFaisceau")
+        Fixer(noeud, "Parent", Nouveau("NoeudFaisceau"))
+        Fixer(noeud, "EcartPhoto", 2)
+        Fixer(noeud, "Etape", Nouveau("EtapeRattrapage", ("Couleur", 2), ("De1", 5), ("De2", 3), ("Coups", deplacements),
+            ("EtatAvant", Appeler(_f, "EtatDepuisXgidRetraitement", Depart)), ("Etat", Appeler(_f, "EtatDepuisXgidRetraitement", ApresCoupNoir))))
+        Dim faisceau = DirectCast(Activator.CreateInstance(GetType(List(Of )).MakeGenericType(noeud.GetType())), IList)
+        faisceau.Add(noeud)
+        Appeler(_f, "ProposerCoupsDuFaisceau", faisceau, True)
+
+        RecalerMaintenant()
+
+        Assert.Contains("le suivi suggère foncées 5-3 : 13/8 13/10 (", Statut(_f))
+    End Sub
+
+    ' After « Corriger la position… » (a Black checker 13 to 9), Black's next move in the .xgid
+    ' starts from the corrected position.
+    <Fact>
+    Public Sub LeCoupApresUneCorrectionDePositionPartDeLaPositionCorrigee()
+        CliquerDeDuHaut(_f, 4)
+        CliquerDeDuHaut(_f, 2)
+        Glisser(_f, 8, 4)
+        Glisser(_f, 6, 4)
+        CliquerDesDuPlateau(_f)
+        Appeler(_f, "CorrigerPosition_Click", Nothing, EventArgs.Empty)
+        Glisser(_f, 12, 16)
+        Appeler(_f, "Correction_Valider")
+        CliquerDeDuHaut(_f, 6)
+        CliquerDeDuHaut(_f, 4)
+        Glisser(_f, 1, 7)
+        Glisser(_f, 12, 16)
+        CliquerDesDuPlateau(_f)
+
+        Dim xgid = File.ReadAllLines(Path.ChangeExtension(CStr(Champ(_f, "_saveFileName")), ".xgid"))
+        Assert.StartsWith("    avant le coup : XGID=-b--B-D-B---dE--ac-e----B-:", xgid.Last(Function(l) l.StartsWith("    avant le coup")))
+    End Sub
+
 End Class
