@@ -344,6 +344,12 @@ Partial Public Class frmMatch
         ' The flag must be set before the calls, because alignment returns at once while it is
         ' False.
         _barreHautPrete = True
+        ' Mono draws no text line that does not fit whole in its label (Windows clips it), and its
+        ' stand-in for Segoe UI is taller: there the main times take their font's height.
+        If Environment.OSVersion.Platform <> PlatformID.Win32NT Then
+            lblWhiteMain.Height = lblWhiteMain.PreferredHeight
+            lblBlackMain.Height = lblBlackMain.PreferredHeight
+        End If
         ' Largeur dynamique de la colonne notifications puis alignement des horloges sur le
         ' plateau réel.
         AjusterLargeurPlateau()

@@ -163,6 +163,17 @@ Public Module FenetreMatch
         Appeler(plateau, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, des.X, des.Y, 0))
     End Sub
 
+    ' The pixels near a control's text colour once it is drawn as on the screen, within zone (all
+    ' of it when empty): none when Mono leaves its text out.
+    Function PixelsDuTexte(c As Control, Optional zone As Rectangle = Nothing) As Integer
+        Using image As New Bitmap(c.Width, c.Height)
+            c.DrawToBitmap(image, New Rectangle(Point.Empty, c.Size))
+            If zone.IsEmpty Then zone = New Rectangle(Point.Empty, c.Size)
+            Dim proche = Function(p As Color) Math.Abs(CInt(p.R) - c.ForeColor.R) + Math.Abs(CInt(p.G) - c.ForeColor.G) + Math.Abs(CInt(p.B) - c.ForeColor.B) < 120
+            Return Enumerable.Range(zone.Left, zone.Width).Sum(Function(x) Enumerable.Range(zone.Top, zone.Height).Count(Function(y) proche(image.GetPixel(x, y))))
+        End Using
+    End Function
+
     Private Function Centre(r As Rectangle) As Point
         Return New Point(r.X + r.Width \ 2, r.Y + r.Height \ 2)
     End Function

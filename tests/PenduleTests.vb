@@ -45,4 +45,20 @@ Public Class PenduleTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub LeTempsPrincipalDesPendulesSAffiche()
+        Dim dossier = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "femto-temps")).FullName
+        Dim f = Demarrer()
+        Try
+            NouveauMatch(f, Path.Combine(dossier, "temps.mat"), diagnostic:=True)
+            For Each nom In {"lblWhiteMain", "lblBlackMain"}
+                Assert.Equal("10:00", Champ(f, nom).Text)
+                Assert.True(PixelsDuTexte(Champ(f, nom)) > 0, nom)
+            Next
+        Finally
+            f.Close()
+            Directory.Delete(dossier, True)
+        End Try
+    End Sub
+
 End Class
