@@ -536,6 +536,13 @@ Public Class frmNewMatch
         Langue.TraduireFenetre(Me)
         TraduireListes()
         InitialiserCaseSansPendule()
+        ' Mono draws no text line that does not fit whole in its button (Windows clips it), and
+        ' scales this form down to its own default font: there these buttons grow to their text.
+        If Environment.OSVersion.Platform <> PlatformID.Win32NT Then
+            For Each b As Button In {btnOK, btnRaz, btnCancel}
+                b.AutoSize = True
+            Next
+        End If
         'Icone identique à Femto
         Me.Icon = System.Drawing.Icon.ExtractAssociatedIcon(Application.ExecutablePath)
         'Init valeur par defaut des champs

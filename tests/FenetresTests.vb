@@ -84,4 +84,14 @@ Public Class FenetresTests
         Assert.False(MiseAJour.ProposerMiseAJourAuDemarrage(Nothing))
     End Sub
 
+    <Fact>
+    Public Sub LesBoutonsDuNouveauMatchMontrentLeurTexte()
+        Using f As New frmNewMatch
+            f.Show()
+            For Each nom In {"btnOK", "btnRaz", "btnCancel"}
+                Assert.True(PixelsDuTexte(f.Controls(nom)) > 0, nom)
+            Next
+        End Using
+    End Sub
+
 End Class
