@@ -170,6 +170,10 @@ Partial Public Class frmWarpCalibrationV2
             ' reaches ValueChanged. There the value is replaced by the result of NormaliserAngle.
             nudRotation.Minimum = -pas
             nudRotation.Maximum = 360
+            ' Mono lays the box's text over its whole width, under the arrows, which then hide
+            ' the right-aligned digits; brought to the front, the text keeps only the width left
+            ' of the arrows.
+            If Environment.OSVersion.Platform <> PlatformID.Win32NT Then nudRotation.Controls.OfType(Of TextBox)().First().BringToFront()
         Finally
             _majReglagesWarp = False
         End Try

@@ -135,4 +135,18 @@ Public Class EtalonnageTests
         File.Delete(fichier)
     End Sub
 
+    <Fact>
+    Public Sub LeCompteurDeRotationMontreSesChiffres()
+        Using r As New Repondeur(), fenetre As New frmWarpCalibrationV2()
+            fenetre.Show()
+            Dim compteur = Trouver(Of NumericUpDown)(fenetre, Function(n) n.Name = "nudRotation")
+            Dim texte = compteur.Controls.OfType(Of TextBox)().Single()
+            Dim fleches = compteur.Controls.Cast(Of Control)().Single(Function(c) c IsNot texte)
+            ' The digits are drawn, all of them where the arrows leave them seen.
+            Dim vus = PixelsDuTexte(texte, New Rectangle(0, 0, Math.Min(fleches.Left, texte.Width), texte.Height))
+            Assert.True(vus > 0, compteur.Text)
+            Assert.Equal(PixelsDuTexte(texte), vus)
+        End Using
+    End Sub
+
 End Class
