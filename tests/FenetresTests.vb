@@ -94,4 +94,17 @@ Public Class FenetresTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub LAideNommeLeMenuOuLeProgrammeMetChaqueEntree()
+        Dim f = Demarrer()
+        Try
+            Dim menus = From haut In f.MainMenuStrip.Items.OfType(Of ToolStripMenuItem)() From element In haut.DropDownItems.OfType(Of ToolStripMenuItem)() Select haut.Text & " &gt; " & element.Text
+            Dim page = File.ReadAllText(Path.Combine(AppContext.BaseDirectory, "Aide", "femtoindex.html"))
+            Dim lignes = From l In Text.RegularExpressions.Regex.Matches(page, "<li>(\w+ &gt; [^:<]+?) :").Cast(Of Text.RegularExpressions.Match)() Select l.Groups(1).Value
+            Assert.Equal(menus.OrderBy(Function(m) m), lignes.OrderBy(Function(m) m))
+        Finally
+            f.Close()
+        End Try
+    End Sub
+
 End Class
