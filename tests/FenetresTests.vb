@@ -84,4 +84,27 @@ Public Class FenetresTests
         Assert.False(MiseAJour.ProposerMiseAJourAuDemarrage(Nothing))
     End Sub
 
+    <Fact>
+    Public Sub LesBoutonsDuNouveauMatchMontrentLeurTexte()
+        Using f As New frmNewMatch
+            f.Show()
+            For Each nom In {"btnOK", "btnRaz", "btnCancel"}
+                Assert.True(PixelsDuTexte(f.Controls(nom)) > 0, nom)
+            Next
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LAideNommeLeMenuOuLeProgrammeMetChaqueEntree()
+        Dim f = Demarrer()
+        Try
+            Dim menus = From haut In f.MainMenuStrip.Items.OfType(Of ToolStripMenuItem)() From element In haut.DropDownItems.OfType(Of ToolStripMenuItem)() Select haut.Text & " &gt; " & element.Text
+            Dim page = File.ReadAllText(Path.Combine(AppContext.BaseDirectory, "Aide", "femtoindex.html"))
+            Dim lignes = From l In Text.RegularExpressions.Regex.Matches(page, "<li>(\w+ &gt; [^:<]+?) :").Cast(Of Text.RegularExpressions.Match)() Select l.Groups(1).Value
+            Assert.Equal(menus.OrderBy(Function(m) m), lignes.OrderBy(Function(m) m))
+        Finally
+            f.Close()
+        End Try
+    End Sub
+
 End Class
