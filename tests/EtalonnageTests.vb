@@ -139,6 +139,10 @@ Public Class EtalonnageTests
     Public Sub LeCompteurDeRotationMontreSesChiffres()
         Using r As New Repondeur(), fenetre As New frmWarpCalibrationV2()
             fenetre.Show()
+            ' The photo the window takes once shown is over before it closes (left running, it
+            ' stalled the next window's timers).
+            Dim statut = CType(Champ(fenetre, "StatusStrip1"), StatusStrip)
+            Attendre(Function() statut.Items(0).Text.Contains("photo prise") OrElse statut.Items(0).Text.StartsWith("Pas de nouvelle photo"))
             Dim compteur = Trouver(Of NumericUpDown)(fenetre, Function(n) n.Name = "nudRotation")
             Dim texte = compteur.Controls.OfType(Of TextBox)().Single()
             Dim fleches = compteur.Controls.Cast(Of Control)().Single(Function(c) c IsNot texte)
