@@ -1,6 +1,7 @@
 Option Strict On
 Option Explicit On
 
+Imports System.Collections.Generic
 Imports Femto.BackgammonTypes
 
 ''' <summary>
@@ -33,6 +34,7 @@ Public Class BoardManager
     Private Const TableNoir As String = "abcdefghijklmnop"
 
     Private _board As BoardSnapshot
+    Private ReadOnly _temporaryCaptures As New Stack(Of Boolean)()
 
     Public Sub New()
         _board = New BoardSnapshot()
@@ -371,16 +373,29 @@ Public Class BoardManager
     End Sub
 
     Public Sub ApplyTemporaryMove(player As PlayerColor, source As Integer, dest As Integer)
+        Dim captured As Boolean = If(player = PlayerColor.White,
+                                     _board.Points(dest).BlackCount = 1,
+                                     _board.Points(dest).WhiteCount = 1)
         ApplyMove(player, source, dest)
+        _temporaryCaptures.Push(captured)
     End Sub
 
     Public Sub UndoTemporaryMove(player As PlayerColor, source As Integer, dest As Integer)
+        Dim captured As Boolean = _temporaryCaptures.Count > 0 AndAlso _temporaryCaptures.Pop()
         If player = PlayerColor.White Then
             _board.Points(dest).WhiteCount -= 1
             _board.Points(source).WhiteCount += 1
+            If captured Then
+                _board.Points(dest).BlackCount = 1
+                _board.BarBlack -= 1
+            End If
         Else
             _board.Points(dest).BlackCount -= 1
             _board.Points(source).BlackCount += 1
+            If captured Then
+                _board.Points(dest).WhiteCount = 1
+                _board.BarWhite -= 1
+            End If
         End If
     End Sub
 

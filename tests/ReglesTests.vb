@@ -53,4 +53,15 @@ Public Class ReglesTests
         Assert.Equal(0, RegleCoups.Arrivee(maison, PlayerColor.White, 5, 6))
     End Sub
 
+    <Fact>
+    Public Sub UnPassageProvisoireQuiFrappeSAnnuleSansLaisserDeDameSurLaBarre()
+        ' The two-dice drag tries White's 8 -> 7, where a black checker stands alone, then undoes it.
+        Dim bm = Plateau("-------aA-----------------")
+        bm.ApplyTemporaryMove(PlayerColor.White, 8, 7)
+        bm.UndoTemporaryMove(PlayerColor.White, 8, 7)
+        Assert.Equal(1, bm.GetPointCounts(7).BlackCount)
+        Assert.Equal(0, bm.GetBarCount(PlayerColor.Black))
+        Assert.Equal(1, bm.GetPointCounts(8).WhiteCount)
+    End Sub
+
 End Class
