@@ -164,12 +164,12 @@ Public Class CubeDetector
     ''' </summary>
     Public Shared Sub SaveCubeShapeDebugOverlay(picWarp As Mat, profil As WarpCalibration, outputPath As String, Optional roi As Rect? = Nothing, Optional zonesOccupeesParDames As IEnumerable(Of CircleSegment) = Nothing)
         Using overlay As Mat = picWarp.Clone()
+            ' -- Détection par Hough Circles --
+            SaveCubeHoughCirclesDebugOverlay(overlay, profil, roi, zonesOccupeesParDames)
+
             If roi.HasValue Then
                 Cv2.Rectangle(overlay, roi.Value, Scalar.Yellow, 2)
             End If
-
-            ' -- Détection par Hough Circles --
-            SaveCubeHoughCirclesDebugOverlay(overlay, profil, roi, zonesOccupeesParDames)
 
             ' The file format follows the extension of outputPath.
             Cv2.ImWrite(outputPath, overlay)
@@ -378,10 +378,11 @@ Public Class CubeDetector
                 BuildHueSafeMask(picHSV, targetH, targetS, targetV, hueTolerance, saturationTolerance, valueTolerance, mask)
 
                 ' Nettoyage du masque (morphologie)
-                Dim morphKernel As Mat = Cv2.GetStructuringElement(MorphShapes.Ellipse, New Size(3, 3))
-                ' Closing with a 3 x 3 ellipse fills one-pixel gaps and notches, so the cube face
-                ' forms one blob.
-                Cv2.MorphologyEx(mask, mask, MorphTypes.Close, morphKernel)
+                Using morphKernel As Mat = Cv2.GetStructuringElement(MorphShapes.Ellipse, New Size(3, 3))
+                    ' Closing with a 3 x 3 ellipse fills one-pixel gaps and notches, so the cube face
+                    ' forms one blob.
+                    Cv2.MorphologyEx(mask, mask, MorphTypes.Close, morphKernel)
+                End Using
 
                 ' Recherche des contours
                 Dim contours As Point()() = Nothing
@@ -593,6 +594,11 @@ Public Class CubeDetector
         Dim hueThreshold As Double = profil.Checker.HueTolerance
         Dim saturationThreshold As Double = profil.Checker.SaturationTolerance
         Dim valueThreshold As Double = profil.Checker.ValueTolerance
+
+        ' Same low-saturation hue widening as DetectCube.
+        If saturationTolerance < 30 Then
+            hueThreshold = 179
+        End If
 
         Using picHSV As New Mat()
             Cv2.CvtColor(picWarp, picHSV, ColorConversionCodes.BGR2HSV)
