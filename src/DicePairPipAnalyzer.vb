@@ -340,16 +340,23 @@ Public NotInheritable Class DicePairPipAnalyzer
         Dim covarianceXX = 0.0
         Dim covarianceYY = 0.0
         Dim covarianceXY = 0.0
+        Dim fourthMomentCos = 0.0
+        Dim fourthMomentSin = 0.0
         For Each point In points
             Dim deltaX = point.X - meanX
             Dim deltaY = point.Y - meanY
             covarianceXX += deltaX * deltaX
             covarianceYY += deltaY * deltaY
             covarianceXY += deltaX * deltaY
+            fourthMomentCos += deltaX * deltaX * deltaX * deltaX - 6 * deltaX * deltaX * deltaY * deltaY + deltaY * deltaY * deltaY * deltaY
+            fourthMomentSin += 4 * deltaX * deltaX * deltaX * deltaY - 4 * deltaX * deltaY * deltaY * deltaY
         Next
 
         ' This is the principal axis of the points, found from their second moments.
         Dim angle = 0.5 * Math.Atan2(2 * covarianceXY, covarianceXX - covarianceYY) * 180 / Math.PI
+        ' Four and five pips have equal second moments in every direction, so their edge angle
+        ' comes from the fourth-order moments, where the corners sit at 180 degrees.
+        If points.Count = 4 OrElse points.Count = 5 Then angle = (Math.Atan2(fourthMomentSin, fourthMomentCos) - Math.PI) / 4 * 180 / Math.PI
         ' Two and three pips lie along the face diagonal, so 45 degrees is subtracted to give the
         ' edge angle instead.
         If points.Count = 2 OrElse points.Count = 3 Then angle -= 45.0
