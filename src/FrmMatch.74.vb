@@ -143,6 +143,9 @@ Partial Public Class frmMatch
                 _match.CurrentGame.ToString()))
             Await VerifierPositionDepartAsync()
         Catch ex As Exception
+            RefreshStatus(Traduction.Tr("frmMatch.etat.VerificationDepartImpossible",
+                "Manche {0} — vérification de la position de départ par la caméra impossible : {1}",
+                _match.CurrentGame.ToString(), ex.Message))
         End Try
     End Sub
 
