@@ -174,9 +174,9 @@ Public Class GestionnaireDiffere
     ''' <summary>Dernier coup enregistré (Nothing s'il n'y en a pas).</summary>
     Public ReadOnly Property DernierCoup() As CoupDiffere
         Get
-            ' Only the last period is examined. If it has no move, the result is Nothing even when
-            ' earlier periods have moves.
-            Dim periode As PeriodeDiffere = _session.Periodes.LastOrDefault()
+            ' The last period that holds a move is examined, so a newly opened empty period does
+            ' not hide moves recorded in earlier periods.
+            Dim periode As PeriodeDiffere = _session.Periodes.LastOrDefault(Function(p) p.Coups.Count > 0)
             If periode Is Nothing OrElse periode.Coups.Count = 0 Then Return Nothing
             Return periode.Coups(periode.Coups.Count - 1)
         End Get
@@ -192,7 +192,7 @@ Public Class GestionnaireDiffere
         ' Calling this again while in deferral returns the same period, and xgidDepart is ignored.
         If periode IsNot Nothing Then Return periode
         periode = New PeriodeDiffere() With {
-            .Numero = _session.Periodes.Count + 1,
+            .Numero = If(_session.Periodes.Count = 0, 0, _session.Periodes.Max(Function(p) p.Numero)) + 1,
             .XgidDepart = If(xgidDepart, ""),
             .Debut = DateTime.Now}
         _session.Periodes.Add(periode)
@@ -335,7 +335,7 @@ Public Class GestionnaireDiffere
             _session.Periodes.RemoveAt(_session.Periodes.Count - 1)
         End While
         ' Annule les coups et la resynchro ajoutés sur la dernière période.
-        If _session.Periodes.Count > 0 Then
+        If _session.Periodes.Count > 0 AndAlso _session.Periodes.Count = i.NombrePeriodes Then
             Dim derniere As PeriodeDiffere = _session.Periodes(_session.Periodes.Count - 1)
             ' Moves added after the capture are always at the end of the last period, so they are
             ' removed from the end.
@@ -444,8 +444,8 @@ Public Class GestionnaireDiffere
             Next
         Next
         ' ToList copies the selection before Remove changes the collection. Every period left with
-        ' no move is removed, including an open period that never had one.
-        For Each periode As PeriodeDiffere In _session.Periodes.Where(Function(x) x.Coups.Count = 0).ToList()
+        ' no move is removed, except the open period.
+        For Each periode As PeriodeDiffere In _session.Periodes.Where(Function(x) x.Coups.Count = 0 AndAlso x IsNot PeriodeEnCours).ToList()
             SupprimerFichier(periode.FichierPhotoResynchro)
             SupprimerFichier(periode.FichierPhotoDepart)
             _session.Periodes.Remove(periode)
