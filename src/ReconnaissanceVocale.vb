@@ -279,6 +279,8 @@ Public Class ReconnaissanceVocale
     ' ============================================================
     Private Sub Micro_RecordingStopped(sender As Object, e As StoppedEventArgs)
         ' A normal stop carries no exception. Errors arriving after Dispose are not reported.
+        ' A stop caused by an error ends the listening, so Demarrer can restart the capture.
+        If e.Exception IsNot Nothing Then _enEcoute = False
         If e.Exception IsNot Nothing AndAlso Not _disposed Then
             RaiseEvent Erreur(e.Exception.Message)
         End If
