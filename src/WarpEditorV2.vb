@@ -170,6 +170,7 @@ Public Class WarpEditorV2
             Next i
         Finally
             g.Transform = savedTransform
+            savedTransform.Dispose()
         End Try
 
     End Sub
