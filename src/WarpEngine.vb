@@ -116,10 +116,10 @@ Public Class WarpEngine
                 ' Filtre positionnel (uniquement la partie supérieure de l'image)
                 If Math.Abs(averageY - 0) < 80 AndAlso lineSegment.P1.X > 350 AndAlso lineSegment.P2.X > 350 Then
                     minX = Math.Min(minX, Math.Min(lineSegment.P1.X, lineSegment.P2.X))
+                    maxX = Math.Max(maxX, Math.Max(lineSegment.P1.X, lineSegment.P2.X))
+                    sumY += averageY
+                    lineCount += 1
                 End If
-                maxX = Math.Max(maxX, Math.Max(lineSegment.P1.X, lineSegment.P2.X))
-                sumY += averageY
-                lineCount += 1
 
             End If
 
@@ -134,7 +134,12 @@ Public Class WarpEngine
         End If
 
         ' 7. Conversion du résultat en bitmap pour affichage
-        Return BitmapConverter.ToBitmap(matVisual)
+        Dim result As Bitmap = BitmapConverter.ToBitmap(matVisual)
+        matImg.Dispose()
+        matGray.Dispose()
+        matContours.Dispose()
+        matVisual.Dispose()
+        Return result
 
     End Function
 
