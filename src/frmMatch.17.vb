@@ -199,14 +199,14 @@ Partial Public Class frmMatch
     ''' </summary>
     Private Function FlechesSlot0ChangeesSelonDecor(warp As Mat, slotsOccupesParDes As HashSet(Of String), lignes As List(Of String)) As HashSet(Of Integer)
         Dim fleches As New HashSet(Of Integer)()
-        If warp Is Nothing OrElse warp.Empty() OrElse warp.Channels() <> 3 OrElse _warpCalibration Is Nothing Then Return fleches
-
-        Dim retenues As New List(Of String)()
-        Dim sousSeuil As New List(Of String)()
         Dim fractions As New Dictionary(Of Integer, Double)()
         ' The dictionary is published before any early return, so _fractionsSlot0Decor never keeps
         ' the previous photo's fractions.
         _fractionsSlot0Decor = fractions
+        If warp Is Nothing OrElse warp.Empty() OrElse warp.Channels() <> 3 OrElse _warpCalibration Is Nothing Then Return fleches
+
+        Dim retenues As New List(Of String)()
+        Dim sousSeuil As New List(Of String)()
         Try
             SyncLock _verrouDecor
                 PreparerDecor(CheminProfilDecor())
