@@ -60,7 +60,7 @@ Partial Public Class frmMatch
     For Each autre As String In autresJets
       Dim autresJeux As (ClercQuiVaVoter As Integer, JeuxPossibles As List(Of JeuCandidat))
       If jeuxParJet.TryGetValue(autre, autresJeux) AndAlso meme(autresJeux.JeuxPossibles) Then
-        jets.Add(autresJeux.JeuxPossibles(0))
+        jets.Add(autresJeux.JeuxPossibles.First(Function(jeu) jeu.Etat IsNot Nothing AndAlso jeu.Etat.Cle = cleEtat))
       Else
         ' All or nothing: one missing roll, or one whose plays all miss the best position,
         ' discards the whole list.
