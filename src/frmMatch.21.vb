@@ -374,7 +374,8 @@ Partial Public Class frmMatch
             Dim sixRetires As Boolean = _desDouteuxDerniereCapture IsNot Nothing AndAlso
                                         _desDouteuxDerniereCapture.RemoveAll(Function(v) v = 6) > 0
             ' Only alternatives whose first value is 6 and whose second is below 6 are removed.
-            Dim alternativesRetirees As Integer = _alternativesDesDerniereCapture.RemoveAll(Function(alt) alt.Item1 = 6 AndAlso alt.Item2 < 6)
+            Dim alternativesRetirees As Integer = If(_alternativesDesDerniereCapture IsNot Nothing,
+                                                     _alternativesDesDerniereCapture.RemoveAll(Function(alt) alt.Item1 = 6 AndAlso alt.Item2 < 6), 0)
         End If
     End Sub
 
