@@ -380,9 +380,9 @@ Partial Public Class frmMatch
                                                Not s.Analysis.PipCount = 2
                                            End Function).ToList())
 
-            ' Candidats dont le pic atteint 90 % de celui du un, classés par pic décroissant.
+            ' Candidats à plusieurs points, pas encore sélectionnés, dont le pic atteint 90 % de celui du un, classés par pic décroissant.
             Dim candidats As List(Of DiceCandidateEvaluation) = evaluations.Where(
-                                Function(M) M.Analysis.MaxResponse >= 0.9 * un.Analysis.MaxResponse) _
+                                Function(M) M.Analysis.PipCount > 1 AndAlso Not selections.Contains(M) AndAlso M.Analysis.MaxResponse >= 0.9 * un.Analysis.MaxResponse) _
                                 .OrderByDescending(Function(e) e.Analysis.MaxResponse) _
                                 .ToList()
 
@@ -393,8 +393,8 @@ Partial Public Class frmMatch
                                      ) _
                          .OrderByDescending(Function(e) e.Analysis.MaxResponse) _
                          .FirstOrDefault()
-            ' The weakest one that has any candidate is replaced by the strongest evaluation
-            ' reaching 90 % of its peak.
+            ' The weakest one that has any candidate is replaced by the strongest unselected
+            ' multi-pip evaluation reaching 90 % of its peak.
             If choisi IsNot Nothing Then
                 Dim index As Integer = selections.IndexOf(un)
                 selections(index) = choisi
