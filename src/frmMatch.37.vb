@@ -612,7 +612,9 @@ Partial Public Class frmMatch
     Private Sub OuvrirEtalonnage()
         ' ShowDialog blocks, so the profile reload happens only after the calibration window
         ' closes.
-        Call New frmWarpCalibrationV2().ShowDialog()
+        Using fenetre As New frmWarpCalibrationV2()
+            fenetre.ShowDialog()
+        End Using
         RechargerProfilApresEtalonnage()
     End Sub
 
