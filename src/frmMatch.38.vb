@@ -56,7 +56,9 @@ Partial Public Class frmMatch
     End Sub
 
     Private Sub Aide_Click(sender As Object, e As EventArgs) Handles AideÀUtilisationToolStripMenuItem.Click
-        Call New frmAide().ShowDialog()
+        Using fenetreAide As New frmAide()
+            fenetreAide.ShowDialog()
+        End Using
     End Sub
 
     ''' <summary>
