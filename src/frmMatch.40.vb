@@ -386,6 +386,7 @@ Partial Public Class frmMatch
         Dim contexte As Label = If(libelleBlanc, libelleNoir)
         ' The base font is captured once, so repeated calls scale from the original size instead
         ' of an already reduced one. contexte is not Nothing here because of the return above.
+        Dim policesDejaCreees As Boolean = _policeNomPendule IsNot Nothing
         If _policeNomPendule Is Nothing Then _policeNomPendule = contexte.Font
         Dim famillePolice As FontFamily = _policeNomPendule.FontFamily
         Dim stylePolice As FontStyle = _policeNomPendule.Style
@@ -405,12 +406,16 @@ Partial Public Class frmMatch
             Loop
 
             If libelleBlanc IsNot Nothing Then
+                Dim anciennePoliceBlanc As Font = libelleBlanc.Font
                 libelleBlanc.Font = police
+                If policesDejaCreees AndAlso anciennePoliceBlanc IsNot _policeNomPendule AndAlso anciennePoliceBlanc IsNot police Then anciennePoliceBlanc.Dispose()
                 libelleBlanc.Text = texteBlanc
             End If
             If libelleNoir IsNot Nothing Then
                 ' This is a separate Font instance, so the two labels never share one object.
+                Dim anciennePoliceNoir As Font = libelleNoir.Font
                 libelleNoir.Font = New Font(famillePolice, taillePolice, stylePolice)
+                If policesDejaCreees AndAlso anciennePoliceNoir IsNot _policeNomPendule AndAlso anciennePoliceNoir IsNot libelleNoir.Font Then anciennePoliceNoir.Dispose()
                 libelleNoir.Text = texteNoir
             End If
         Catch ex As Exception
