@@ -39,6 +39,7 @@ Partial Public Class frmMatch
             ' below are never reached.
             imageCourante?.Dispose()
             imageAvant?.Dispose()
+            _departsEffacesParCorrection = New List(Of Integer)()
             lignes?.Add(enTete)
             lignes?.Add($"Pas de comparaison : {raisonSansMasque}.")
             lignes?.Add("")
@@ -373,6 +374,7 @@ Partial Public Class frmMatch
                 End Using
             End Using
         Catch ex As Exception
+            ConsoleDebug($"  [PhotoAvant] Erreur : {ex.Message}")
         End Try
     End Sub
 
