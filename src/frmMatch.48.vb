@@ -256,8 +256,8 @@ Partial Public Class frmMatch
             ' incomplete.
             If atteint(avant) Then Return (prefixe & "Cannot Move", True)
             Dim listeDes As New List(Of Integer)
-            ' A double is played as four single dice, any other roll as two. The search always
-            ' plays the dice in this list order, larger die first.
+            ' A double is played as four single dice, any other roll as two. The search plays
+            ' the dice in this list order, larger die first, then in the reverse order.
             If fort = faible Then
                 listeDes.AddRange({fort, fort, fort, fort})
             Else
@@ -283,6 +283,9 @@ Partial Public Class frmMatch
                              Next
                          End Sub
             rechercher(avant, listeDes, New List(Of String))
+            If resNotation = "" AndAlso fort <> faible Then
+                rechercher(avant, New List(Of Integer) From {listeDes(1), listeDes(0)}, New List(Of String))
+            End If
             If resNotation <> "" Then Return (prefixe & resNotation, True)
 
             ' Coup illégal : départs et arrivées déduits des dames déplacées.
@@ -460,9 +463,9 @@ Partial Public Class frmMatch
         ' Sans mêmes dés, le jet contenant un dé lu à l'horloge passe avant le
         ' premier jet possible.
         If dada.Count >= 1 Then
-            ' Only the larger die, De1, is compared with the first read die. A roll that holds
-            ' that die as its smaller one does not match here.
-            Dim contient = (From j In trouves Where j.De1 = dada(0)).ToList
+            ' Both dice, De1 and De2, are compared with the first read die, so a roll that
+            ' holds that die as its smaller one also matches here.
+            Dim contient = (From j In trouves Where j.De1 = dada(0) OrElse j.De2 = dada(0)).ToList
             ' If every roll contains the read die, this filter tells nothing, so the choice falls
             ' through to the generic rule.
             If contient.Count > 0 AndAlso contient.Count < trouves.Count Then
