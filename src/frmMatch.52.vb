@@ -366,20 +366,24 @@ Partial Public Class frmMatch
             AppliquerEtatAuPlateau(_etatFinalAvantRetraitement)
         End If
         _etatFinalAvantRetraitement = Nothing
+        Dim partieEcrite = True
         Try
             WriteGameFile() ' la dernière saisie a pu modifier une notation
         Catch ex As Exception
+            partieEcrite = False
         End Try
         Dim reste = If(_differe Is Nothing, 0, _differe.NombreARetraiter)
         ' Le différé n'est archivé puis vidé que si tous ses coups sont retraités.
-        If _differe IsNot Nothing AndAlso reste = 0 AndAlso ArchiverDiffere() Then
+        If _differe IsNot Nothing AndAlso reste = 0 AndAlso partieEcrite AndAlso ArchiverDiffere() Then
             _differe.ToutSupprimer()
         End If
         If _iconeDiffere IsNot Nothing Then _iconeDiffere.Rafraichir()
         RefreshBoardUI()
-        RefreshStatus(If(reste = 0,
+        RefreshStatus(If(Not partieEcrite,
+                Traduction.Tr("retraitement.etat.EchecEcriturePartie", "Le fichier de partie n'a pas pu être enregistré : le différé est conservé."),
+                If(reste = 0,
                 Traduction.Tr("retraitement.etat.Termine", "Retraitement terminé : tous les coups sont inscrits."),
-                Traduction.Tr("retraitement.etat.Interrompu", "Retraitement interrompu : {0} coup(s) restent « ???? ».", reste.ToString())))
+                Traduction.Tr("retraitement.etat.Interrompu", "Retraitement interrompu : {0} coup(s) restent « ???? ».", reste.ToString()))))
         ' Suite prévue par le choix de fin, lancée une fois le retraitement terminé.
         Dim suite = _suiteRetraitement
         ' The field is cleared before the call, so a continuation that starts a new processing can
