@@ -446,7 +446,7 @@ Partial Public Class frmMatch
                 Dim nbExact As Integer = If(joueur = PlayerColor.White, de, 25 - de)
                 ' La flèche exacte a priorité, puis les autres flèches.
                 For Each source As Integer In RegleCoups.Sources(_boardManager, joueur).
-                        Where(Function(p) p = nbExact OrElse If(joueur = PlayerColor.White, p > nbExact, p < nbExact)).
+                        Where(Function(p) p = nbExact OrElse If(joueur = PlayerColor.White, p < nbExact, p > nbExact)).
                         OrderBy(Function(p) If(p = nbExact, 0, 1)).
                         ThenByDescending(Function(p) p).ToList
                     If RegleCoups.Verifier(_boardManager, joueur, _diceAvailable, DesDuTour(), source, de) Is Nothing Then

@@ -1,4 +1,5 @@
 Imports Femto
+Imports Femto.BackgammonTypes
 
 ' Job 4: manual transcription. Dice clicked on the top bar, checkers dragged on the board, the
 ' turn validated by a click on the board's dice: the moves are in the list and in the match files.
@@ -54,6 +55,26 @@ Public Class ManuelTests
                 Next
                 Assert.Contains("Le joueur Blanc a refusé le videau et perd la partie !", r.Textes)
             End Using
+        Finally
+            f.Close()
+            Directory.Delete(dossier, True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub LaSortieAuClicSortLesDamesDesPointesPlusBassesQueLeDe()
+        Dim dossier = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())).FullName
+        Dim f = Demarrer()
+        Try
+            NouveauMatch(f, Path.Combine(dossier, "Essai.mat"))
+            ' Opening 65 for White, whose last checkers stand on 4, 3 and 2; a click on the bear-off zone
+            ' takes off the 4 with the 6 and the 3 with the 5.
+            Appeler(f, "TaperDeManuel", 6)
+            Appeler(f, "TaperDeManuel", 5)
+            Dim bm = CType(Champ(f, "_boardManager"), BoardManager)
+            bm.LoadFromXGID("XGID=-bAAA---------------------:0:0:1:00:0:0:0:0:10")
+            Appeler(f, "BoardPanel_BearOffRequested", Nothing, EventArgs.Empty)
+            Assert.Equal(14, bm.GetOffCount(PlayerColor.White))
         Finally
             f.Close()
             Directory.Delete(dossier, True)
