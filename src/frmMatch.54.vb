@@ -304,7 +304,11 @@ Partial Public Class frmMatch
         SyncLock _verrouWarps
             ' Names are matched case-insensitively, so a new capture replaces any entry with the
             ' same file name.
-            _warpsEnMemoire.RemoveAll(Function(entree) String.Equals(entree.Key, warpFileName, StringComparison.OrdinalIgnoreCase))
+            _warpsEnMemoire.RemoveAll(Function(entree)
+                                          If Not String.Equals(entree.Key, warpFileName, StringComparison.OrdinalIgnoreCase) Then Return False
+                                          entree.Value.Dispose()
+                                          Return True
+                                      End Function)
             _warpsEnMemoire.Add(New KeyValuePair(Of String, Mat)(warpFileName, matCapture))
             ArchiverWarp(matCapture, warpFileName)
             ' New entries are appended, so index 0 is always the oldest. At most 4 captures stay
@@ -471,8 +475,8 @@ Partial Public Class frmMatch
         _delayInitial = delay
         lblWhiteMain.Text = TexteTempsPendule(_tempsBlanc)
         lblBlackMain.Text = TexteTempsPendule(_tempsNoir)
-        lblWhiteDelay.Text = If(_sansPendule, "", _tempsBlanc.ToString("ss"))
-        lblBlackDelay.Text = If(_sansPendule, "", _tempsNoir.ToString("ss"))
+        lblWhiteDelay.Text = If(_sansPendule, "", delay.ToString("00"))
+        lblBlackDelay.Text = If(_sansPendule, "", delay.ToString("00"))
         tmrClock.Interval = SurfaceMinimaleVideauALaPlace
         ' The timer is stopped here and the clock starts unpaused.
         tmrClock.Stop()

@@ -55,6 +55,8 @@ Public Class PenduleTests
                 Assert.Equal("10:00", Champ(f, nom).Text)
                 Assert.True(PixelsDuTexte(Champ(f, nom)) > 0, nom)
             Next
+            ' The delay the match was set up with (12 s) shows beside each main time.
+            Assert.Equal("12", Champ(f, "lblWhiteDelay").Text)
         Finally
             f.Close()
             Directory.Delete(dossier, True)
