@@ -191,6 +191,8 @@ Partial Public Class frmMatch
 
                 lignes.Add(meilleureAutre)
 
+                Trace.WriteLine(texteBande & " — " & String.Join(" ; ", lignes))
+
                 ' This is recorded only with a measured expected face. If no other template
                 ' exists, the value stays at -2.
                 If _faceAttendueVue.Mesuree Then
