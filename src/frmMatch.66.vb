@@ -78,6 +78,7 @@ Partial Public Class frmMatch
                 AfficherAvis("")
                 Await _f.NouvellePhotoRecalageAsync()
             Catch ex As Exception
+                AfficherAvis(ex.Message)
             End Try
         End Sub
 
