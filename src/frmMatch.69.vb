@@ -122,6 +122,7 @@ Partial Public Class frmMatch
                             texte = Net.WebUtility.HtmlDecode(texte)
                             texte = System.Text.RegularExpressions.Regex.Replace(texte, "\s+", " ").Trim()
                             If texte.Length > 400 Then texte = texte.Substring(0, 400) & "…"
+                            If texte <> "" Then detailErreur &= " : " & texte
                         Catch ex As Exception
                         End Try
                     End If
