@@ -443,6 +443,7 @@ Partial Public Class frmMatch
         End If
         Try
             If Not _warpCalibration.LoadModel(profil) Then
+                _warpCalibration.LoadModel(_cheminProfilBanc)
                 Return String.Format("         profil : {0} illisible — profil précédent gardé.", Path.GetFileName(profil))
             End If
             ModuleCapture.ConfigurerDepuisProfil(_warpCalibration)
@@ -450,6 +451,10 @@ Partial Public Class frmMatch
             Return String.Format("         profil : {0} à partir de cette photo", Path.GetFileName(profil)) &
                    If(heureProfil.HasValue, String.Format(" (étalonnage modifié en match à {0:HH:mm:ss}).", heureProfil.Value), " (profil du début).")
         Catch ex As Exception
+            Try
+                _warpCalibration.LoadModel(_cheminProfilBanc)
+            Catch
+            End Try
             Return String.Format("         profil : {0} non chargé ({1}) — profil précédent gardé.", Path.GetFileName(profil), ex.Message)
         End Try
     End Function
