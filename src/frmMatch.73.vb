@@ -225,10 +225,10 @@ Partial Public Class frmMatch
         End If
 
         ' The counter is restored only when a photo was obtained.
-        If Not String.IsNullOrEmpty(resultat.WarpFileName) Then
+        If resultat IsNot Nothing AndAlso Not String.IsNullOrEmpty(resultat.WarpFileName) Then
             _coupsXgidAvantCapture = coupsXgid
         End If
-        If String.IsNullOrEmpty(resultat.WarpFileName) Then
+        If resultat Is Nothing OrElse String.IsNullOrEmpty(resultat.WarpFileName) Then
             RefreshStatus(Traduction.Tr("frmMatch.etat.ReprisePhotoEchoueeCaptureNon", "Reprise de photo échouée — capture non obtenue"))
             Return
         End If
