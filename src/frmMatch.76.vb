@@ -119,6 +119,7 @@ Partial Public Class frmMatch
         If String.IsNullOrEmpty(resultat.WarpFileName) Then
             ' An empty warp file name means the capture failed. The clocks and the turn are put
             ' back so the player can press again.
+            Me.tmrClock.Stop()
             restaurerInstantaneAvant.Invoke()
             _joueurActif = attenteJoueur
             Me.boardPanel.ActivePlayer = couleurPrecedente
