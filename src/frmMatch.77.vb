@@ -21,10 +21,10 @@ Partial Public Class frmMatch
             ' appliquerAffichage still runs full detection as a diagnostic.
             If appliquerAffichage AndAlso seulementDes Then
 
-                ' Seuls les dés sont concernés : on les remet à zéro sans toucher
+                ' Seuls les dés sont concernés : on les reprend de la photo sans toucher
                 ' à l'état saisi des dames.
-                boardPanel.Dice1Value = 0
-                boardPanel.Dice2Value = 0
+                boardPanel.Dice1Value = If(pipValues.Count >= 1, pipValues(0), 0)
+                boardPanel.Dice2Value = If(pipValues.Count >= 2, pipValues(1), 0)
                 RefreshBoardUI()
                 Return
             End If
