@@ -63,7 +63,8 @@ Partial Public Class frmMatch
                                  jet.Item1.ToString(), jet.Item2.ToString(), nomJoueur))
             End If
         Catch ex As Exception
-            ' Toute erreur inattendue est ignorée, sans toucher au différé.
+            ' Toute erreur inattendue est signalée, sans toucher au différé.
+            RefreshStatus(Tr("desClavier.etat.Erreur", "Dés saisis : erreur pendant la reprise de l'analyse : {0}", ex.Message))
         Finally
             ' These resets run on success, on deferral and on error, so the next retake starts
             ' with no imposed dice.
@@ -217,12 +218,12 @@ Partial Public Class frmMatch
             End If
 
             ' Mouvements lus sur la photo : inscrits comme tour joué.
-            If mouvementsLus IsNot Nothing AndAlso mouvementsLus.Count > 0 Then
+            If Not coupRefuse AndAlso mouvementsLus IsNot Nothing AndAlso mouvementsLus.Count > 0 Then
                 If couleurPendule = 1 OrElse couleurPendule = 2 Then
                     Dim joueur As PlayerColor = JoueurDepuisCouleurInterne(couleurPendule)
                     _moveManager.SetCurrentPlayer(joueur)
                     ' Dice are stored highest first, so {3, 5} is stored as "53".
-                    _currentTurnDice = String.Join("", desLus.OrderByDescending(Function(d) d))
+                    _currentTurnDice = If(desLus IsNot Nothing, String.Join("", desLus.OrderByDescending(Function(d) d)), "")
                     For Each mouvement In mouvementsLus
                         ' Moves read here are recorded with no capture flag. Captures come
                         ' only through the application moves below.
