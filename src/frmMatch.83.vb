@@ -22,6 +22,7 @@ Partial Public Class frmMatch
 
             'Récupération du nom du dossier cible 
             Dim listeDossiersCibles As New List(Of String)
+            Dim echecZip As Boolean = False
 
             For Each fichier As String In Directory.EnumerateFiles(dossierSource)
                 Dim prefixe = $"Femto_"
@@ -57,13 +58,13 @@ Partial Public Class frmMatch
                 Dim prefixePattern As String = $"*{dossier}*"
 
                 For Each fichier In dirSource.GetFiles()
-                    ' 1) Filtre par PREFIXE libre (doit commencer par prefixePattern)
+                    ' 1) Filtre par motif libre (doit contenir prefixePattern)
                     If Not String.IsNullOrEmpty(prefixePatternSource) AndAlso
-   Not fichier.Name.StartsWith(prefixePatternSource, StringComparison.OrdinalIgnoreCase) Then
+   fichier.Name.IndexOf(prefixePatternSource.Trim("*"c), StringComparison.OrdinalIgnoreCase) < 0 Then
                         Continue For
                     End If
                     If Not String.IsNullOrEmpty(prefixePattern) AndAlso
-   Not fichier.Name.StartsWith(prefixePattern, StringComparison.OrdinalIgnoreCase) Then
+   fichier.Name.IndexOf(prefixePattern.Trim("*"c), StringComparison.OrdinalIgnoreCase) < 0 Then
                         Continue For
                     End If
 
@@ -108,6 +109,7 @@ Partial Public Class frmMatch
                             dirCible.Create()
                         End If
 
+                        If File.Exists(zipPath) Then File.Delete(zipPath)
                         Using zip = IO.Compression.ZipFile.Open(zipPath, ZipArchiveMode.Create)
                             zip.CreateEntryFromFile(fichier.FullName,
                                     Path.GetFileName(fichier.Name),
@@ -118,14 +120,15 @@ Partial Public Class frmMatch
 
                     Catch
                         ' On journalisera la synthèse côté archive pour éviter le bruit ici
+                        echecZip = True
                     End Try
                 Next
 
             Next
 
-            ' Cleanup runs only after this root's files have been zipped, so a file is copied
-            ' before it can be deleted.
-            NettoyerArchivesMatchs(racineS)
+            ' Cleanup runs only after this root's files have been zipped, and only when no zip
+            ' failed, so a file is copied before it can be deleted.
+            If Not echecZip Then NettoyerArchivesMatchs(racineS)
         Next
 
         ' ===== Zipper chaque dossier de 1er niveau dans le même workspace d’archives =====
