@@ -365,6 +365,9 @@ Partial Public Class frmWarpCalibrationV2
         Dim gras As New Font("Segoe UI", 10, FontStyle.Bold)
         Dim normal As New Font("Segoe UI", 10)
         Dim italique As New Font("Segoe UI", 9.5, FontStyle.Italic)
+        Dim titre As New Font("Segoe UI", 13, FontStyle.Bold)
+        ' The box keeps using the fonts it was given while it shows the text, so they are released with it.
+        AddHandler boite.Disposed, Sub() Array.ForEach({gras, normal, italique, titre}, Sub(police) police.Dispose())
 
         Dim vertFemto As Color = Color.FromArgb(25, 100, 55)
 
@@ -382,13 +385,13 @@ Partial Public Class frmWarpCalibrationV2
         Dim niveau As Integer = BilanInstallation.NiveauGlobal(lignes)
         If niveau <= 0 Then
             afficher("✓ Bravo, l'étalonnage est réussi : vous pouvez jouer." & vbCrLf & vbCrLf,
-                     New Font("Segoe UI", 13, FontStyle.Bold), vertFemto, Color.White)
+                     titre, vertFemto, Color.White)
         ElseIf niveau = 1 Then
             afficher("✓ Étalonnage réussi : vous pouvez jouer." & vbCrLf,
-                     New Font("Segoe UI", 13, FontStyle.Bold), vertFemto, Color.White)
+                     titre, vertFemto, Color.White)
             afficher("Quelques suggestions facultatives plus bas, si vous voulez aller encore plus loin." & vbCrLf & vbCrLf, normal, Color.Black, Color.White)
         Else
-            afficher("Presque terminé !" & vbCrLf, New Font("Segoe UI", 13, FontStyle.Bold), Color.FromArgb(150, 90, 0), Color.White)
+            afficher("Presque terminé !" & vbCrLf, titre, Color.FromArgb(150, 90, 0), Color.White)
             afficher("La plus grande partie de l'étalonnage est réussie ; il reste un petit réglage avant de jouer, expliqué ci-dessous." & vbCrLf & vbCrLf, normal, Color.Black, Color.White)
         End If
 
