@@ -609,6 +609,8 @@ Partial Public Class frmWarpCalibrationV2
                 picWarp.Invalidate()
                 AfficherStatut(If(corrections > 0, String.Format("Rectangles enregistrés, cadres jaunes calés sur les dames ({0} correction(s)) — ", corrections), "Rectangles enregistrés, cadres jaunes déjà justes — ") & ControleCadres.Synthese(resultatFinal))
             Catch ex As Exception
+                picWarp.Invalidate()
+                AfficherStatut("Cadres jaunes non calés : " & ex.Message & " — vérifiez les cadres, puis cliquez sur « Vérification ».")
             End Try
         End If
     End Sub
