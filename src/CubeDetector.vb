@@ -587,24 +587,24 @@ Public Class CubeDetector
     Public Shared Sub SaveDebugMask(picWarp As Mat, profil As WarpCalibration, outputPath As String)
         ' The first three values are the calibrated H, S and V target, and the next three are the
         ' checker tolerances. They are passed to BuildHueSafeMask in that order.
-        Dim hueTolerance As Double = profil.CubeHSVData(0)
-        Dim saturationTolerance As Double = profil.CubeHSVData(1)
-        Dim valueTolerance As Double = profil.CubeHSVData(2)
+        Dim targetH As Double = profil.CubeHSVData(0)
+        Dim targetS As Double = profil.CubeHSVData(1)
+        Dim targetV As Double = profil.CubeHSVData(2)
 
-        Dim hueThreshold As Double = profil.Checker.HueTolerance
-        Dim saturationThreshold As Double = profil.Checker.SaturationTolerance
-        Dim valueThreshold As Double = profil.Checker.ValueTolerance
+        Dim hueTolerance As Double = profil.Checker.HueTolerance
+        Dim saturationTolerance As Double = profil.Checker.SaturationTolerance
+        Dim valueTolerance As Double = profil.Checker.ValueTolerance
 
         ' Same low-saturation hue widening as DetectCube.
-        If saturationTolerance < 30 Then
-            hueThreshold = 179
+        If targetS < 30 Then
+            hueTolerance = 179
         End If
 
         Using picHSV As New Mat()
             Cv2.CvtColor(picWarp, picHSV, ColorConversionCodes.BGR2HSV)
 
             Using mask As New Mat()
-                BuildHueSafeMask(picHSV, hueTolerance, saturationTolerance, valueTolerance, hueThreshold, saturationThreshold, valueThreshold, mask)
+                BuildHueSafeMask(picHSV, targetH, targetS, targetV, hueTolerance, saturationTolerance, valueTolerance, mask)
 
                 Using debugImg As Mat = picWarp.Clone()
                     ' Channels are in BGR order, so (0, 0, 255) paints matched pixels red.
