@@ -77,13 +77,12 @@ Partial Public Class frmMatch
                         '' quand il y a incohérence
                         Dim nouvelleAnalyse As DicePipAnalysis = _dicePipAnalyzer.Analyze(src, localisation.Bounds, nouveauPoint, _warpCalibration.SlotHeight,, localisation.Center, diameterMm)
 
-                        Dim nouveauPointRecentre As Point2f? = PositionPointFortEcarte(Analyse)
                         ' Together with the validity check below, the re-read replaces the first
-                        ' one only if it is valid and it finds more pips, has no recentred
-                        ' position, or PointRetenuParLecture holds for it.
+                        ' one only if it is valid and it finds more pips, the first reading left
+                        ' out no strong point, or the re-read keeps that point.
                         If Not nouvelleAnalyse.IsValid OrElse nouvelleAnalyse.PipCount > Analyse.PipCount OrElse
-                                Not nouveauPointRecentre.HasValue OrElse
-                                PointRetenuParLecture(nouvelleAnalyse, nouveauPointRecentre.Value) Then
+                                Not positionPremiereLecture.HasValue OrElse
+                                PointRetenuParLecture(nouvelleAnalyse, positionPremiereLecture.Value) Then
 
                             If nouvelleAnalyse.IsValid Then
                                 Analyse = GarderMarqueUnReluCommeDeux(
