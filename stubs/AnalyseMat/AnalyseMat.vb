@@ -1,5 +1,5 @@
 ' Stand-in of the analysis program (eXtreme Gammon) that Femto starts to open a match: the .mat
-' editor's "Enregistrer et ouvrir dans XG" and the end of a match (src/frmMatch.28.vb,
+' editor's "Enregistrer et ouvrir dans XG" and the end of a match (src/frmMatch.MatFileEditor.vb,
 ' OuvrirMatDansXG / LancerXG) run the program the profile names in CheminExecutableXG, with the
 ' .mat's full path, quoted, as its only argument. This one opens nothing: it adds the path it was
 ' given as a line of Ouvertures.txt beside itself, then ends.
