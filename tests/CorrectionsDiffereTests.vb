@@ -219,4 +219,19 @@ Public Class CorrectionsDiffereTests
         Assert.StartsWith("    avant le coup : XGID=-b--B-D-B---dE--ac-e----B-:", xgid.Last(Function(l) l.StartsWith("    avant le coup")))
     End Sub
 
+    <Fact>
+    Public Sub UnePeriodeOuverteApresUnRetraitNePrendPasLeNumeroDUneAutre()
+        ' Two closed periods of one move each; the first one's move is removed, then a new period
+        ' opens: its photos are named after its number, so that number must be free.
+        Dim differe = GestionnaireDiffere.CreerPourMatch(Guid.NewGuid().ToString("N"), "Numeros")
+        Dim premiere = differe.Decrocher("")
+        differe.AjouterCoup(New CoupDiffere With {.IndexLigne = 0, .ColonneBlanc = True}, "")
+        differe.Resynchroniser("", Nothing)
+        Dim seconde = differe.Decrocher("")
+        differe.AjouterCoup(New CoupDiffere With {.IndexLigne = 1, .ColonneBlanc = True}, "")
+        differe.Resynchroniser("", Nothing)
+        differe.RetirerCoups(premiere.Coups.ToList())
+        Assert.NotEqual(seconde.Numero, differe.Decrocher("").Numero)
+    End Sub
+
 End Class
