@@ -1,7 +1,6 @@
 Option Strict On
 Option Explicit On
 
-Imports System.Collections.Generic
 Imports Femto.BackgammonTypes
 
 ''' <summary>

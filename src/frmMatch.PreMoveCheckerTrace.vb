@@ -39,7 +39,6 @@ Partial Public Class frmMatch
             ' below are never reached.
             imageCourante?.Dispose()
             imageAvant?.Dispose()
-            _departsEffacesParCorrection = New List(Of Integer)()
             lignes?.Add(enTete)
             lignes?.Add($"Pas de comparaison : {raisonSansMasque}.")
             lignes?.Add("")
