@@ -99,7 +99,8 @@ Partial Public Class frmMatch
                                ' itself with AppliquerEtatAuPlateau.
                                Dim resultat As ResultatEtatApplicatif = CalculerMouvementEtat(warpFileName, etatAvantCoup, barreAvant, sortiesAvant, couleurJoueur, desConnus,
                                    sortieVisible, False, totauxVisibles, dessAvant, dessMax, desLocalises, desSuspects, unsDouteux, centresUnsDouteux, remplacantsRefuses,
-                                   alternativesAvantCoup, douteuxAvantCoup, tracesVerification, meilleurJeuForce, alternativesPrecCorrection, etatRestaurationPrec, retenueCorrection)
+                                   alternativesAvantCoup, douteuxAvantCoup, tracesVerification, meilleurJeuForce, alternativesPrecCorrection, etatRestaurationPrec, retenueCorrection,
+                                   If(ouvertureCorrigeableAvant, ouvCouleurInscriteAvant, 0), correctionOuvertureRequise)
                                If resultat Is Nothing Then Return
                                decisionDiffere = DeciderEtConvertirDiffere(resultat, tracesVerification, contexteDiffere, couleurJoueur, desConnus)
                                instantCongeleDiffere = resultat
@@ -447,7 +448,8 @@ Partial Public Class frmMatch
     ''' masquant leurs cases), « 1 » douteux levés ou remplacés, barre lue en direct, puis croisement
     ''' des jeux candidats et des jets. Avec les autres jeux du coup précédent, ce coup corrige au
     ''' besoin le précédent (retenue). La référence du décor et la photo d'avant le coup suivent le
-    ''' coup lu. Nothing quand le warp est illisible.
+    ''' coup lu. Les dames d'une ouverture encore corrigeable revenues au départ le signalent
+    ''' (ouvertureRevenue). Nothing quand le warp est illisible.
     ''' </summary>
     Private Function CalculerMouvementEtat(warpFileName As String, etatPrecedent As Dictionary(Of Integer, (Clair As Integer, Fonce As Integer)),
                                            barrePrecedente As (Clair As Integer, Fonce As Integer), sortiesPrecedentes As (Clair As Integer, Fonce As Integer),
@@ -458,7 +460,8 @@ Partial Public Class frmMatch
                                            alternativesDes As List(Of (Integer, Integer)), desDouteux As List(Of Integer),
                                            lignes As List(Of String), meilleurJeuForce As Boolean,
                                            Optional alternativesPrecedent As List(Of JeuCandidat) = Nothing, Optional etatInscritPrecedent As EtatJeu = Nothing,
-                                           Optional ByRef retenue As EssaiCoupPrecedent = Nothing) As ResultatEtatApplicatif
+                                           Optional ByRef retenue As EssaiCoupPrecedent = Nothing,
+                                           Optional couleurOuverture As Integer = 0, Optional ByRef ouvertureRevenue As Boolean = False) As ResultatEtatApplicatif
         Dim zonesCamera As List(Of CheckerDetector.ZoneDetectionResult)
         Dim slotsOccupes As HashSet(Of String)
         Dim arriveesDecor As HashSet(Of Integer)
@@ -473,6 +476,15 @@ Partial Public Class frmMatch
                 zonesCamera = CheckerDetector.AnalyserPlateau(_warpCalibration, image, annote, slotsOccupes, totauxMax.Item1, totauxMax.Item2,
                                                               Not (retourPossible AndAlso couleur = 1), Not (retourPossible AndAlso couleur = 2), dameMin, couleur, dameMax)
             End Using
+            ' The opening still open to correction (couleurOuverture) is to be corrected when its
+            ' checkers are back at the start. The guided reading above keeps the other colour to the
+            ' game's position, so they are read unguided, as the opening's colour is checked.
+            If couleurOuverture <> 0 Then
+                Using image As Mat = warp.Clone(), annote As Mat = warp.Clone()
+                    ouvertureRevenue = DamesOuvertureRevenuesAuDepart(ZonesDansRepereJeu(CheckerDetector.AnalyserPlateau(_warpCalibration, image, annote, slotsOccupes,
+                        PasAngleModeleVideau, PasAngleModeleVideau, True, True, Nothing, 0, Nothing)), etatPrecedent, couleurOuverture, lignes)
+                End Using
+            End If
         End Using
         Dim zones As List(Of CheckerDetector.ZoneDetectionResult) = ZonesDansRepereJeu(zonesCamera)
         Dim slotsMasques As HashSet(Of String) = SlotsDansRepereJeu(slotsOccupes)

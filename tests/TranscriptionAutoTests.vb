@@ -34,6 +34,33 @@ Public Class TranscriptionAutoTests
         AppuiBlancApresDepart(Depart, 5, 2, Sub(f) Assert.Equal("52: Cannot Move", DerniereLigne(f).SubItems(2).Text))
     End Sub
 
+    <Fact>
+    Public Sub UneOuvertureRepriseEtRejoueeParLAutreCouleurLuiEstAttribuee()
+        ' White's 31 is counted as the opening. White takes it back and Black plays 42 instead: the
+        ' opening becomes Black's. Black's 42 played after White's keeps White's.
+        For Each cas In {(Noir:="-b----E-C---eE---b-d-b--B-", Ligne:=";42: 8/4 6/4"),
+                         (Noir:="-b---BD-B---eE---b-d-b--B-", Ligne:="31: 8/5 6/5;42: 8/4 6/4")}
+            MatchDepuisDepart(
+                Sub(f, dossier)
+                    ' The opening as the opening roll's press counts it, from the camera's photo, Black
+                    ' then on turn.
+                    PhotosPlateau.EcrirePhoto(Path.Combine(dossier, "02.jpg"), "-b---BD-B---eE---c-e----B-", 3, 1, videau:=1)
+                    File.SetLastWriteTimeUtc(Path.Combine(dossier, "02.jpg"), DateTime.UtcNow.AddSeconds(5))
+                    Dim capture As Task = Appeler(f, "CaptureAndCreateWarpAsync", False, 0, Nothing)
+                    Attendre(capture)
+                    Fixer(f, "_joueurActif", BackgammonTypes.PlayerColor.Black)
+                    Fixer(f, "_dernierJoueurTraite", BackgammonTypes.PlayerColor.White)
+                    Fixer(f, "_dernierEtaitPremierCoup", True)
+                    Attendre(CType(Appeler(f, "CompterDamesZonesDepart", capture.GetType().GetProperty("Result").GetValue(capture).WarpFileName, 1, New List(Of Integer) From {3, 1}), Task))
+                    Appui(f, dossier, "03.jpg", cas.Noir, 4, 2, "pnlClockBlack")
+                    Dim plateau As BoardManager = Champ(f, "_boardManager")
+                    Assert.Equal(cas.Noir, plateau.ExportXGID(BackgammonTypes.PlayerColor.White, 0, 0, 1, "center", 0, 0, False, 7).Substring(5, 26))
+                    Assert.Equal(cas.Ligne, DerniereLigne(f).SubItems(2).Text & ";" & DerniereLigne(f).SubItems(3).Text)
+                    Assert.Equal(BackgammonTypes.PlayerColor.White, Champ(f, "_joueurActif"))
+                End Sub)
+        Next
+    End Sub
+
     Private Shared Function DerniereLigne(f As frmMatch) As ListViewItem
         Return CType(Champ(f, "lvMoves"), ListView).Items.Cast(Of ListViewItem)().Last()
     End Function
@@ -41,6 +68,25 @@ Public Class TranscriptionAutoTests
     ' A match from the starting position, then White's clock pressed with the camera showing
     ' apres and the dice de1, de2.
     Private Shared Sub AppuiBlancApresDepart(apres As String, de1 As Integer, de2 As Integer, verifier As Action(Of frmMatch))
+        MatchDepuisDepart(
+            Sub(f, dossier)
+                Appui(f, dossier, "02.jpg", apres, de1, de2, "pnlClockWhite")
+                verifier(f)
+            End Sub)
+    End Sub
+
+    ' The player who has moved leaves the dice and presses his clock (pendule: its panel), the
+    ' camera showing position and the dice de1, de2 as its newest photo nom.
+    Private Shared Sub Appui(f As frmMatch, dossier As String, nom As String, position As String, de1 As Integer, de2 As Integer, pendule As String)
+        PhotosPlateau.EcrirePhoto(Path.Combine(dossier, nom), position, de1, de2, videau:=1)
+        File.SetLastWriteTimeUtc(Path.Combine(dossier, nom), DateTime.UtcNow.AddSeconds(5 * Directory.GetFiles(dossier).Length))
+        Appeler(f, "ClockControl_Click", Champ(f, pendule), EventArgs.Empty)
+        Attendre(Function() Not CBool(Champ(f, "_appuiAnalyseEnCours")))
+    End Sub
+
+    ' A match from the starting position in automatic mode, White on roll; jouer gets the window
+    ' and the camera's folder.
+    Private Shared Sub MatchDepuisDepart(jouer As Action(Of frmMatch, String))
         Dim dossier As String = Path.Combine(Path.GetTempPath(), "femto-auto-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(dossier)
         Dim profil As WarpCalibration = PhotosPlateau.ProfilPourPhoto()
@@ -89,12 +135,7 @@ Public Class TranscriptionAutoTests
                         CType(Champ(f, "_boardManager"), BoardManager).RestoreSnapshot(xgid.Position)
                         Appeler(f, "DemarrerDepuisXgid", xgid)
 
-                        ' White plays, leaves the dice, and presses the clock.
-                        PhotosPlateau.EcrirePhoto(Path.Combine(dossier, "02.jpg"), apres, de1, de2, videau:=1)
-                        File.SetLastWriteTimeUtc(Path.Combine(dossier, "02.jpg"), DateTime.UtcNow.AddSeconds(5))
-                        Appeler(f, "ClockControl_Click", Champ(f, "pnlClockWhite"), EventArgs.Empty)
-                        Attendre(Function() Not CBool(Champ(f, "_appuiAnalyseEnCours")))
-                        verifier(f)
+                        jouer(f, dossier)
                     End Using
                 End Sub)
         Finally
