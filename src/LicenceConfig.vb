@@ -37,8 +37,9 @@ Public Const AdresseFichier As String =
   "</RSAKeyValue>"
 
     Public Const AdresseActivation As String = "https://licences.example/femto/activer.php"
-    ''' <summary>Script du site qui envoie le .mat d'un match aux joueurs (frmMatch.MatEmailSending.vb). Le profil
-    ''' peut en nommer un autre (WarpCalibration.AdresseScriptEnvoiMat).</summary>
+    ''' <summary>Script du site qui envoie le .mat d'un match aux joueurs
+    ''' (frmMatch.MatEmailSending.vb). Le profil peut en nommer un autre
+    ''' (WarpCalibration.AdresseScriptEnvoiMat).</summary>
     Public Const AdresseEnvoiMat As String = "https://licences.example/femto/envoi_mat.php"
     Public Const AdresseContact As String = "contact@licences.example"
 End Module

@@ -380,7 +380,8 @@ Partial Public Class frmMatch
                                                Not s.Analysis.PipCount = 2
                                            End Function).ToList())
 
-            ' Candidats à plusieurs points, pas encore sélectionnés, dont le pic atteint 90 % de celui du un, classés par pic décroissant.
+            ' Candidats à plusieurs points, pas encore sélectionnés, dont le pic atteint 90 % de celui
+            ' du un, classés par pic décroissant.
             Dim candidats As List(Of DiceCandidateEvaluation) = evaluations.Where(
                                 Function(M) M.Analysis.PipCount > 1 AndAlso Not selections.Contains(M) AndAlso M.Analysis.MaxResponse >= 0.9 * un.Analysis.MaxResponse) _
                                 .OrderByDescending(Function(e) e.Analysis.MaxResponse) _

@@ -366,7 +366,8 @@ Partial Public Class frmWarpCalibrationV2
         Dim normal As New Font("Segoe UI", 10)
         Dim italique As New Font("Segoe UI", 9.5, FontStyle.Italic)
         Dim titre As New Font("Segoe UI", 13, FontStyle.Bold)
-        ' The box keeps using the fonts it was given while it shows the text, so they are released with it.
+        ' The box keeps using the fonts it was given while it shows the text, so they are released
+        ' with it.
         AddHandler boite.Disposed, Sub() Array.ForEach({gras, normal, italique, titre}, Sub(police) police.Dispose())
 
         Dim vertFemto As Color = Color.FromArgb(25, 100, 55)

@@ -67,8 +67,8 @@ Public Class ManuelTests
         Dim f = Demarrer()
         Try
             NouveauMatch(f, Path.Combine(dossier, "Essai.mat"))
-            ' Opening 65 for White, whose last checkers stand on 4, 3 and 2; a click on the bear-off zone
-            ' takes off the 4 with the 6 and the 3 with the 5.
+            ' Opening 65 for White, whose last checkers stand on 4, 3 and 2; a click on the bear-off
+            ' zone takes off the 4 with the 6 and the 3 with the 5.
             Appeler(f, "TaperDeManuel", 6)
             Appeler(f, "TaperDeManuel", 5)
             Dim bm = CType(Champ(f, "_boardManager"), BoardManager)

@@ -42,8 +42,8 @@ Public Class TranscriptionAutoTests
                          (Noir:="-b---BD-B---eE---b-d-b--B-", Ligne:="31: 8/5 6/5;42: 8/4 6/4")}
             MatchDepuisDepart(
                 Sub(f, dossier)
-                    ' The opening as the opening roll's press counts it, from the camera's photo, Black
-                    ' then on turn.
+                    ' The opening as the opening roll's press counts it, from the camera's photo,
+                    ' Black then on turn.
                     PhotosPlateau.EcrirePhoto(Path.Combine(dossier, "02.jpg"), "-b---BD-B---eE---c-e----B-", 3, 1, videau:=1)
                     File.SetLastWriteTimeUtc(Path.Combine(dossier, "02.jpg"), DateTime.UtcNow.AddSeconds(5))
                     Dim capture As Task = Appeler(f, "CaptureAndCreateWarpAsync", False, 0, Nothing)

@@ -8,9 +8,10 @@
 '   Every photo is the newest of the folder (last written; at equal times, last by name), as a
 '   camera shows the board as it stands: to show another position, write its photo into the
 '   folder, or touch one already there (touch 02.jpg).
-' - The .mat sending script (src/frmMatch.MatEmailSending.vb): each POSTed form is stored in the folder as
-'   <time>_<nommat>.txt (its fields but mat64) beside the .mat itself, decoded from mat64; the
-'   answer is always ERREUR;licence, as the licence site answers a machine it does not know.
+' - The .mat sending script (src/frmMatch.MatEmailSending.vb): each POSTed form is stored in the
+'   folder as <time>_<nommat>.txt (its fields but mat64) beside the .mat itself, decoded from
+'   mat64; the answer is always ERREUR;licence, as the licence site answers a machine it does not
+'   know.
 ' Start: mono Serveurs.exe --camera 8080 <photos folder> [--camera 4747 <folder>] [--envoi-mat 8090 <messages folder>]
 ' It answers until stopped. Demarrer (same options) starts it inside a test's own process.
 Imports System.Net
